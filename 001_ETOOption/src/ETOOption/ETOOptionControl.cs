@@ -1,0 +1,69 @@
+using System.Runtime.ExceptionServices;
+using System.Windows.Forms;
+
+namespace ETOOption
+{
+    public class ETOOptionControl : UserControl
+    {
+        private System.ComponentModel.Container components;
+
+        /// <summary>
+        /// Constructor
+        /// </summary>
+        public ETOOptionControl()
+        {
+            // If InitializeComponent throws, the control is disposed before the exception leaves
+            // the constructor.
+            bool flag = false;
+            try
+            {
+                this.InitializeComponent();
+                flag = true;
+            }
+            finally
+            {
+                if (!flag)
+                {
+                    base.Dispose(true);
+                }
+            }
+
+        }
+
+        private void DisposeComponents()
+        {
+            if (this.components != null)
+            {
+                this.components.Dispose();
+            }
+        }
+
+        private void InitializeComponent()
+        {
+            this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
+        }
+
+        /// <summary>
+        /// Components are disposed first; base.Dispose(true) still runs if that throws.
+        /// </summary>
+        [HandleProcessCorruptedStateExceptions]
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing)
+            {
+                try
+                {
+                    this.DisposeComponents();
+                }
+                finally
+                {
+                    base.Dispose(true);
+                }
+            }
+            else
+            {
+                base.Dispose(false);
+            }
+        }
+    }
+}

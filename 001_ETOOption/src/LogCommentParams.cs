@@ -1,0 +1,146 @@
+using System.Runtime.CompilerServices;
+
+/// <summary>
+/// Settings for the ETOLC step: the comment text to be written into the data file.
+/// </summary>
+internal class LogCommentParams : CommandParamsBase
+{
+    private string logComment;
+
+    public string LogComment
+    {
+		get
+		{
+			return logComment;
+		}
+		set
+		{
+			logComment = value;
+		}
+    }
+
+    public LogCommentParams(LogCommentParams other)
+    {
+        bool constructed = false;
+        try
+        {
+            logComment = other.logComment;
+            constructed = true;
+        }
+        finally
+        {
+            if (!constructed)
+            {
+                Dispose(true);
+            }
+        }
+    }
+
+    public LogCommentParams(CommandBase cmd)
+    {
+        bool constructed = false;
+        try
+        {
+            command = cmd;
+            // The comment stays null here. String concatenation treats null as empty, so
+            // GetFileString gives ETOLC ''.
+            constructed = true;
+        }
+        finally
+        {
+            if (!constructed)
+            {
+                Dispose(true);
+            }
+        }
+    }
+
+    [SpecialName]
+    public LogCommentParams op_Assign(LogCommentParams b)
+    {
+        if ((object)b == this)
+        {
+            return this;
+        }
+        logComment = b.logComment;
+        return this;
+    }
+
+    public override CommandParamsBase Clone()
+    {
+        CommandParamsBase commandParamsBase = new LogCommentParams(this);
+        commandParamsBase.op_Assign(this);
+        return commandParamsBase;
+    }
+
+    public override string GetMnemonic()
+    {
+        return "ETOLC";
+    }
+
+    public override string GetToolbarString()
+    {
+        return "Datafile Comment";
+    }
+
+    public override int RunSeqCommand(string @params)
+    {
+        int num = ParseCommandString(@params);
+        if (num != 0)
+        {
+            LoadParams();
+            num = command.RunSeqCommand();
+        }
+        return num;
+    }
+
+    public override int RunMeasure()
+    {
+        return 0;
+    }
+
+    public override void StopMeasure()
+    {
+    }
+
+    public override int AbortMeasure(int queryAbort)
+    {
+        return 0;
+    }
+
+    public override string GetFileString()
+    {
+        // The comment is always single-quoted, so a comment holding an apostrophe splits into more
+        // than three parts and fails to parse back.
+        return "ETOLC '" + logComment + "'";
+    }
+
+    public override string GetEditorString()
+    {
+        return "Datafile Comment: \"" + logComment + "\"";
+    }
+
+    public override int ParseCommandString(string cmd)
+    {
+        int result = 0;
+        string[] array;
+        if (cmd.Contains("'"))
+        {
+            char[] separator = new char[1] { '\'' };
+            array = cmd.Split(separator);
+        }
+        else
+        {
+            char[] separator2 = new char[1] { '"' };
+            array = cmd.Split(separator2);
+        }
+        // For any other part count, the old comment is kept and 0 is returned, so the step is not
+        // run.
+        if (array.Length == 3)
+        {
+            logComment = array[1];
+            result = 1;
+        }
+        return result;
+    }
+}

@@ -1,0 +1,751 @@
+using Common;
+using ETO_IO_result;
+using ETOOption;
+using System.Globalization;
+using System.Runtime.InteropServices;
+using System.Threading;
+using System.Windows.Forms;
+
+internal partial class ResistanceMeasure : MeasureBase
+{
+	private AutoResetEvent signalTimeoutThreadEventCh1;
+
+	private AutoResetEvent signalTimeoutThreadEventCh2;
+
+	public TIMER_MODE timerModeCh1;
+
+	public TIMER_MODE timerModeCh2;
+
+	private ResistanceParams resParams;
+
+	private static bool requestStopMeasureCh1;
+
+	private static bool requestStopMeasureCh2;
+
+	private static int resMeasureCount;
+
+	/// <summary>
+	/// Both stop flags start true, so a channel that is never started counts as already stopped.
+	/// The flags are static and shared by every instance.
+	/// </summary>
+	public ResistanceMeasure()
+	{
+		bool flag = false;
+		try
+		{
+			requestStopMeasureCh1 = true;
+			requestStopMeasureCh2 = true;
+			flag = true;
+		}
+		finally
+		{
+			if (!flag)
+			{
+				Dispose(true);
+			}
+		}
+	}
+
+	[return: MarshalAs(UnmanagedType.U1)]
+	public override bool SetMeasureParameters(int ch)
+	{
+		checked
+		{
+			raise_LogMessageItem(0u, "--Setting Resistance Measure Parameters--");
+			// The delays between hardware writes are part of the setup sequence. The 1500 pause
+			// follows the measurement mode change, before any current is set.
+			Thread.Sleep(200);
+			bool flag = actHW.SelectIVWaveform(4);
+			Thread.Sleep(200);
+			if (flag)
+			{
+				flag = actHW.SetACTMeasurementMode(0);
+			}
+			Thread.Sleep(1500);
+			float num = resParams.get_Amplitude(ch);
+			int range = 0;
+			// When WireSetup is 1, the AC setpoint is ten times the amplitude, and range 6 is
+			// forced only while base.SetMeasureParameters runs. For example, amplitude 0.5 gives a
+			// setpoint of 5.
+			if (resParams.get_WireSetup(ch) == 1)
+			{
+				range = resParams.get_Range(ch);
+				num = resParams.get_Amplitude(ch) * 10f;
+				resParams.set_Range(ch, 6);
+			}
+			if (flag)
+			{
+				flag = base.SetMeasureParameters(ch);
+				if (flag)
+				{
+					flag = actHW.SetACCurrentSetpoint(ch, num);
+				}
+			}
+			// The saved range is restored even when an earlier write failed, so the stored
+			// parameters never keep the forced 6.
+			if (resParams.get_WireSetup(ch) == 1)
+			{
+				resParams.set_Range(ch, range);
+			}
+			measureNumber[ch] = 0;
+			if (flag)
+			{
+				flag = actHW.SetDCCurrentSetpoint(ch, 0f);
+				if (flag)
+				{
+					// High-impedance drive is enabled for every wire setup except 1.
+					int num2 = ((resParams.get_WireSetup(ch) != 1) ? 1 : 0);
+					flag = actHW.SetCurrentDriveHiZEnabled(ch, num2 != 0);
+					if (flag)
+					{
+						flag = actHW.SetLowZCorrectionEnabled(ch, bEnable: false);
+						if (flag)
+						{
+							flag = actHW.SetCurrentDriveEnabled(ch, bEnable: true);
+						}
+					}
+				}
+			}
+			return flag;
+		}
+	}
+
+	public void StartMeasure(int ch)
+	{
+		MeasureStatus = MeasureStatusType.Measuring;
+		measureNumber[ch] = 0;
+		if (ch == 0)
+		{
+			requestStopMeasureCh1 = false;
+		}
+		else if (ch == 1)
+		{
+			requestStopMeasureCh2 = false;
+		}
+		bool flag = true;
+		// Persistent excitation on either channel counts for both.
+		bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
+		// Hardware modes are only rewritten if parameters are not held or no excitation persists.
+		// Otherwise the running excitation is left untouched.
+		if (!resParams.holdParams || !excitationPersistant)
+		{
+			Thread.Sleep(200);
+			flag = actHW.SetMeasureMode(ch, 0);
+			Thread.Sleep(500);
+			if (flag)
+			{
+				flag = actHW.SetACTMeasurementMode(0);
+			}
+		}
+		if (flag)
+		{
+			raise_LogMessageItem(0u, "--Resistance Setup Complete Starting Measure--");
+			grabber[ch] = true;
+			MeasurementHandler.Instance.MeasureRunning = true;
+			checked
+			{
+				if (isSequenceCommand)
+				{
+					MeasurementHandler.Instance.SequenceMeasureRunning = true;
+				}
+				// Handlers are subscribed only when neither channel is measuring yet. A second +=
+				// would invoke the callback twice per reading and double the count.
+				if (!(measuring[0] || measuring[1]))
+				{
+					raise_LogMessageItem(4u, "Adding HW typed ready callbackfor resistance measure.");
+					actHW.OnTypedReady += MeasureReadyCallback;
+					if (!resParams.AutoSave && !isSequenceCommand)
+					{
+						if (!resParams.AutoSave)
+						{
+							grabber.StoreData = false;
+						}
+					}
+					else
+					{
+						raise_LogMessageItem(4u, "Adding grabber typed ready callback for resistance measure.");
+						grabber.StoreData = true;
+						grabber.retrievedHandler += app.GrabberCallback;
+						grabber[ch] = true;
+					}
+				}
+				// A channel already measuring keeps its existing timeout wait, so no second wait
+				// is registered.
+				if (!measuring[ch])
+				{
+					StartTimeout((uint)ch);
+				}
+				measuring[ch] = true;
+			}
+		}
+		else
+		{
+			actHW.SetCallbackMode(0);
+			raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+			measureStopped = true;
+			MeasurementHandler.Instance.ResetMeasureRequest();
+		}
+	}
+
+	public override void StopMeasure()
+	{
+	}
+
+	public void StopMeasure(int ch)
+	{
+		raise_LogMessageItem(0u, "--Requesting Resistance Measure Stop--");
+		grabber[ch] = false;
+		measuring[ch] = false;
+		checked
+		{
+			// Shared handlers are removed only after both channels have stopped, mirroring the
+			// subscription in StartMeasure.
+			if (!(measuring[0] || measuring[1]))
+			{
+				actHW.OnTypedReady -= MeasureReadyCallback;
+				if (resParams.AutoSave || isSequenceCommand)
+				{
+					grabber[ch] = false;
+					grabber.retrievedHandler -= app.GrabberCallback;
+				}
+				measureStopped = true;
+				ETOOption.ACTMainForm actConsoleDlg = app.actConsoleDlg;
+				actConsoleDlg.CurrentMeasureParams = null;
+				actConsoleDlg.RemoveGrabberCallback();
+				MeasurementHandler.Instance.ResetMeasureRequest();
+				isSequenceCommand = false;
+				actHW.SetCallbackMode(0);
+				if (ch == 0)
+				{
+					requestStopMeasureCh1 = true;
+					timerModeCh1 = TIMER_MODE.SIGNALLED;
+					signalTimeoutThreadEventCh1?.Set();
+				}
+				else
+				{
+					requestStopMeasureCh2 = true;
+					timerModeCh2 = TIMER_MODE.SIGNALLED;
+					if (ch == 1)
+					{
+						signalTimeoutThreadEventCh2?.Set();
+					}
+				}
+				MeasureStatus = MeasureStatusType.Complete;
+				actHW.SetMeasureMode(ch, 4);
+			}
+			// Parameters are reset per channel, even while the other channel still runs.
+			if (!resParams.excitationPersistant[ch])
+			{
+				ResetMeasureParameters(ch);
+			}
+		}
+	}
+
+	public void RunMeasureRequest()
+	{
+		string text = null;
+		checked
+		{
+			if (!(measuring[0] || measuring[1]))
+			{
+				MeasurementHandler.Instance.RequestStopMeasure();
+			}
+			bool flag = true;
+			if (resMeasureCount == 0)
+			{
+				resMeasureCount = 1;
+			}
+			string.Format(CultureInfo.InvariantCulture, "Starting resistance measure {0:D}.", resMeasureCount);
+			bool flag2 = true;
+			resMeasureCount++;
+			int num = ((resParams.excitationPersistant[0] || resParams.excitationPersistant[1]) ? 1 : 0);
+			bool flag3 = (byte)num != 0;
+			int num2 = 0;
+			bool flag4 = default(bool);
+			do
+			{
+				// Resetting is skipped when any excitation persists or the channel is still
+				// measuring. After the first failed reset, the remaining channel is not reset.
+				if (!flag3 && !measuring[num2])
+				{
+					text = string.Format(CultureInfo.InvariantCulture, "--Resetting  Ch. {0:D} Measure Parameters--", num2 + 1);
+					raise_LogMessageItem(0u, text);
+					if (flag2)
+					{
+						flag2 = ResetMeasureParameters(num2);
+					}
+				}
+				num2++;
+			}
+			while (num2 < 2);
+			bool flag5 = true;
+			bool holdParams = resParams.holdParams;
+			int num3 = 2;
+			// Each pass gives the same value, so flag5 ends false only when parameters are held
+			// and excitation persists. In that case setup mode is not entered.
+			do
+			{
+				if (holdParams)
+				{
+					if (!flag3)
+					{
+						flag4 = flag5;
+					}
+					else
+					{
+						flag4 = false;
+					}
+					flag5 = flag4;
+				}
+				num3--;
+			}
+			while (num3 > 0);
+			if (flag5)
+			{
+				actHW.EnterSetupMode(1);
+			}
+			int num4 = 0;
+			do
+			{
+				// runMode 1 only applies excitation and marks it persistent. Mode 2 runs
+				// continuously. Mode 3 runs a counted measurement. Modes 4 and 5 stop and clear
+				// persistence. Any other value leaves the channel alone.
+				bool continuousMeasure = resParams.runMode[num4] == 2;
+				resParams.set_ContinuousMeasure(num4, continuousMeasure);
+				switch (resParams.runMode[num4])
+				{
+				case 1:
+					if (flag2)
+					{
+						SetMeasureParameters(num4);
+						Thread.Sleep(200);
+						flag2 = actHW.SetMeasureMode(num4, 0);
+						Thread.Sleep(500);
+						if (flag2)
+						{
+							flag2 = actHW.SetACTMeasurementMode(0);
+						}
+						app.actConsoleDlg.StartSeqCheck();
+					}
+					else
+					{
+						actHW.SetCallbackMode(0);
+						raise_LogMessageItem(0u, "Not all parameters successfully written, Excitation not set.");
+						measureStopped = true;
+						MeasurementHandler.Instance.ResetMeasureRequest();
+					}
+					resParams.excitationPersistant[num4] = true;
+					break;
+				case 2:
+					if (flag2)
+					{
+						flag2 = SetMeasureParameters(num4);
+						StartMeasure(num4);
+						actHW.SetCallbackMode(1);
+					}
+					else
+					{
+						actHW.SetCallbackMode(0);
+						raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+						measureStopped = true;
+						MeasurementHandler.Instance.ResetMeasureRequest();
+					}
+					break;
+				case 3:
+					if (flag2)
+					{
+						if (!resParams.holdParams || !flag3)
+						{
+							flag2 = SetMeasureParameters(num4);
+						}
+						StartMeasure(num4);
+						actHW.SetCallbackMode(1);
+					}
+					else
+					{
+						actHW.SetCallbackMode(0);
+						raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+						measureStopped = true;
+						MeasurementHandler.Instance.ResetMeasureRequest();
+					}
+					// A counted measurement keeps the sequence holdoff. It is released later, when
+					// the count is reached or on timeout.
+					flag = false;
+					break;
+				case 4:
+				case 5:
+					resParams.excitationPersistant[num4] = false;
+					app.actConsoleDlg.StopSeqCheck();
+					StopMeasure(num4);
+					break;
+				}
+				num4++;
+			}
+			while (num4 < 2);
+			// Setup mode is left even when it was not entered above.
+			actHW.EnterSetupMode(0);
+			if (flag)
+			{
+				app.pMultiVu.SetHoldoffState(0);
+			}
+		}
+	}
+
+	public override int RunSeqCommand()
+	{
+		// Set before RunMeasure so the queued request sees that it belongs to a sequence.
+		isSequenceCommand = true;
+		return RunMeasure();
+	}
+
+	public override int RunMeasure()
+	{
+		ACTApplication aCTApplication = ACTApplication.Instance();
+		aCTApplication.actConsoleDlg.CurrentMeasurementType = MeasurementType.Resistance;
+		aCTApplication.actConsoleDlg.CurrentMeasureParams = resParams;
+		aCTApplication.actConsoleDlg.AddGrabberCallback();
+		measureStopped = false;
+		MeasurementHandler.Instance.RangeReadDelegate = ReadACTItems;
+		// The hardware is configured later by the queued request, so returning 0 does not mean
+		// setup succeeded.
+		MeasurementHandler.Instance.EnqueueMeasureRequest(RunMeasureRequest);
+		return 0;
+	}
+
+	public override int AbortMeasure(int queryAbort)
+	{
+		raise_LogMessageItem(4u, "Abort measure requested for resistance measure. requesting timeouts thread termination");
+		timerModeCh1 = TIMER_MODE.SIGNALLED;
+		timerModeCh2 = TIMER_MODE.SIGNALLED;
+		signalTimeoutThreadEventCh1?.Set();
+		Thread.Sleep(500);
+		signalTimeoutThreadEventCh2?.Set();
+		Thread.Sleep(500);
+		raise_LogMessageItem(4u, "removing grabber retrieve handler for resistance measure.");
+		grabber.retrievedHandler -= app.GrabberCallback;
+		raise_LogMessageItem(4u, "Removing HW retrieve handler for resistance measure.");
+		actHW.OnTypedReady -= MeasureReadyCallback;
+		measureStopped = true;
+		MeasurementHandler.Instance.ResetMeasureRequest();
+		MeasureStatus = MeasureStatusType.Complete;
+		actHW.SetCallbackMode(0);
+		app.actConsoleDlg.AddGrabberCallback();
+		checked
+		{
+			int num = 0;
+			do
+			{
+				// Both channels are cleared regardless of which one was measuring.
+				measuring[num] = false;
+				grabber[num] = false;
+				if (!resParams.excitationPersistant[num])
+				{
+					ResetMeasureParameters(num);
+				}
+				actHW.SetMeasureMode(num, 4);
+				num++;
+			}
+			while (num < 2);
+			if (isSequenceCommand)
+			{
+				isSequenceCommand = false;
+				raise_LogMessageItem(4u, "Releasing holdoff for resistance measure.");
+				app.pMultiVu.SetHoldoffState(0);
+			}
+			return 1;
+		}
+	}
+
+	private void MeasureReadyCallback(uint channel)
+	{
+		checked
+		{
+			bool bw = true;
+			// Readings for a channel that is not measuring are ignored.
+			if (measuring[(int)channel])
+			{
+				uint num = channel & 1u;
+				if (num == 0)
+				{
+					timerModeCh1 = TIMER_MODE.SIGNALLED;
+				}
+				else
+				{
+					timerModeCh2 = TIMER_MODE.SIGNALLED;
+				}
+				// Setting the channel's event makes its wait callback run with timedOut false.
+				// That is why the timer mode is set to SIGNALLED first.
+				if (channel == 0)
+				{
+					signalTimeoutThreadEventCh1?.Set();
+				}
+				else if (channel == 1)
+				{
+					signalTimeoutThreadEventCh2?.Set();
+				}
+				if (measuring[(int)channel])
+				{
+					measureNumber[(int)channel]++;
+				}
+				int num2 = ((resParams.excitationPersistant[0] || resParams.excitationPersistant[1]) ? 1 : 0);
+				bool flag = (byte)num2 != 0;
+				// flag2 means both channels have asked to stop. flag3 means a sequence command
+				// while the macro state is 0. Either one takes the teardown branch.
+				int num3 = ((requestStopMeasureCh1 && requestStopMeasureCh2) ? 1 : 0);
+				bool flag2 = (byte)num3 != 0;
+				int macroState = app.pMultiVu.GetMacroState();
+				int num4 = ((isSequenceCommand && macroState == 0) ? 1 : 0);
+				bool flag3 = (byte)num4 != 0;
+				if (!flag2 && !flag3)
+				{
+					if (measuring[(int)channel])
+					{
+						ResistanceParams resistanceParams = resParams;
+						// runMode 0 and continuous channels never stop by count. With MeasureCount
+						// 10, the channel stops on its 10th reading.
+						if (!resParams.get_ContinuousMeasure((int)channel) && resistanceParams.runMode[(int)channel] != 0 && measureNumber[(int)channel] >= resistanceParams.get_MeasureCount((int)channel))
+						{
+							measuring[(int)channel] = false;
+							grabber[(int)channel] = false;
+							// Assumes the channel is 0 or 1, so 1 - channel is the other one.
+							uint num5 = 1 - channel;
+							// The last channel to finish tears down the shared handlers and
+							// releases the holdoff.
+							if (!measuring[(int)num5])
+							{
+								actHW.SetCallbackMode(0);
+								raise_LogMessageItem(4u, "Releasing grabber callback.");
+								grabber.retrievedHandler -= app.GrabberCallback;
+								measureStopped = true;
+								actHW.OnTypedReady -= MeasureReadyCallback;
+								MeasurementHandler.Instance.ResetMeasureRequest();
+								MeasureStatus = MeasureStatusType.Complete;
+								app.actConsoleDlg.AddGrabberCallback();
+								if (isSequenceCommand)
+								{
+									isSequenceCommand = false;
+									raise_LogMessageItem(4u, "Releasing holdoff.");
+									app.pMultiVu.SetHoldoffState(0);
+								}
+							}
+							else if ((resParams.get_ContinuousMeasure((int)num5) || resParams.runMode[(int)num5] == 0) && isSequenceCommand)
+							{
+								// The other channel never stops by count, so the sequence may
+								// continue while it runs.
+								isSequenceCommand = false;
+								raise_LogMessageItem(4u, "Releasing holdoff.");
+								app.pMultiVu.SetHoldoffState(0);
+							}
+						}
+						else if (actHW.IsNonPDO() == bw)
+						{
+							// The timeout wait is re-armed after every reading only when
+							// IsNonPDO() returns true.
+							StartTimeout(channel);
+						}
+					}
+				}
+				else
+				{
+					actHW.SetCallbackMode(0);
+					grabber.retrievedHandler -= app.GrabberCallback;
+					actHW.OnTypedReady -= MeasureReadyCallback;
+					measureStopped = true;
+					MeasurementHandler.Instance.ResetMeasureRequest();
+					MeasureStatus = MeasureStatusType.Complete;
+					timerModeCh1 = TIMER_MODE.SIGNALLED;
+					if (signalTimeoutThreadEventCh1 != null)
+					{
+						raise_LogMessageItem(4u, "Requesting ch1 timeout thread termination.");
+						signalTimeoutThreadEventCh1.Set();
+					}
+					timerModeCh2 = TIMER_MODE.SIGNALLED;
+					if (signalTimeoutThreadEventCh2 != null)
+					{
+						raise_LogMessageItem(4u, "Requesting ch2 timeout thread termination.");
+						signalTimeoutThreadEventCh2.Set();
+					}
+					Thread.Sleep(200);
+					int num6 = 0;
+					do
+					{
+						measuring[num6] = false;
+						grabber[num6] = false;
+						num6++;
+					}
+					while (num6 < 2);
+					// Persistent excitation survives the teardown unless the sequence macro state
+					// is 0.
+					if (!flag || flag3)
+					{
+						ResetMeasureParameters(0);
+						ResetMeasureParameters(1);
+					}
+					app.actConsoleDlg.AddGrabberCallback();
+					if (isSequenceCommand)
+					{
+						isSequenceCommand = false;
+						raise_LogMessageItem(4u, "Releasing holdoff.");
+						app.pMultiVu.SetHoldoffState(0);
+					}
+				}
+				// Uses channel & 1 to pick which stop flag to set.
+				if (!resParams.get_ContinuousMeasure((int)channel) && measureNumber[(int)channel] >= resParams.get_MeasureCount((int)channel))
+				{
+					if (num == 0)
+					{
+						requestStopMeasureCh1 = true;
+					}
+					else
+					{
+						requestStopMeasureCh2 = true;
+					}
+				}
+				if (requestStopMeasureCh1 && requestStopMeasureCh2)
+				{
+					if (!flag)
+					{
+						ResetMeasureParameters(0);
+						ResetMeasureParameters(1);
+					}
+					actHW.SetMeasureMode(0, 4);
+					actHW.SetMeasureMode(1, 4);
+				}
+			}
+		}
+	}
+
+	private static void TimeoutProc(object state, [MarshalAs(UnmanagedType.U1)] bool timedOut)
+	{
+		ResistanceMeasure resistanceMeasure = null;
+		checked
+		{
+			// timedOut true means no reading arrived within the wait.
+			if (timedOut)
+			{
+				string text = string.Format(CultureInfo.InvariantCulture, "Channel {0:D} timeout in resistance measure.", ((ResistanceTimeoutTaskInfo)state).channel);
+				ACTApplication.Instance().eventLogger.LogEvent(4u, text);
+				((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
+				int channel = ((ResistanceTimeoutTaskInfo)state).channel;
+				if (channel == 0)
+				{
+					requestStopMeasureCh1 = true;
+				}
+				else if (channel == 1)
+				{
+					requestStopMeasureCh2 = true;
+				}
+				// A stop is only issued once both channels have asked to stop. A channel that was
+				// never started already counts as stopped, so a single-channel timeout stops at
+				// once.
+				if (requestStopMeasureCh1 && requestStopMeasureCh2)
+				{
+					ACTApplication.Instance().eventLogger.LogEvent(3u, "Measure PDO timeout, aborting measurement.");
+					((ResistanceTimeoutTaskInfo)state).parent.MeasureStatus = MeasureStatusType.Error;
+					((ResistanceTimeoutTaskInfo)state).parent.measuring[1 - ((ResistanceTimeoutTaskInfo)state).channel] = false;
+					ResistanceMeasure parent = ((ResistanceTimeoutTaskInfo)state).parent;
+					// Read before StopMeasure, which clears isSequenceCommand.
+					bool isSequenceCommand = parent.isSequenceCommand;
+					parent.StopMeasure(((ResistanceTimeoutTaskInfo)state).channel);
+					if (isSequenceCommand)
+					{
+						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(0);
+					}
+				}
+				else
+				{
+					ACTApplication.Instance().eventLogger.LogEvent(4u, "Waiting on resistance timeout from other channel.");
+				}
+			}
+			else
+			{
+				string text2 = string.Format(CultureInfo.InvariantCulture, "Killing channel {0:D} resistance timeout thread.", ((ResistanceTimeoutTaskInfo)state).channel);
+				ACTApplication.Instance().eventLogger.LogEvent(4u, text2);
+				resistanceMeasure = ((ResistanceTimeoutTaskInfo)state).parent;
+				// The wait is only unregistered when this channel's timer mode is SIGNALLED.
+				if (resistanceMeasure.timerModeCh1 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 0)
+				{
+					((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
+				}
+				else if (resistanceMeasure.timerModeCh2 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 1)
+				{
+					((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
+				}
+			}
+		}
+	}
+
+	private static void PollingProcNonPDO(object state, [MarshalAs(UnmanagedType.U1)] bool timedOut)
+	{
+		bool flag = true;
+		if (timedOut)
+		{
+			string text = string.Format(CultureInfo.InvariantCulture, "PollingProcNonPDO() Checking channel {0:D} data...", ((ResistanceTimeoutTaskInfo)state).channel);
+			ACTApplication.Instance().eventLogger.LogEvent(4u, text);
+			checked
+			{
+				// If data is ready, the channel's data is fetched and no stop is requested.
+				if (((ResistanceTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((ResistanceTimeoutTaskInfo)state).channel, 60) == flag)
+				{
+					if (((ResistanceTimeoutTaskInfo)state).channel == 0)
+					{
+						((ResistanceTimeoutTaskInfo)state).parent.actHW.GetCh1Data();
+					}
+					if (((ResistanceTimeoutTaskInfo)state).channel == 1)
+					{
+						((ResistanceTimeoutTaskInfo)state).parent.actHW.GetCh2Data();
+					}
+					return;
+				}
+				string text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, aborting...", ((ResistanceTimeoutTaskInfo)state).channel);
+				ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
+				int channel = ((ResistanceTimeoutTaskInfo)state).channel;
+				if (channel == 0)
+				{
+					requestStopMeasureCh1 = true;
+				}
+				else if (channel == 1)
+				{
+					requestStopMeasureCh2 = true;
+				}
+				// Stops only when both channels have asked to, as in TimeoutProc.
+				if (requestStopMeasureCh1 && requestStopMeasureCh2)
+				{
+					((ResistanceTimeoutTaskInfo)state).parent.MeasureStatus = MeasureStatusType.Error;
+					((ResistanceTimeoutTaskInfo)state).parent.measuring[1 - ((ResistanceTimeoutTaskInfo)state).channel] = false;
+					ResistanceMeasure parent = ((ResistanceTimeoutTaskInfo)state).parent;
+					bool isSequenceCommand = parent.isSequenceCommand;
+					parent.StopMeasure(((ResistanceTimeoutTaskInfo)state).channel);
+					if (isSequenceCommand)
+					{
+						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(0);
+					}
+					text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, measurement aborted.", ((ResistanceTimeoutTaskInfo)state).channel);
+					ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
+				}
+				return;
+			}
+		}
+		checked
+		{
+			string text3 = string.Format(CultureInfo.InvariantCulture, "Killing channel {0:D} resistance timeout thread.", ((ResistanceTimeoutTaskInfo)state).channel);
+			ACTApplication.Instance().eventLogger.LogEvent(4u, text3);
+			ResistanceMeasure resistanceMeasure = ((ResistanceTimeoutTaskInfo)state).parent;
+			if (resistanceMeasure.timerModeCh1 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 0)
+			{
+				((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
+			}
+			else if (resistanceMeasure.timerModeCh2 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 1)
+			{
+				((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
+			}
+		}
+	}
+
+	public override void LoadParams(CommandParamsBase commandParams)
+	{
+		// resParams becomes null if commandParams is not a ResistanceParams.
+		resParams = commandParams as ResistanceParams;
+		base.LoadParams(commandParams);
+	}
+}

@@ -1,0 +1,190 @@
+Option Explicit On
+Option Strict Off
+Option Infer Off
+
+Imports ZipLogs.QdCan
+Imports System.Text.RegularExpressions
+
+Module EmergencyReader
+
+    ''' <summary>
+    ''' Read and del(ete) the first alarm from a NAxis controller.
+    ''' </summary>
+    Friend Function ReadFirstAlarmFromFIFO(ByVal node As Byte) As Emergency
+        Dim invar As QdCan
+        Dim outVar As New Emergency
+        Dim tNode As Byte
+        Dim value() As Byte
+
+        invar = QdCan.Instance(False)
+
+        tNode = node
+        value = CType(invar.ReadSDO(node, &H2008, 0, TCanType.Bin, 0), Byte())
+        GetEmergencyFromByteData(tNode, value, outVar)
+
+        ' GetEmergencyFromByteData sets outVar to Nothing when the FIFO is empty, hence the check.
+        If outVar IsNot Nothing Then outVar.Source = "F"
+
+        Return outVar
+
+    End Function
+
+    ''' <summary>
+    ''' Call ReadFirstAlarmFromFIFO multiple times until all alarms have been read.
+    ''' </summary>
+    Friend Function ReadAllAlarmsFromFIFO(ByVal node As Byte) As List(Of Emergency)
+        Dim emcy As Emergency
+        Dim rtnEmcy As New List(Of Emergency)
+
+        ' There is no count limit. The only normal exit is a record whose subindex is 0.
+        ' Exceptions from ReadSDO are not caught here and end the loop.
+        While True
+            emcy = ReadFirstAlarmFromFIFO(node)
+            If emcy Is Nothing Then Return rtnEmcy
+            rtnEmcy.Add(emcy)
+        End While
+
+    End Function
+
+    '   take a normally formatted alarm byte array and get the nicely formatted structure from it
+    Friend Sub GetEmergencyFromByteData(ByVal node As Byte, ByRef alarmData() As Byte, ByRef alarm As Emergency)
+
+        Dim subIndex As Byte
+
+        ' Subindex 0 means there is no alarm, and the caller gets Nothing. Otherwise alarm must
+        ' already be an instance.
+        subIndex = AlarmSubIndex(alarmData)
+        If subIndex = 0 Then
+            alarm = Nothing
+            Return
+        End If
+        alarm.NodeID = node
+        ParseEmergency(node, subIndex, alarmData, True, alarm)
+
+    End Sub
+
+    Friend Function AlarmSubIndex(ByRef data() As Byte) As Byte
+
+        Dim invar As QdCan
+        Dim subIndex As Byte
+
+        invar = QdCan.Instance(False)
+
+        Try
+            ' A CANException is reported as subindex 0, so an undecodable record looks the same as
+            ' an empty FIFO.
+            subIndex = CType(invar.GetValueFromDomain(data, 2, TCanType.U8, 0, False), Byte)
+        Catch ex As CANException
+            subIndex = 0
+        End Try
+        Return subIndex
+    End Function
+    ' Parse the specifically formatted string in the Emergency object.
+    Friend Sub ParseEmergency(ByVal node As Byte, ByVal subIndex As Byte, ByRef data() As Byte, ByVal SourceIsFIFO As Boolean, ByRef emcy As Emergency)
+        Dim invar As QdCan
+        Dim errString As String
+        Dim words() As String
+        Dim byteNum As Byte
+        invar = QdCan.Instance(False)
+
+        Try
+            If SourceIsFIFO Then
+                With emcy
+                    Dim date1 As Date
+                    ' fifo emergency timestamp is in nodetime, so convert it to a 
+                    ' normal time stamp as in the logfile.
+                    date1 = Date.Now
+                    ' Byte 8 holds the alarm time in tenths of a second, and object 0x2002
+                    ' subindex 2 holds the node's current time in seconds. Their difference dates
+                    ' the alarm relative to now. Example: 12000 tenths is 1200 s, the node is at
+                    ' 1250 s, so the alarm was 50 s ago.
+                    date1 = date1.AddSeconds(CType(invar.GetValueFromDomain(data, 8, TCanType.U32, 0, False) / 10 _
+                                    - invar.ReadSDO(node, &H2002S, 2, TCanType.F32, 0), Double))
+                    ' Stored as seconds since QD_TIME_ORIGIN.
+                    .TimeStamp = CType(date1.Subtract(invar.QD_TIME_ORIGIN).TotalSeconds, Double)
+                End With
+            End If
+            ' The subindex from the record selects this alarm's entry in both the severity table
+            ' 0x2007 and the text table 0x2004.
+            emcy.Severity = CType(invar.ReadSDO(node, &H2007S, subIndex, TCanType.S8, 0), SByte)
+            errString = CType(invar.ReadSDO(node, &H2004S, subIndex, TCanType.STR, 0), String)
+            '       Alarm Strings:  {subsystem,error number} error description.  The indicated number may be
+            '       followed by an argument (when reading data in hex, it is formated as %x), or by a stream
+            '       of data.
+            words = errString.Split(CType("}", Char))
+            If words.Length > 1 Then
+                ' A header that is not numeric, or a subsystem above 255, throws. That falls to
+                ' the general handler below and leaves the remaining fields as they were.
+                emcy.Subsystem = CType(Replace(words(0).Split(CType(",", Char))(0), "{", ""), Byte)
+                emcy.ErrorNum = CType(words(0).Split(CType(",", Char))(1), Short)
+                emcy.ErrorString = words(1).Trim
+            Else
+                '           in case there is no subsystem and error number information
+                emcy.Subsystem = 0
+                emcy.ErrorNum = 0
+                emcy.ErrorString = errString.Trim
+            End If
+
+            '       If this info was read out of the FIFO, there is a 2 byte direct digital value (HeatpackCurrent, FastADC),
+            '       or a %g, %e, or %E with 4 bytes (ReadHighSpeedData), or a 4-byte value (HeatpackCurrent, UserADC), or 
+            '       a %x 4 bytes (full precision).  If it was read as a variable, then the value is in its normal 
+            '       PRECISION, which can also be 2 (Direct), 4 (Full), or 8 (Double Precision).
+            If SourceIsFIFO Then
+                ' Arguments start at byte 4 in a FIFO record and at byte 1 otherwise.
+                byteNum = CType(4, Byte)
+            Else
+                byteNum = CType(1, Byte)
+            End If
+            ' Placeholders are consumed in text order, each from the next bytes: 2 for the short
+            ' forms, 4 for the long and float forms. For a FIFO text "%d then %f", %d reads bytes
+            ' 4 to 5 and %f reads bytes 6 to 9.
+            For Each matchStr As Match In Regex.Matches(emcy.ErrorString, "(%d|%u|%x|%ld|%lu|%lx|%f|%g|%e)")
+                Select Case matchStr.Value
+                    Case "%d", "%u", "%x"
+                        emcy.ErrorString = emcy.ErrorString.Replace(matchStr.Value, _
+                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.S16, 0, False), String))
+                        byteNum = CType(byteNum + CType(2, Byte), Byte)
+                    Case "%ld", "%lu", "%lx"
+                        emcy.ErrorString = emcy.ErrorString.Replace(matchStr.Value, _
+                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.S32, 0, False), String))
+                        byteNum = CType(byteNum + CType(4, Byte), Byte)
+                    Case "%f", "%g", "%e"
+                        emcy.ErrorString = emcy.ErrorString.Replace(matchStr.Value, _
+                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.F32, 0, False), String))
+                        byteNum = CType(byteNum + CType(4, Byte), Byte)
+                End Select
+            Next
+        Catch anyCANException_ex As CANException
+            '       This handles normal conditions where we have read emergency codes on an node 
+            '       which we have just found, but is not ready to talk yet.  It just creates an indication
+            '       of that delay in the emergency data.
+            emcy.ErrorString = "Failed to read alarm at subindex " & subIndex & ". Module may be offline."
+            emcy.Subsystem = 0
+            emcy.ErrorNum = 0
+            emcy.Severity = 0
+        Catch otherException_ex As Exception
+            ' This is only logged. The caller still receives the alarm with whatever fields were
+            ' filled before the failure.
+            Console.WriteLine("Error reading alarm from node " & node & ".")
+        End Try
+    End Sub
+
+
+    Friend Class Emergency
+
+        Public NodeID As Byte
+        Public Subsystem As Byte    '     i.e. with "{32,3000} this would be 32
+        Public ErrorNum As Short    '     i.e. with "{32,3000} this would be 3000
+        Public ErrorString As String = ""   '     The description of the alarm
+        Public TimeStamp As Double
+        Public Severity As SByte
+        Public Source As String = ""  '    "F" when read from the alarm FIFO
+        ''' <returns>a string containing node and error</returns>
+        Public Overrides Function ToString() As String
+            ' Example: "Node 5: {32, 3000} text".
+            Return "Node " & NodeID & ": {" & Subsystem & ", " & CType(ErrorNum, Integer) & "} " & ErrorString
+        End Function
+
+    End Class
+
+End Module
