@@ -58,6 +58,8 @@ Public Class Form1
     If DoneLoading Then
       MyBase.SetVisibleCore(value)
     Else
+      ' Mono fires WinForms timers only once the main form has loaded, so it loads here and hides.
+      MyBase.SetVisibleCore(value)
       MyBase.SetVisibleCore(False)
     End If
   End Sub
@@ -85,7 +87,7 @@ Public Class Form1
     MagnetServiceName = "DynacoolMagnetCtrl"
     CryostatServiceName = "DynacoolCryostatCtrl"
 
-    IniFileName = Application.StartupPath() & "\" & INI_FILE_NAME
+    IniFileName = System.IO.Path.Combine(Application.StartupPath(), INI_FILE_NAME)
     ' Without the ini file the built-in service names and instrument name are used.
     If System.IO.File.Exists(IniFileName) Then
       Dim line_array() As String
@@ -663,7 +665,7 @@ Public Class Form1
   End Sub
 
 
-  Private Sub TrayIcon_DoubleClick(ByVal sender As Object, ByVal e As MouseEventArgs) Handles TrayIcon.DoubleClick
+  Private Sub TrayIcon_DoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles TrayIcon.DoubleClick
     RestoreAndShowServiceManager()
   End Sub
 
