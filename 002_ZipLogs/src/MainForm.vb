@@ -73,7 +73,7 @@ Public Class MainForm
             ' Makes room for the system selection row shown only when more than one system is
             ' installed.
             Me.Height += 30
-            For Each system In installedSystems
+            For Each system As systemTypes In installedSystems
                 cbSelectSystem.Items.Add(system.ToString)
             Next
 
@@ -212,7 +212,7 @@ Public Class MainForm
         Using eventLog = New EventLog("Application")
             ' Write all error events to text file
             ' can not tell shift from cool based on event log
-            Using myStream As New StreamWriter(tmpSystemDir & "\ApplicationErrors.txt")
+            Using myStream As New StreamWriter(Path.Combine(tmpSystemDir, "ApplicationErrors.txt"))
                 ' Keeps only entries whose Source is "Application Error". Every other event in the
                 ' Application log is skipped.
                 For Each logEntry As EventLogEntry In eventLog.Entries.Cast(Of Object)().Select(Function(entry) DirectCast(entry, EventLogEntry)).Where(Function(entry) entry.Source = "Application Error")
@@ -238,7 +238,7 @@ Public Class MainForm
         Process.StartInfo = startInfo
         Process.Start()
 
-        Using output As New StreamWriter(tmpSystemDir & "\TaskList.txt")
+        Using output As New StreamWriter(Path.Combine(tmpSystemDir, "TaskList.txt"))
             ' Reads all output before the writer closes; the call returns only when tasklist
             ' closes its output.
             output.Write(Process.StandardOutput.ReadToEnd())
@@ -299,6 +299,7 @@ Public Class MainForm
         ' Temp files must still exist here because the zip reads the added files when it is saved.
         ' The temp directory is only removed after this.
         zip.Save(FileName)
+        filesToDelete.ForEach(AddressOf File.Delete)
 
         ' Temporary directory no longer needed
         If Directory.Exists(tempDir) Then Directory.Delete(tempDir, True)
@@ -346,6 +347,8 @@ Public Class MainForm
         End Try
     End Sub
 
+    Private filesToDelete As New List(Of String)
+
     Private Sub AddFilesInDirectoryWithExtension(directoryToSearch As String, extension As String, ByRef zip As Ionic.Zip.ZipFile, directoryInZipFile As String, Optional deleteAfterAdding As Boolean = False)
         Dim appEventsDir As New DirectoryInfo(directoryToSearch)
         Dim appEventFiles As IEnumerable(Of String)
@@ -359,12 +362,8 @@ Public Class MainForm
 
         zip.AddFiles(appEventFiles, directoryInZipFile)
 
-        If deleteAfterAdding Then
-            For Each FilePath In appEventFiles
-                File.Delete(FilePath)
-            Next
-
-        End If
+        ' DotNetZip reads the files at Save, so they are deleted after it.
+        If deleteAfterAdding Then filesToDelete.AddRange(appEventFiles)
     End Sub
 #End Region
 
@@ -386,12 +385,12 @@ Public Class MainForm
     Private tempDir As String
     Private ReadOnly Property tmpSROMDir As String
         Get
-            Return tempDir & "\SROM"
+            Return Path.Combine(tempDir, "SROM")
         End Get
     End Property
     Private ReadOnly Property tmpSystemDir As String
         Get
-            Return tempDir & "\System"
+            Return Path.Combine(tempDir, "System")
         End Get
     End Property
 

@@ -608,7 +608,7 @@ Friend Class QdCan
                                     sdoData.Length, elementType.Name, Runtime.InteropServices.Marshal.SizeOf(Activator.CreateInstance(elementType))))
         End If
         Dim result As Object = Array.CreateInstance(elementType, _
-                                sdoData.Length / Runtime.InteropServices.Marshal.SizeOf(Activator.CreateInstance(elementType)))
+                                sdoData.Length \ Runtime.InteropServices.Marshal.SizeOf(Activator.CreateInstance(elementType)))
         Try
             Buffer.BlockCopy(sdoData, 0, result, 0, sdoData.Length)
         Catch ex As Exception
