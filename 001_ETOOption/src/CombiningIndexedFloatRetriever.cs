@@ -1,6 +1,5 @@
 using System.Collections.Concurrent;
 
-using ModuleFunctionGenerator;
 
 class CombiningIndexedFloatRetriever : FloatValRetriever
 {

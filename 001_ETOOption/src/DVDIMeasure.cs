@@ -1,7 +1,8 @@
+using ElectricalTransport;
 using System;
 using System.Threading;
 
-class DVDIMeasure : MeasureBase
+partial class DVDIMeasure : MeasureBase
 {
     #region Data
 
@@ -54,25 +55,25 @@ class DVDIMeasure : MeasureBase
 
         if (success == true)
         {
-            raise_LogMessageItem((ETOErrorLogger.ErrorLevel)ETOErrorLogger.LoggingLevels.NORMAL, "--Setting dV/dI Measure Parameters--");
+            raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Setting dV/dI Measure Parameters--");
             Thread.Sleep(200);
-            success = base.actHW.SelectIVWaveform((OutputWaveform)OutputWaveform.DVDI);
+            success = base.actHW.SelectIVWaveform((int)OutputWaveform.DVDI);
             Thread.Sleep(200);
             if (success == true)
             {
-                success = base.actHW.SetACTMeasurementMode((ACTMode)ACTMode.CurrentInstrumentAversion);
+                success = base.actHW.SetACTMeasurementMode((int)ACTMode.CurrentInstrumentAversion);
             }
         }
 
         Thread.Sleep(500);
         // Both channels are put in DVDI mode even if the earlier writes failed.
-        base.actHW.SetMeasureMode(0, (ACTMeasureMode)ACTMeasureMode.DVDI);
-        base.actHW.SetMeasureMode(1, (ACTMeasureMode)ACTMeasureMode.DVDI);
+        base.actHW.SetMeasureMode(0, (int)ACTMeasureMode.DVDI);
+        base.actHW.SetMeasureMode(1, (int)ACTMeasureMode.DVDI);
 
 
         bool rtn;
 
-        float amplitude = dvdiParams.Amplitude(ch), offset;
+        float amplitude = dvdiParams.get_Amplitude(ch), offset;
 
         int usedRange = 0;
 
@@ -80,11 +81,11 @@ class DVDIMeasure : MeasureBase
 
         // In wire setup 1 the AC amplitude is sent ×10 (0.5 becomes 5) and the range is forced to
         // 6 only while the base parameters are written. It is restored below.
-        if (dvdiParams.WireSetup(ch) == 1)
+        if (dvdiParams.get_WireSetup(ch) == 1)
         {
-            usedRange = dvdiParams.Range(ch);
-            amplitude = dvdiParams.Amplitude(ch) * 10;
-            dvdiParams.setRange(ch, 6);
+            usedRange = dvdiParams.get_Range(ch);
+            amplitude = dvdiParams.get_Amplitude(ch) * 10;
+            dvdiParams.set_Range(ch, 6);
         }
 
         if (success == true)
@@ -96,19 +97,19 @@ class DVDIMeasure : MeasureBase
             }
         }
 
-        if (dvdiParams.WireSetup(ch) == 1)
+        if (dvdiParams.get_WireSetup(ch) == 1)
         {
-            dvdiParams.setRange(ch, usedRange);                        
+            dvdiParams.set_Range(ch, usedRange);                        
         }
 
         // Setting of DC offset
-        if (dvdiParams.RampToStart(ch))
+        if (dvdiParams.get_RampToStart(ch))
         {
             currentQuadrant = 0;
         }
         else
         {
-            currentQuadrant = dvdiParams.QuadrantStart(ch);
+            currentQuadrant = dvdiParams.get_QuadrantStart(ch);
         }
 
         // Quadrants 0, 2 and 4 sit at zero offset, 1 at +DCAmplitude and 3 at -DCAmplitude.
@@ -121,10 +122,10 @@ class DVDIMeasure : MeasureBase
                 offset = 0.0f;
                 break;
             case 1:
-                offset = dvdiParams.DCAmplitude(ch);
+                offset = dvdiParams.get_DCAmplitude(ch);
                 break;
             case 3:
-                offset = -1 * dvdiParams.DCAmplitude(ch);
+                offset = -1 * dvdiParams.get_DCAmplitude(ch);
                 break;
             default:
                 offset = 0.0f;
@@ -138,7 +139,7 @@ class DVDIMeasure : MeasureBase
             if (success == true)
             {
                 // HiZ drive is off for wire setup 1 and on for every other setup.
-                if ((1 - dvdiParams.WireSetup(ch)) == 0)
+                if ((1 - dvdiParams.get_WireSetup(ch)) == 0)
                 {
                     y = 0;
                 }
@@ -179,7 +180,7 @@ class DVDIMeasure : MeasureBase
         }
 
         // Autoranging runs with the full DC offset applied.
-        base.actHW.SetDCCurrentSetpoint(ch, dvdiParams.DCAmplitude(ch));
+        base.actHW.SetDCCurrentSetpoint(ch, dvdiParams.get_DCAmplitude(ch));
 
         if ((base.measuring[0] == false && base.measuring[1] == false))
         {
@@ -256,7 +257,7 @@ class DVDIMeasure : MeasureBase
         bool rtn;
         int channel = dvdiParams.ChannelSelect;
 
-        raise_LogMessageItem((ETOErrorLogger.ErrorLevel)ETOErrorLogger.LoggingLevels.NORMAL, "--Starting dV/dI Measure--");
+        raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Starting dV/dI Measure--");
 
         rtn = base.actHW.EnterSetupMode(1);
         if (rtn == true)
@@ -274,7 +275,7 @@ class DVDIMeasure : MeasureBase
 
         if (rtn == true)
         {
-            raise_LogMessageItem((ETOErrorLogger.ErrorLevel)ETOErrorLogger.LoggingLevels.NORMAL, "--dV/dI Setup Complete Starting Measure--");
+            raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--dV/dI Setup Complete Starting Measure--");
             if (dvdiParams.get_AutoRange(channel))
             {
                 StartAutorange(channel);
@@ -287,7 +288,7 @@ class DVDIMeasure : MeasureBase
         else
         {
             base.actHW.SetCallbackMode(0);
-            raise_LogMessageItem((ETOErrorLogger.ErrorLevel)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting dV/dI measurement.");
+            raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting dV/dI measurement.");
             base.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
         }
@@ -318,7 +319,7 @@ class DVDIMeasure : MeasureBase
     }
     public override void StopMeasure()
     {
-        raise_LogMessageItem((ETOErrorLogger.ErrorLevel)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting IV Measure Stop--");
+        raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting IV Measure Stop--");
         base.actHW.SetCallbackMode(0);
 
         // The field is read into a local first because pool-thread callbacks can replace it
@@ -391,7 +392,7 @@ class DVDIMeasure : MeasureBase
             {
                 parentMeasure.timedOutOnce = false;
                 ((DVDIMeasureTaskInfo)state).parent.EndMeasure();
-                ETOLogger.ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, "Measure PDO timeout, aborting measurement.");
+                ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, "Measure PDO timeout, aborting measurement.");
                 ((DVDIMeasureTaskInfo)state).parent.MeasureStatus = (int)ETOStatusLevel.Timeout;
 
                 DVDIMeasure p = ((DVDIMeasureTaskInfo)state).parent;
@@ -404,7 +405,7 @@ class DVDIMeasure : MeasureBase
                     MeasurementHandler.Instance.ResetMeasureRequest();
                     ((DVDIMeasureTaskInfo)state).parent.measuring[0] = false;
                     ((DVDIMeasureTaskInfo)state).parent.measuring[1] = false;
-                    ((DVDIMeasureTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(ETOHoldoffState.Off);
+                    ((DVDIMeasureTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
                 }
             }
             else
@@ -443,7 +444,7 @@ class DVDIMeasure : MeasureBase
 
             ((DVDIMeasureTaskInfo)state).parent.signalWaitEndEvent?.Set();
 
-            ETOLogger.ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO,
+            ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO,
                   "DVDIMeasure::PollingProcNonPDO() checking data...");
 
             // When the timer expires, this polls the instrument once for ready data. A failed poll
@@ -465,7 +466,7 @@ class DVDIMeasure : MeasureBase
             }
             else
             {
-                ETOLogger.ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING,
+                ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING,
                   "DVDI Measure timeout, aborting...");
 
                 ((DVDIMeasureTaskInfo)state).parent.MeasureStatus = (int)ETOStatusLevel.Timeout;
@@ -481,9 +482,9 @@ class DVDIMeasure : MeasureBase
                     MeasurementHandler.Instance.ResetMeasureRequest();
                     ((DVDIMeasureTaskInfo)state).parent.measuring[0] = false;
                     ((DVDIMeasureTaskInfo)state).parent.measuring[1] = false;
-                    ((DVDIMeasureTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(ETOHoldoffState.Off);
+                    ((DVDIMeasureTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
                 }
-                ETOLogger.ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING,
+                ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING,
                         "DVDI Measure timeout, measurement aborted.");
             }
         }
@@ -511,7 +512,7 @@ class DVDIMeasure : MeasureBase
         }
         else if (this.waitMode == ElectricalTransport.WaitMode.AfterTakeData)
         {
-            timeoutModifier = (int)(this.dvdiParams.AveragingTime(ch) * 2);
+            timeoutModifier = (int)(this.dvdiParams.get_AveragingTime(ch) * 2);
         }
 
         // The wait never drops below 50 ms. A StartPoint of 20 gives 50, and an averaging time of
@@ -543,10 +544,10 @@ class DVDIMeasure : MeasureBase
         // Ramps the DC offset in steps only while the start quadrant is odd and not yet reached.
         // With StepsPerQuadrant 4 in quadrant 0, calls give 0.25, 0.5, 0.75 and 1.0 of
         // DCAmplitude, and the fifth call moves to quadrant 1 and takes data.
-        if (this.dvdiParams.RampToStart(ch) && this.currentQuadrant < this.dvdiParams.QuadrantStart(ch) && this.dvdiParams.QuadrantStart(ch) % 2 != 0)
+        if (this.dvdiParams.get_RampToStart(ch) && this.currentQuadrant < this.dvdiParams.get_QuadrantStart(ch) && this.dvdiParams.get_QuadrantStart(ch) % 2 != 0)
         {
             int previousIncrement = this.rampIncrement;
-            int stepsPerQuadrant = this.dvdiParams.StepsPerQuadrant(ch);
+            int stepsPerQuadrant = this.dvdiParams.get_StepsPerQuadrant(ch);
             this.rampIncrement = previousIncrement + 1;
             // The increment is compared before it is bumped, so a quadrant takes StepsPerQuadrant
             // + 1 calls and its last step reaches the full offset.
@@ -559,7 +560,7 @@ class DVDIMeasure : MeasureBase
             }
             else
             {
-                this.fractionalOffset = (float)this.rampIncrement / (float)this.dvdiParams.StepsPerQuadrant(ch);
+                this.fractionalOffset = (float)this.rampIncrement / (float)this.dvdiParams.get_StepsPerQuadrant(ch);
 
                 float quadrantOffset;
                 // Even quadrants ramp outward from zero and odd quadrants ramp back toward zero.
@@ -582,7 +583,7 @@ class DVDIMeasure : MeasureBase
                 {
                     sign = -sign;
                 }
-                double dcAmplitude = this.dvdiParams.DCAmplitude(ch);
+                double dcAmplitude = this.dvdiParams.get_DCAmplitude(ch);
                 this.actHW.SetDCCurrentSetpoint(ch, (float)(this.fractionalOffset * (double)sign * dcAmplitude));
                 this.waitMode = ElectricalTransport.WaitMode.BeforeTakeData;
                 this.SignalWait();
@@ -595,7 +596,7 @@ class DVDIMeasure : MeasureBase
 
             if(actHW.IsNonPDO() == true)
             {
-                double avgTime = this.dvdiParams.AveragingTime(ch) * 1000;
+                double avgTime = this.dvdiParams.get_AveragingTime(ch) * 1000;
                 // The non-PDO timeout is StartPoint plus the averaging time in ms plus 500.
                 // StartPoint 200 with averaging 1.5 gives 200 + 1500 + 500 = 2200 ms. PDO hardware
                 // keeps the fixed 20000 ms.
@@ -663,7 +664,7 @@ class DVDIMeasure : MeasureBase
         if(base.isSequenceCommand == true)
         {
             isSequenceCommand = false;
-            ETOLogger.ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState(ElectricalTransport.ETOHoldoffState.Off);
+            ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState((int)ElectricalTransport.ETOHoldoffState.Off);
         }
 
         MeasurementHandler.Instance.ResetMeasureRequest();

@@ -1,17 +1,14 @@
+using ElectricalTransport;
 using System;
 using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
-using AgERAsimMiscDefs;
-using ETOMisc;
-using AgMeasureInterfaces;
-using ETONetworkHardware;
 
 /// <summary>
 /// dVdI Measure Params class
 /// </summary>
-class DVDIParams : MeasureParamsBase
+partial class DVDIParams : MeasureParamsBase
 {
     /// <summary>
     /// Per-channel settings, indexed by channel 0 or 1. Every array is created with two entries, so

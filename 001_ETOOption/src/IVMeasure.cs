@@ -1,5 +1,4 @@
 using System;
-using ACTHardware;
 using System.Threading;
 using ETOOption;
 using System.Runtime.InteropServices;

@@ -1,3 +1,4 @@
+using ElectricalTransport;
 using System;
 using System.Runtime.CompilerServices;
 

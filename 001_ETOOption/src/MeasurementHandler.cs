@@ -29,7 +29,6 @@ internal partial class MeasurementHandler : IDisposable
 	/// The running and sequence flags are guarded by a lock on this object; the request queue uses
 	/// its own lock.
 	/// </summary>
-	[MarshalAs(UnmanagedType.U1)]
 	public bool MeasureRunning
 	{
 		[return: MarshalAs(UnmanagedType.U1)]
@@ -49,7 +48,6 @@ internal partial class MeasurementHandler : IDisposable
 		}
 	}
 
-	[MarshalAs(UnmanagedType.U1)]
 	public bool MeasureRequestPending
 	{
 		[return: MarshalAs(UnmanagedType.U1)]
@@ -76,7 +74,6 @@ internal partial class MeasurementHandler : IDisposable
 		}
 	}
 
-	[MarshalAs(UnmanagedType.U1)]
 	public bool SequenceMeasureRunning
 	{
 		[return: MarshalAs(UnmanagedType.U1)]
@@ -108,7 +105,6 @@ internal partial class MeasurementHandler : IDisposable
 		}
 	}
 
-	[MarshalAs(UnmanagedType.U1)]
 	public bool StopMeasureRequested
 	{
 		[return: MarshalAs(UnmanagedType.U1)]

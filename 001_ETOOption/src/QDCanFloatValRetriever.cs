@@ -1,7 +1,6 @@
-using QualiDyneCanBox;
 using System.Collections.Concurrent;
 
-class QDCanFloatValRetriever : FloatValRetriever
+partial class QDCanFloatValRetriever : FloatValRetriever
 {
   protected QdCan pQdCan;
   /// <summary>

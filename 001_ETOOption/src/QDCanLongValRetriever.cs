@@ -1,7 +1,6 @@
-using QualiDyneCanBox;
 using System.Collections.Concurrent;
 
-class QDCanLongValRetriever : LongValRetriever
+partial class QDCanLongValRetriever : LongValRetriever
 {
   protected QdCan pQdCan;
   /// <summary>

@@ -1,5 +1,3 @@
-using Common;
-using ETO_IO_result;
 using ETOOption;
 using System.Globalization;
 using System.Runtime.InteropServices;
@@ -98,10 +96,10 @@ internal partial class ResistanceMeasure : MeasureBase
 					flag = actHW.SetCurrentDriveHiZEnabled(ch, num2 != 0);
 					if (flag)
 					{
-						flag = actHW.SetLowZCorrectionEnabled(ch, bEnable: false);
+						flag = actHW.SetLowZCorrectionEnabled(ch, enabled: false);
 						if (flag)
 						{
-							flag = actHW.SetCurrentDriveEnabled(ch, bEnable: true);
+							flag = actHW.SetCurrentDriveEnabled(ch, enabled: true);
 						}
 					}
 				}

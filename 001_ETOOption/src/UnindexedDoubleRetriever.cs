@@ -1,6 +1,6 @@
 using System.Runtime.ExceptionServices;
 
-internal class UnindexedDoubleRetriever : DoubleValRetriever
+internal partial class UnindexedDoubleRetriever : DoubleValRetriever
 {
         protected DelegateGetUnindexedDouble getMethod;
 

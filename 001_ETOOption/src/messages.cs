@@ -1,10 +1,11 @@
+using ElectricalTransport;
 using System;
 using System.Threading;
 using System.Windows.Forms;
 using System.Runtime.ExceptionServices;
 
 // An abstract base class for concrete measure command classes
-internal abstract class MeasureBase : CommandBase
+internal abstract partial class MeasureBase : CommandBase
 {
     #region Var declarations
     public bool measureStopped;
@@ -88,6 +89,7 @@ internal abstract class MeasureBase : CommandBase
     }
     public int MeasureStatus
     {
+        get { return m_measureStatus; }
         set 
         { 
             // The status write is serialized on this instance's monitor.
@@ -244,7 +246,7 @@ internal abstract class MeasureBase : CommandBase
 
     #region Logging setup
     // Set up the logged data items and labels for the quantities being measured
-    protected void SetupQmapLogging()
+    protected unsafe void SetupQmapLogging()
     {
         int nItems;
         string unitString = null;

@@ -2,6 +2,7 @@ using System;
 using System.Runtime.InteropServices;
 using System.Runtime.ExceptionServices;
 using System.Reflection;
+using Microsoft.VisualBasic;
 using ETOOption;
 
 public partial class QdMultiVu : IDisposable
@@ -14,7 +15,7 @@ public partial class QdMultiVu : IDisposable
     /// <summary>
     /// Picks the host's COM ProgID from the ETOOptionInterface flags, checked in this order; when
     /// none of the first three is set, the last ProgID is used. If the ProgID is not registered or
-    /// creation throws a COMException, objVersaLab stays null and isValid returns false.
+    /// creation throws, objVersaLab stays null and isValid returns false.
     /// </summary>
     public QdMultiVu(int hOpt)
     {
@@ -24,27 +25,24 @@ public partial class QdMultiVu : IDisposable
         {
           if (ETOOptionInterface.IsPpms)
           {
-            objTypeVersaLab = Type.GetTypeFromProgID("QD.MULTIVU.PPMS.1");
+            objVersaLab = Interaction.CreateObject("QD.MULTIVU.PPMS.1");
           }
           else if (ETOOptionInterface.IsVersaLab)
           {
-            objTypeVersaLab = Type.GetTypeFromProgID("QD.MULTIVU.VERSALAB.1");
+            objVersaLab = Interaction.CreateObject("QD.MULTIVU.VERSALAB.1");
           }
           else if (ETOOptionInterface.IsMpms3)
           {
-            objTypeVersaLab = Type.GetTypeFromProgID("QD.MULTIVU.MPMS3.1");
+            objVersaLab = Interaction.CreateObject("QD.MULTIVU.MPMS3.1");
           }
           else
           {
-            objTypeVersaLab = Type.GetTypeFromProgID("QD.MULTIVU.DYNACOOL.1");
+            objVersaLab = Interaction.CreateObject("QD.MULTIVU.DYNACOOL.1");
           }
 
-          // Type.GetTypeFromProgID returns null for an unregistered ProgID instead of throwing, so
-          // this check keeps CreateInstance from receiving a null type.
-          if (objTypeVersaLab != null)
-                objVersaLab = Activator.CreateInstance(objTypeVersaLab);
+          objTypeVersaLab = objVersaLab.GetType();
         }
-        catch (COMException)
+        catch (Exception)
         {
             objVersaLab = null;
         }
@@ -56,7 +54,7 @@ public partial class QdMultiVu : IDisposable
     /// </summary>
     void tr ()
     {
-      while (Marshal.ReleaseComObject(objVersaLab) != 0);
+      while (Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
       objTypeVersaLab = null;
     }
@@ -71,7 +69,7 @@ public partial class QdMultiVu : IDisposable
     }
     void ts ()
     {
-      while (Marshal.ReleaseComObject(objVersaLab) != 0);
+      while (Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
       objTypeVersaLab = null;
     }

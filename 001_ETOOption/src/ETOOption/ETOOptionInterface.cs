@@ -147,6 +147,10 @@ namespace ETOOption
                 }
                 advancedActTabDisplayed = (advancedActTabDisplayed ? false : true);
             }
+            else if (messageId == aboutDlgID)
+            {
+                ACTApplication.Instance().AboutDlg.Visible = true;
+            }
             else if (messageId == ETOHelpID)
             {
                 Help.ShowHelp(ACTApplication.Instance().actMain, baseDirectory + "\\MultiVu\\qm10 Electrical Transport Option Manual.chm", HelpNavigator.TableOfContents);

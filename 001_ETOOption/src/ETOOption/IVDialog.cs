@@ -12,7 +12,7 @@ namespace ETOOption
 	/// instance keeps its state between uses. Controls write into the shared IVParams object, and
 	/// most of them write to the channel in measure.ChannelSelect.
 	/// </summary>
-	public class IVDialog : ETOBaseForm
+	public partial class IVDialog : ETOBaseForm
 	{
 		private System.Windows.Forms.CheckBox cbAutoSave;
 		private System.Windows.Forms.Timer stopCheckTimer;
@@ -97,15 +97,15 @@ namespace ETOOption
                 // Reverses the split done in UpdateGain. Ranges 5 and up of the 4-wire list use
                 // PreampConfig 3 and count from 5. Example: PGA 1, module 0, config 3 gives
                 // 1*2+0+5 = 7, which is "1.3 mV".
-                int preampcfg = (measure.PreampConfig[ch] >= 3) ? 5 : 0;
-                int gainindex = measure.PGAGain[ch] * 2 + measure.ModuleGain[ch] + preampcfg;
+                int preampcfg = (measure.get_PreampConfig(ch) >= 3) ? 5 : 0;
+                int gainindex = measure.get_PGAGain(ch) * 2 + measure.get_ModuleGain(ch) + preampcfg;
                 // Setting SelectedIndex raises gainBox_SelectedIndexChanged, which writes the gain
                 // back through UpdateGain.
                 gainBox.SelectedIndex = gainindex;
                 string gainstring = gainBox.Items[gainindex].ToString();
                 gainBox.Text = gainstring;
 
-                switch(measure.Waveform[ch])
+                switch(measure.get_Waveform(ch))
                 {
                     case (int)IVWaveform.kTriangle:
                         rbTriangle.Checked = true;
@@ -123,13 +123,13 @@ namespace ETOOption
                 // The display rounds the frequency down to one decimal. The index is chosen only
                 // on an exact float match with freqlist, so a frequency that is not in the list
                 // leaves SelectedIndex unchanged.
-                string s = String.Format("{0:F}",Math.Truncate(measure.Frequency[ch] * 10) / 10);
+                string s = String.Format("{0:F}",Math.Truncate(measure.get_Frequency(ch) * 10) / 10);
                 for(int i = 0; i < cbFreq.Items.Count; i++)
                 {
                     string stemp = String.Format("{0:F}", cbFreq.Items[i]);
                     // Assumes freqlist[i] holds the value behind cbFreq.Items[i].
                     float freq = freqlist[i];
-                    if(freq == measure.Frequency[ch])
+                    if(freq == measure.get_Frequency(ch))
                     {
                         cbFreq.SelectedIndex = i;
                         break;
@@ -162,7 +162,7 @@ namespace ETOOption
 			float est1 = measure[ch];
 			// Example: est1 = 100 at 10 Hz gives est4 = 30 and est = 10 + 70 + 30 = 110. The timer
 			// adds 1 every 500 ms and is capped at Maximum, which drops the fraction.
-			float est4 = (float)(est1 * 3 / measure.Frequency[ch]);
+			float est4 = (float)(est1 * 3 / measure.get_Frequency(ch));
 			float est = (float)(est1 * .1 + 70 + est4); //node wait measurements
 			measureProgress.Maximum = (int)est;
 			stopCheckTimer.Enabled = true;
@@ -181,9 +181,9 @@ namespace ETOOption
 		protected void UpdateFrequency()
 		{
 			if(rbSample1Select.Checked)
-				measure.Frequency[0] = freqlist[cbFreq.SelectedIndex];
+				measure.set_Frequency(0, freqlist[cbFreq.SelectedIndex]);
 			else
-				measure.Frequency[1] = freqlist[cbFreq.SelectedIndex];
+				measure.set_Frequency(1, freqlist[cbFreq.SelectedIndex]);
 		}
 
 		protected void UpdateGain(int ch)
@@ -194,21 +194,21 @@ namespace ETOOption
 			if(wiresel == 0)	//4 wire setup, internal preamp gains only
 			{
 				if(range >= 0 && range <= 4)
-					measure.PreampConfig[ch] = 1;
+					measure.set_PreampConfig(ch, 1);
 				else
 				{
-					measure.PreampConfig[ch] = 3;
+					measure.set_PreampConfig(ch, 3);
 					range = range-5;
 				}
 			}
 			else	//wiresel == 1, 2 wire setup, external preamp gains only
-				measure.PreampConfig[ch] = 2;
+				measure.set_PreampConfig(ch, 2);
 
 			// Each pair of list entries shares one PGA step, and the module gain picks within the
 			// pair. Example: range 7 becomes 2 after the offset, so PGA 1 and module 0. In 2-wire
 			// there is no offset, so range 5 gives PGA 2 and module 1.
-			measure.PGAGain[ch] = range/2;
-            measure.ModuleGain[ch] = range % 2;
+			measure.set_PGAGain(ch, range/2);
+            measure.set_ModuleGain(ch, range % 2);
 		}
 
 		protected void GetFreqRange()
@@ -221,9 +221,9 @@ namespace ETOOption
 
 			int len = 0;
 			int max = 0;
-			for(int i = 0; i < app.ACTHW.PermittedIVFrequencies(ch).Length; i++)
+			for(int i = 0; i < app.ACTHW.get_PermittedIVFrequencies(ch).Length; i++)
 			{
-				float val = app.ACTHW.PermittedIVFrequencies(ch)[i];
+				float val = app.ACTHW.get_PermittedIVFrequencies(ch)[i];
 				freqlist.Add(val);
 				float val2 = (float)(Math.Truncate(val * 10) / 10);
 				string s = val2.ToString();
@@ -231,7 +231,7 @@ namespace ETOOption
 					len = s.Length;
 				cbFreq.Items.Add(s);
 			}
-			float val3 = app.ACTHW.PermittedIVFrequencies(ch)[0];
+			float val3 = app.ACTHW.get_PermittedIVFrequencies(ch)[0];
 			float val4 = (float)(Math.Truncate(val3 * 10) / 10);
 			string smax = val4.ToString();
 			cbFreq.Text = smax;
@@ -249,7 +249,7 @@ namespace ETOOption
 
 		protected void SetWaveform(int wf)
 		{
-            measure.Waveform[measure.ChannelSelect] = wf;
+            measure.set_Waveform(measure.ChannelSelect, wf);
 		}
 
 		private void DisposeComponents()
@@ -1085,9 +1085,9 @@ namespace ETOOption
 				gainBox.SelectedIndex = 0;
 				ampUnits.Text = "mA";
                 if(measure.ChannelSelect == 0)
-                    measure.DisableDriveFeedback[0] = false;
+                    measure.set_DisableDriveFeedback(0, false);
                 else
-                    measure.DisableDriveFeedback[1] = false;
+                    measure.set_DisableDriveFeedback(1, false);
                 cbDriveFeedback.Enabled = true;
 			}
 			else
@@ -1104,9 +1104,9 @@ namespace ETOOption
                 // 2-wire always disables drive feedback and locks the checkbox. 4-wire turns
                 // feedback back on.
                 if(measure.ChannelSelect == 0)
-                    measure.DisableDriveFeedback[0] = true;
+                    measure.set_DisableDriveFeedback(0, true);
                 else
-                    measure.DisableDriveFeedback[1] = true;
+                    measure.set_DisableDriveFeedback(1, true);
                 cbDriveFeedback.Enabled = false;
 			}
 		}

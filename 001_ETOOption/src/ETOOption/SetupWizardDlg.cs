@@ -10,7 +10,7 @@ namespace ETOOption
     /// Wizard dialog shell: an empty group box with a Back button, which starts disabled, and a
     /// Next button.
     /// </summary>
-    public class SetupWizardDlg : Form
+    public class SetupWizardDlg : ETOBaseForm
     {
         private Panel panel1;
 

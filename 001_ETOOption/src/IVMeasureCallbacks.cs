@@ -1,0 +1,9 @@
+using System;
+
+internal partial class IVMeasure
+{
+    public void AutorangeReadyCallback(uint channel)
+    {
+        throw new NotImplementedException();
+    }
+}

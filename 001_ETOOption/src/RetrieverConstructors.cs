@@ -1,0 +1,43 @@
+/// <summary>
+/// Constructors of the retrievers that SetupQmapLogging adds to the grabber. inverted is the
+/// item's bit of the measurement's data mask.
+/// </summary>
+partial class QDCanFloatValRetriever
+{
+    protected bool inverted;
+
+    public QDCanFloatValRetriever(int node, int index, int subindex, bool inverted)
+    {
+        pQdCan = QdCan.Instance();
+        mNode = node;
+        mIndex = index;
+        mSubindex = subindex;
+        this.inverted = inverted;
+    }
+}
+
+partial class QDCanLongValRetriever
+{
+    protected bool inverted;
+
+    public QDCanLongValRetriever(int node, int index, int subindex, int type, bool inverted)
+    {
+        pQdCan = QdCan.Instance();
+        mNode = node;
+        mIndex = index;
+        mSubindex = subindex;
+        mType = type;
+        this.inverted = inverted;
+    }
+}
+
+internal partial class UnindexedDoubleRetriever
+{
+    protected bool inverted;
+
+    public UnindexedDoubleRetriever(bool inverted, DelegateGetUnindexedDouble getter)
+    {
+        this.inverted = inverted;
+        getMethod = getter;
+    }
+}

@@ -1,0 +1,45 @@
+// Stand-in for the host object of the instrument host program that loads the Electrical Transport
+// option: the option's QdMultiVu obtains it by its ProgId and calls these members late-bound by name,
+// with the argument lists QdMultiVu passes. Each instance answers through the one running host window.
+using System.Runtime.InteropServices;
+
+namespace ETOHost
+{
+    [ComVisible(true)]
+    [ProgId("QD.MULTIVU.DYNACOOL.1")]
+    public class HostObject
+    {
+        private static HostForm Host { get { return HostForm.Current; } }
+
+        public int RegisterMeasurement(int hOption, string measureName, string progID, int id)
+        {
+            return Host.RegisterMeasurement(measureName);
+        }
+
+        public int AddMenuItem(int hOption, string menuStr)
+        {
+            return Host.AddMenuItem(menuStr);
+        }
+
+        public void CheckMenuItem(int hOption, int msgId, int setCheck)
+        {
+            Host.OnUi(() => Host.OptionMenuItem(msgId).Checked = setCheck != 0);
+        }
+
+        public void EnableMenuItem(int hOption, int msgId, int enbl)
+        {
+            Host.OnUi(() => Host.OptionMenuItem(msgId).Enabled = enbl != 0);
+        }
+
+        /// <summary>The option calls SetHoldoffState(0) when a sequence step is done.</summary>
+        public void SetHoldoffState(int state)
+        {
+            Host.Holdoff = state != 0;
+        }
+
+        public int GetMacroState()
+        {
+            return Host.SequenceRunning ? 1 : 0;
+        }
+    }
+}
