@@ -12,7 +12,7 @@ internal abstract partial class MeasureBase : CommandBase
     public int[] measureNumber;
     private MeasureParamsBase mParams;
     public bool isSequenceCommand;
-    public static bool measureRequestPending;
+    public static bool measureRequestPending { get { return MeasurementHandler.Instance.MeasureRequestPending; } }
     protected bool[] measuring;
     protected int waitCheckCount;
     protected int waitCheckTimeout;

@@ -152,5 +152,18 @@ namespace ETOOption.Tests
             Assert.Null(app.actConsoleDlg);
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
+
+        // For the other job test classes, which run in this fixture's folder and host.
+        internal HostForm Host { get { return host; } }
+
+        internal void InstallOption()
+        {
+            Install();
+        }
+
+        internal ToolStripMenuItem MenuItem(string text)
+        {
+            return OptionItem(text);
+        }
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using ElectricalTransport;
@@ -14,6 +15,7 @@ namespace ETOOption
         private Label moduleLabel;
         private GroupBox measureGroup;
         private RadioButton[] measureSelect;
+        private ListBox dataList;
         private ACT_HWBase actHW;
         private int currentMeasurementType = -1;
         private MeasureParamsBase currentMeasureParams;
@@ -29,6 +31,7 @@ namespace ETOOption
             moduleLabel = new Label();
             measureGroup = new GroupBox();
             measureSelect = new RadioButton[names.Length];
+            dataList = new ListBox();
             SuspendLayout();
             moduleLabel.Location = new Point(12, 9);
             moduleLabel.Size = new Size(260, 20);
@@ -44,7 +47,10 @@ namespace ETOOption
                 measureSelect[i].Click += measureSelect_Click;
                 measureGroup.Controls.Add(measureSelect[i]);
             }
-            ClientSize = new Size(284, 146);
+            dataList.Location = new Point(12, 140);
+            dataList.Size = new Size(260, 108);
+            ClientSize = new Size(284, 256);
+            Controls.Add(dataList);
             Controls.Add(moduleLabel);
             Controls.Add(measureGroup);
             FormBorderStyle = FormBorderStyle.FixedDialog;
@@ -155,9 +161,32 @@ namespace ETOOption
             throw new NotImplementedException();
         }
 
+        /// <summary>
+        /// The grabber has new data of channel fragmentNo: the console lists the latest value of
+        /// each logged item. Runs on the grabber's thread, so the list is filled on the console's.
+        /// </summary>
         public void DataCallback(uint fragmentNo)
         {
-            throw new NotImplementedException();
+            if (InvokeRequired)
+            {
+                BeginInvoke(new TypedDataRetrievedHandler(DataCallback), fragmentNo);
+                return;
+            }
+            DataGrabber grabber = ACTApplication.Instance().grabber;
+            List<string> values = new List<string>();
+            grabber.GetDataStringList(values);
+            dataList.BeginUpdate();
+            dataList.Items.Clear();
+            dataList.Items.Add(string.Format("Ch. {0:D} data", fragmentNo + 1));
+            string name = null;
+            for (int i = 0; i < values.Count; i++)
+            {
+                if (values[i] != "" && grabber.GetItemName(i, ref name))
+                {
+                    dataList.Items.Add(name + ": " + values[i]);
+                }
+            }
+            dataList.EndUpdate();
         }
 
         public void StartProgressBar(float estimate)

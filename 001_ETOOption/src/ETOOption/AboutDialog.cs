@@ -1,3 +1,4 @@
+using System.Drawing;
 using System.Windows.Forms;
 
 namespace ETOOption
@@ -14,9 +15,20 @@ namespace ETOOption
         {
             Text = "About Electrical Transport Option";
             ShowInTaskbar = false;
+            FormBorderStyle = FormBorderStyle.FixedDialog;
+            MaximizeBox = false;
+            ClientSize = new Size(300, 100);
             infoLabel = new Label();
-            infoLabel.Dock = DockStyle.Fill;
+            infoLabel.Location = new Point(12, 12);
+            infoLabel.Size = new Size(276, 48);
+            Button okButton = new Button();
+            okButton.Text = "OK";
+            okButton.Location = new Point(213, 68);
+            okButton.Size = new Size(75, 23);
+            okButton.Click += (s, e) => Close();
             Controls.Add(infoLabel);
+            Controls.Add(okButton);
+            AcceptButton = okButton;
             ShowInfo();
         }
 

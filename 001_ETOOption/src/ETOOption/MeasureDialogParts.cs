@@ -1,4 +1,5 @@
 using System;
+using System.Windows.Forms;
 
 namespace ETOOption
 {
@@ -11,17 +12,78 @@ namespace ETOOption
         /// </summary>
         private void CreateMeasure()
         {
-            throw new NotImplementedException();
+            this.measure = new DVDIParams(new DVDIMeasure());
+            this.GetFreqRange();
+            this.BindChannel(this.measure.ChannelSelect);
         }
 
+        /// <summary>
+        /// Shows channel ch's settings: the boxes write into its numbered properties, the gain
+        /// and frequency lists select its stored values, the picker shows its quadrants.
+        /// </summary>
         private void BindChannel(int ch)
         {
-            throw new NotImplementedException();
+            this.measure.ChannelSelect = ch;
+            string n = (ch + 1).ToString();
+            Control[] boxes = { this.tbACPeak, this.tbDCPeak, this.tbSteps, this.tbAvgTime, this.tbSettlingCycles, this.cbAutoRange, this.cbRampToStart, this.cbWiring };
+            foreach (Control box in boxes)
+                box.DataBindings.Clear();
+            this.tbACPeak.DataBindings.Add("Text", this.measure, "Amplitude" + n, false, DataSourceUpdateMode.OnValidation);
+            this.tbDCPeak.DataBindings.Add("Text", this.measure, "DCAmplitudeCh" + n, false, DataSourceUpdateMode.OnValidation);
+            this.tbSteps.DataBindings.Add("Text", this.measure, "StepsPerQuadrantCh" + n, false, DataSourceUpdateMode.OnValidation);
+            this.tbAvgTime.DataBindings.Add("Text", this.measure, "AveragingTime" + n, false, DataSourceUpdateMode.OnValidation);
+            this.tbSettlingCycles.DataBindings.Add("Text", this.measure, "SettlingTimeCh" + n, false, DataSourceUpdateMode.OnValidation);
+            this.cbAutoRange.DataBindings.Add("Checked", this.measure, "AutoRange" + n, false, DataSourceUpdateMode.OnValidation);
+            this.cbRampToStart.DataBindings.Add("Checked", this.measure, "RampToStartCh" + n, false, DataSourceUpdateMode.OnValidation);
+            this.cbWiring.DataBindings.Add("SelectedIndex", this.measure, "WireSetup" + n, false, DataSourceUpdateMode.OnPropertyChanged);
+            this.tbStepSize.Text = (this.measure.get_DCAmplitude(ch) / this.measure.get_StepsPerQuadrant(ch)).ToString();
+            this.quadPicker.SetQuadrants(this.measure.get_QuadrantStart(ch), this.measure.get_QuadrantEnd(ch));
+
+            // The same index as UpdateGain splits: 4-wire ranges 5 and up use preamp config 3.
+            int preampcfg = (this.measure.get_PreampConfig(ch) >= 3) ? 5 : 0;
+            this.gainBox.SelectedIndex = this.measure.get_PGAGain(ch) * 2 + this.measure.get_ModuleGain(ch) + preampcfg;
+            int freqIndex = this.freqlist.IndexOf(this.measure.get_Frequency(ch));
+            if (freqIndex >= 0)
+                this.cbFreq.SelectedIndex = freqIndex;
         }
 
-        private void okButton_Click(object sender, EventArgs e)
+        /// <summary>
+        /// Measure starts the sweep over the picked quadrants; Stop asks the running one to stop.
+        /// The button stays disabled until stopCheckTimer sees the request taken.
+        /// </summary>
+        private unsafe void okButton_Click(object sender, EventArgs e)
         {
-            throw new NotImplementedException();
+            this.okButton.Enabled = false;
+            if (this.okButton.Text != "Measure")
+            {
+                this.StopMeasure();
+                return;
+            }
+            if (!this.OkToRunMeasure())
+            {
+                this.okButton.Enabled = true;
+                return;
+            }
+            this.measuring = true;
+            int ch = this.measure.ChannelSelect;
+            int start, end;
+            this.quadPicker.GetQuadrants(&start, &end);
+            this.measure.set_QuadrantStart(ch, start);
+            this.measure.set_QuadrantEnd(ch, end);
+            this.UpdateFrequency();
+            this.UpdateGain(ch);
+            this.measure.MapFile = this.qdlg.MapFilePath;
+            this.measure.DataMask = this.qdlg.DataMask;
+            ACTApplication app = ACTApplication.Instance();
+            app.logger.RequestNewFile();
+            app.logger.appendToExisting = true;
+            this.measure.AutoSave = true;
+            this.measure.RunMeasure();
+            // One step of the bar for each point of the sweep.
+            this.measureProgress.Maximum = Math.Max(1, (end - start) * this.measure.get_StepsPerQuadrant(ch));
+            this.quadPicker.HideSelect = true;
+            this.quadPicker.DisplayProgress = true;
+            this.stopCheckTimer.Enabled = true;
         }
     }
 
@@ -47,7 +109,9 @@ namespace ETOOption
         /// </summary>
         private void CreateMeasure()
         {
-            throw new NotImplementedException();
+            measure = new IVParams(new IVMeasure());
+            GetFreqRange();
+            BindChannel(measure.ChannelSelect);
         }
     }
 }
