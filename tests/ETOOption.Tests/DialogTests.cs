@@ -30,22 +30,25 @@ namespace ETOOption.Tests
                     box.Close();
                 }
             };
-            messageCloser.Start();
         }
 
         public void Dispose()
         {
-            messageCloser.Dispose();
             fixture.Dispose();
+            messageCloser.Dispose();
         }
 
         private static object Field(object owner, string name)
         {
-            return owner.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(owner);
+            Type type = owner.GetType();
+            while (type.GetField(name, BindingFlags.NonPublic | BindingFlags.Instance) == null)
+                type = type.BaseType;
+            return type.GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(owner);
         }
 
         private T Open<T>(string item) where T : Form
         {
+            messageCloser.Start();
             fixture.MenuItem(item).PerformClick();
             Application.DoEvents();
             return Application.OpenForms.OfType<T>().Single(f => f.Visible);
@@ -98,6 +101,36 @@ namespace ETOOption.Tests
             string info = ((Label)Field(about, "infoLabel")).Text;
             Assert.Contains(ACTApplication.Instance().GetAppVersion(), info);
             Assert.Contains("ETO-0042", info);
+        }
+
+        [Fact]
+        public void InvalidFieldValuesAreRefusedAsValidationSays()
+        {
+            SimpleResistanceDialog resistance = Open<SimpleResistanceDialog>("Resistance...");
+            TextBox count = ((TextBox[])Field(resistance, "countBox"))[0];
+            Button measure = (Button)Field(resistance, "okButton");
+            count.Text = "0";
+            ((TextBox[])Field(resistance, "ampBox"))[0].Text = "ten";
+            measure.PerformClick();
+            Application.DoEvents();
+            Assert.Equal(new[] { "The number of measurements must be an integer value greater than zero.", "Amplitude must be a value greater than zero." }, messages);
+            Assert.Equal("Measure", measure.Text);
+            Assert.True(measure.Enabled);
+            Assert.False((bool)Field(resistance, "measuring"));
+
+            IVDialog iv = Open<IVDialog>("I-V...");
+            TextBox sweeps = (TextBox)Field(iv, "tbSweepCount");
+            sweeps.Text = "-3";
+            iv.ValidateChildren();
+            Assert.Equal("1", sweeps.Text);
+            Assert.Equal("Sweep count must be an integer value greater than zero.", messages.Last());
+
+            DVDIDialog dvdi = Open<DVDIDialog>("dV/dI...");
+            TextBox steps = (TextBox)Field(dvdi, "tbSteps");
+            steps.Text = "2.5";
+            dvdi.ValidateChildren();
+            Assert.Equal("1", steps.Text);
+            Assert.Equal("Step count must be a non-zero integer value.", messages.Last());
         }
     }
 }

@@ -27,6 +27,7 @@ namespace ETOOption
         private Button dataLoggingButton;
         private ProgressBar measureProgress;
         private Timer stopCheckTimer;
+        private bool valueRefused;
 
         /// <summary>
         /// Builds groups settings groups side by side at height top; their rows start below
@@ -162,12 +163,13 @@ namespace ETOOption
             Refuse(!Validation.IsGTZero(((TextBox)sender).Text), "Averaging time must be a value greater than zero.", e);
         }
 
-        private static void Refuse(bool invalid, string message, CancelEventArgs e)
+        private void Refuse(bool invalid, string message, CancelEventArgs e)
         {
             if (invalid)
             {
                 MessageBox.Show(message);
                 e.Cancel = true;
+                valueRefused = true;
             }
         }
 
@@ -183,7 +185,11 @@ namespace ETOOption
                 measure.AbortMeasure(0);
                 return;
             }
-            if (!ValidateChildren() || !SetRunModes() || measure.CheckSequenceMeasureRunning())
+            // Mono's ValidateChildren reports only the last box's result, so refusals are counted
+            // here.
+            valueRefused = false;
+            ValidateChildren();
+            if (valueRefused || !SetRunModes() || measure.CheckSequenceMeasureRunning())
             {
                 okButton.Enabled = true;
                 return;
