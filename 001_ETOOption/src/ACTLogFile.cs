@@ -251,6 +251,12 @@ public class ACTLogFile : LogFile
 			var iniFile = new IniFile(ETOOption.ETOOptionInterface.baseDirectory + @"\Electrical Transport\System\ETO.ini");
 
 			iniFile.WriteValue("Logging", "Datafile Path", datafilePath);
+			// Rows already queued belong to the present file; the writer runs every second, so
+			// waiting up to 3 s lets it write them there before the name changes.
+			for (delayCount = 30; delayCount > 0 && (LogItemsRemaining || dataBlock.Count > 0); delayCount--)
+				Thread.Sleep(100);
+			Monitor.Enter(dataBlock);
+			Monitor.Exit(dataBlock);
 			var otherDataFileName = fileName;
 			var otherDataFileTitle = fileTitle;
 			var otherAppendValue = appendToExisting;

@@ -130,10 +130,11 @@ internal class ACT_SimHW : ACT_HWBase
             // timed out, call simulation task body, then restart timeout
             ((ACTSimTaskInfo)state).parent.UpdateSimVars();
             // Timed out is the normal tick, once per 1000 ms timeout. The values advance first and
-            // then the channel 1 ready callback fires with a fresh, zero-initialised packet, so
-            // listeners read the already-stepped values.
+            // then the ready callbacks of both channels fire with a fresh, zero-initialised
+            // packet, so listeners read the already-stepped values.
             TxPDO_Type RxPDO = new TxPDO_Type(0);
             ((ACTSimTaskInfo)state).parent.Ch1ReadyCallback(ref RxPDO);
+            ((ACTSimTaskInfo)state).parent.Ch2ReadyCallback(ref RxPDO);
 
         }
     }

@@ -194,7 +194,7 @@ public class CommandRepository : IDisposable
         /// </summary>
         public int DestroySeqCmd(int hSegCmd) {
             int retVal = 1;
-            if ( measureHandleIndex.ContainsKey(hSegCmd) ) {
+            if ( seqMeasureItem.ContainsKey(hSegCmd) ) {
                 retVal = ( seqMeasureItem.Remove( hSegCmd ) ? 0 : 1 );
             }
             return ( retVal );

@@ -1,12 +1,11 @@
-using System;
-
 partial class DVDIParams
 {
     /// <summary>
-    /// Time in ms the channel's sweep needs to reach its start point.
+    /// Time in ms to wait at each sweep point before its data is taken: the channel's settling
+    /// time.
     /// </summary>
     public int StartPoint(int ch)
     {
-        throw new NotImplementedException();
+        return settlingTime[ch];
     }
 }

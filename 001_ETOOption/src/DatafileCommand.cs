@@ -17,7 +17,7 @@ internal class DatafileCommand : CommandBase
         }
         // Path and name are joined with no separator, so DatafilePath must end in a backslash;
         // DatafileParams.ParseCommandString always leaves one there.
-        ETOOption.ACTApplication.Instance().logger.StartDatafileWrite(this.dfileParams.DatafilePath + this.dfileParams.DatafileName, "Electrical Transport Option (CAN)", this.dfileParams.AppendToExisting);
+        ETOOption.ACTApplication.Instance().logger.StartDatafileWrite(this.dfileParams.DatafilePath + this.dfileParams.DatafileName, this.dfileParams.DatafileTitle, this.dfileParams.AppendToExisting);
         MeasurementHandler.Instance.MeasureRunning = false;
         ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState(0);
         return 1;

@@ -21,10 +21,41 @@ internal abstract partial class MeasureBase
     }
 
     /// <summary>
-    /// Reads the module's present settings into the measure parameters while a measure runs.
+    /// Reads the module's present range (its total gain) of each measuring channel into the
+    /// measure parameters while a measure runs; the handler calls it every 100 ms.
     /// </summary>
-    public void ReadACTItems()
+    public unsafe void ReadACTItems()
     {
-        throw new NotImplementedException();
+        for (int ch = 0; ch < 2; ch++)
+        {
+            int gain = 0;
+            if (measuring[ch] && actHW.GetTotalGain(ch, &gain) && mParams[ch] != gain)
+            {
+                mParams[ch] = gain;
+            }
+        }
+    }
+
+    private int autorangeGain = -1;
+
+    /// <summary>
+    /// Follows the module's own autoranging, one reading at a time. True once the channel's range
+    /// (its total gain) has settled: two readings in a row agree, the module has ranged both up
+    /// and down, or it has had as many readings as there are ranges (11).
+    /// </summary>
+    protected unsafe bool AutorangeSettled(int ch, ref bool rangedUp, ref bool rangedDown)
+    {
+        int gain = 0;
+        actHW.GetTotalGain(ch, &gain);
+        rangedUp |= autorangeGain >= 0 && gain > autorangeGain;
+        rangedDown |= autorangeGain >= 0 && gain < autorangeGain;
+        bool settled = gain == autorangeGain || (rangedUp && rangedDown) || ++measureNumber[ch] > 10;
+        autorangeGain = settled ? -1 : gain;
+        if (settled)
+        {
+            measureNumber[ch] = 0;
+            raise_LogMessageItem(0, string.Format("Ch. {0:D} autorange complete at range {1:D}.", ch + 1, gain));
+        }
+        return settled;
     }
 }

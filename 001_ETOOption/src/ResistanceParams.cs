@@ -467,11 +467,12 @@ public class ResistanceParams : MeasureParamsBase
 
             itemCtr = 1;
             holdParams = false;
-            // j starts 7 ahead of itemCtr and both advance together. n is the other channel's
-            // index: 1 while parsing channel 0, then 0.
-            for (i = 0, j = 8, n = 1; i < 2; ++i, --n)
+            // j starts 9 ahead of itemCtr and both advance together, so j > cntItems means the
+            // nine settings do not all follow. n is the other channel's index: 1 while parsing
+            // channel 0, then 0.
+            for (i = 0, j = 10, n = 1; i < 2; ++i, --n)
             {
-                if (itemCtr > cntItems)
+                if (itemCtr >= cntItems)
                 {
                     // A short line still returns 0. Fields read so far are kept, and the rest keep
                     // their earlier values.
@@ -501,7 +502,7 @@ public class ResistanceParams : MeasureParamsBase
                         continue;
 
                     case RM_MEASURE:
-                        if (itemCtr > cntItems)
+                        if (itemCtr >= cntItems)
                         {
                             return 0; // not enough items in command
                         }

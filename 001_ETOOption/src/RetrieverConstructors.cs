@@ -1,6 +1,7 @@
 /// <summary>
 /// Constructors of the retrievers that SetupQmapLogging adds to the grabber. inverted is the
-/// item's bit of the measurement's data mask.
+/// item's bit of the measurement's data mask: a set bit leaves the item out of the data file
+/// (the retriever is not operational, so its column stays blank).
 /// </summary>
 partial class QDCanFloatValRetriever
 {
@@ -13,6 +14,7 @@ partial class QDCanFloatValRetriever
         mIndex = index;
         mSubindex = subindex;
         this.inverted = inverted;
+        Operational = !inverted;
     }
 }
 
@@ -28,6 +30,7 @@ partial class QDCanLongValRetriever
         mSubindex = subindex;
         mType = type;
         this.inverted = inverted;
+        Operational = !inverted;
     }
 }
 
@@ -38,6 +41,7 @@ internal partial class UnindexedDoubleRetriever
     public UnindexedDoubleRetriever(bool inverted, DelegateGetUnindexedDouble getter)
     {
         this.inverted = inverted;
+        Operational = !inverted;
         getMethod = getter;
     }
 }

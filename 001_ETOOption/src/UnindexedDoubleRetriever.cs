@@ -13,4 +13,27 @@ internal partial class UnindexedDoubleRetriever : DoubleValRetriever
             }
         }
 
+        /// <summary>
+        /// Reads the value through the getter into the grabber's slot, as UnindexedStringRetriever
+        /// does for strings.
+        /// </summary>
+        public override unsafe bool TransferData() {
+            bool retVal;
+            double par = 0;
+
+            if ( !Operational ) {
+                return (false);
+            }
+
+            if ( TurnedOff ) {
+                return (false);
+            }
+
+            retVal = getMethod( &par );
+            TurnedOff = retVal;
+            if (setMethod != null) {
+                setMethod( index, par, retVal );
+            }
+            return ( retVal );
+        }
 }

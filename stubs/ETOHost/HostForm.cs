@@ -22,6 +22,9 @@ namespace ETOHost
         public ETOOptionInterface Option;
         public volatile bool Holdoff;
         public volatile bool SequenceRunning;
+        /// <summary>The sample temperature in K that the host reports to the option.</summary>
+        public double Temperature = 300.0;
+        private readonly DateTime started = DateTime.Now;
 
         private readonly bool simulating;
         private readonly string startSequence;
@@ -106,6 +109,11 @@ namespace ETOHost
             items.Add(item);
             optionItems[id] = item;
             return id;
+        }
+
+        public TimeSpan Uptime
+        {
+            get { return DateTime.Now - started; }
         }
 
         public ToolStripMenuItem OptionMenuItem(int msgId)

@@ -1,6 +1,7 @@
 // Stand-in for the host object of the instrument host program that loads the Electrical Transport
 // option: the option's QdMultiVu obtains it by its ProgId and calls these members late-bound by name,
 // with the argument lists QdMultiVu passes. Each instance answers through the one running host window.
+using System.Globalization;
 using System.Runtime.InteropServices;
 
 namespace ETOHost
@@ -40,6 +41,28 @@ namespace ETOHost
         public int GetMacroState()
         {
             return Host.SequenceRunning ? 1 : 0;
+        }
+
+        /// <summary>
+        /// The PPMS commands the option sends: "USERTEMP?" answers the data item number of the
+        /// user temperature (1), "GETDAT? mask" answers "mask,seconds,value" for mask 2 (2^1, the
+        /// temperature). Each reply ends in a terminator that the option drops. Returns 0, or 1
+        /// for a command the host does not serve.
+        /// </summary>
+        public int SendPpmsCommand(string command, ref string reply, ref string error, int select, double timeout)
+        {
+            error = "";
+            if (command == "USERTEMP?")
+                reply = "1;";
+            else if (command == "GETDAT? 2")
+                reply = string.Format(CultureInfo.InvariantCulture, "2,{0:F3},{1:F4};", Host.Uptime.TotalSeconds, Host.Temperature);
+            else
+            {
+                reply = "";
+                error = "Unknown command: " + command;
+                return 1;
+            }
+            return 0;
         }
     }
 }

@@ -14,6 +14,10 @@ namespace ETOOption
         private Label moduleLabel;
         private GroupBox measureGroup;
         private RadioButton[] measureSelect;
+        private ProgressBar measureProgress;
+        private Timer progressTimer;
+        private System.Threading.Timer seqCheckTimer;
+        private ResistanceParams seqCheckParams;
         private ACT_HWBase actHW;
         private int currentMeasurementType = -1;
         private MeasureParamsBase currentMeasureParams;
@@ -29,6 +33,8 @@ namespace ETOOption
             moduleLabel = new Label();
             measureGroup = new GroupBox();
             measureSelect = new RadioButton[names.Length];
+            measureProgress = new ProgressBar();
+            progressTimer = new Timer();
             SuspendLayout();
             moduleLabel.Location = new Point(12, 9);
             moduleLabel.Size = new Size(260, 20);
@@ -44,7 +50,12 @@ namespace ETOOption
                 measureSelect[i].Click += measureSelect_Click;
                 measureGroup.Controls.Add(measureSelect[i]);
             }
-            ClientSize = new Size(284, 146);
+            measureProgress.Location = new Point(12, 142);
+            measureProgress.Size = new Size(260, 16);
+            progressTimer.Interval = 100;
+            progressTimer.Tick += progressTimer_Tick;
+            ClientSize = new Size(284, 170);
+            Controls.Add(measureProgress);
             Controls.Add(moduleLabel);
             Controls.Add(measureGroup);
             FormBorderStyle = FormBorderStyle.FixedDialog;
@@ -145,14 +156,20 @@ namespace ETOOption
             throw new NotImplementedException();
         }
 
+        /// <summary>
+        /// Feeds the module's data-ready events to the data grabber, which grabs a row for each
+        /// channel it is retrieving. Calling it again keeps a single subscription.
+        /// </summary>
         public void AddGrabberCallback()
         {
-            throw new NotImplementedException();
+            DataGrabber grabber = ACTApplication.Instance().grabber;
+            actHW.OnTypedReady -= grabber.TypedDataWaitingCallback;
+            actHW.OnTypedReady += grabber.TypedDataWaitingCallback;
         }
 
         public void RemoveGrabberCallback()
         {
-            throw new NotImplementedException();
+            actHW.OnTypedReady -= ACTApplication.Instance().grabber.TypedDataWaitingCallback;
         }
 
         public void DataCallback(uint fragmentNo)
@@ -160,24 +177,73 @@ namespace ETOOption
             throw new NotImplementedException();
         }
 
+        /// <summary>
+        /// Fills the progress bar over the estimated measure time in seconds.
+        /// </summary>
         public void StartProgressBar(float estimate)
         {
-            throw new NotImplementedException();
+            BeginInvoke((MethodInvoker)delegate
+            {
+                measureProgress.Maximum = Math.Max(1, (int)(estimate * 10));
+                measureProgress.Value = 0;
+                progressTimer.Start();
+            });
         }
 
         public void StopProgressBar()
         {
-            throw new NotImplementedException();
+            BeginInvoke((MethodInvoker)delegate
+            {
+                progressTimer.Stop();
+                measureProgress.Value = 0;
+            });
         }
 
+        private void progressTimer_Tick(object sender, EventArgs e)
+        {
+            if (measureProgress.Value < measureProgress.Maximum)
+            {
+                measureProgress.Value++;
+            }
+        }
+
+        /// <summary>
+        /// While a sequence holds the resistance excitation on, checks every second that the
+        /// sequence still runs; once it has ended, the excitation is turned off.
+        /// </summary>
         public void StartSeqCheck()
         {
-            throw new NotImplementedException();
+            StopSeqCheck();
+            seqCheckParams = currentMeasureParams as ResistanceParams;
+            seqCheckTimer = new System.Threading.Timer(SeqCheck, null, 1000, 1000);
         }
 
         public void StopSeqCheck()
         {
-            throw new NotImplementedException();
+            System.Threading.Timer timer = seqCheckTimer;
+            seqCheckTimer = null;
+            if (timer != null)
+            {
+                timer.Dispose();
+            }
+        }
+
+        private void SeqCheck(object state)
+        {
+            ACTApplication app = ACTApplication.Instance();
+            ResistanceParams resParams = seqCheckParams;
+            if (seqCheckTimer == null || app.pMultiVu.GetMacroState() != 0)
+            {
+                return;
+            }
+            StopSeqCheck();
+            app.LogMessage(0, "Sequence ended, turning the resistance excitation off.");
+            MeasurementHandler.Instance.EnqueueMeasureRequest(delegate
+            {
+                resParams.excitationPersistant[0] = false;
+                resParams.excitationPersistant[1] = false;
+                (resParams.command as MeasureBase).ResetMeasureParameters();
+            });
         }
     }
 }
