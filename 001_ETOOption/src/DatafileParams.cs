@@ -172,7 +172,7 @@ internal class DatafileParams : CommandParamsBase
         return string.Concat(new string[6]
         {
             "ETODF '",
-            datafilePath,
+            datafilePath.TrimEnd('\\'),
             "\\",
             datafileName,
             "' ",
@@ -190,7 +190,7 @@ internal class DatafileParams : CommandParamsBase
         return string.Concat(new string[5]
         {
             text + " \"",
-            datafilePath,
+            datafilePath.TrimEnd('\\'),
             "\\",
             datafileName,
             "\""

@@ -1,7 +1,8 @@
 // Stand-in for the instrument host program that loads the Electrical Transport option: it creates
 // ETOOption.ETOOptionInterface, installs it with this window's handle (simulating unless started with
 // --hardware), puts the option's menu items into its menu and passes their clicks to CommandMessage,
-// runs sequence files one command line at a time, and unloads the option when the window closes.
+// runs sequence files one command line at a time, edits a line of one in the option's editor
+// (File > Edit Sequence...), and unloads the option when the window closes.
 // Start: mono ETOHost.exe [--hardware] [sequence file]
 using System;
 using System.Collections.Generic;
@@ -48,6 +49,7 @@ namespace ETOHost
             ClientSize = new Size(560, 300);
             ToolStripMenuItem file = new ToolStripMenuItem("&File");
             file.DropDownItems.Add("&Run Sequence...", null, (s, e) => ChooseSequence());
+            file.DropDownItems.Add("&Edit Sequence...", null, (s, e) => ChooseSequence(EditSequence));
             file.DropDownItems.Add("E&xit", null, (s, e) => Close());
             menu.Items.Add(file);
             StatusStrip bar = new StatusStrip();
@@ -108,6 +110,13 @@ namespace ETOHost
             return id;
         }
 
+        /// <summary>The handle of the measurement a command line names by its first word, else 0.</summary>
+        public int MeasureHandle(string line)
+        {
+            int hMeasure;
+            return measureHandles.TryGetValue(line.Trim().Split(' ')[0], out hMeasure) ? hMeasure : 0;
+        }
+
         public ToolStripMenuItem OptionMenuItem(int msgId)
         {
             return optionItems[msgId];
@@ -122,14 +131,63 @@ namespace ETOHost
                 action();
         }
 
-        private void ChooseSequence()
+        private void ChooseSequence(Action<string> open = null)
         {
             using (OpenFileDialog dlg = new OpenFileDialog())
             {
                 dlg.Filter = "Sequence files (*.seq)|*.seq|All files (*.*)|*.*";
                 if (dlg.ShowDialog(this) == DialogResult.OK)
-                    _ = RunSequence(dlg.FileName);
+                {
+                    if (open != null)
+                        open(dlg.FileName);
+                    else
+                        _ = RunSequence(dlg.FileName);
+                }
             }
+        }
+
+        /// <summary>
+        /// Shows the lines of a sequence file; Edit (or a double click) opens the option's editor of
+        /// the chosen line and, on OK, puts the edited line into the list and the file.
+        /// </summary>
+        public void EditSequence(string path)
+        {
+            Form editor = new Form { Text = "Sequence: " + path, ClientSize = new Size(560, 240), ShowInTaskbar = false };
+            ListBox lines = new ListBox { Dock = DockStyle.Fill, HorizontalScrollbar = true };
+            lines.Items.AddRange(File.ReadAllLines(path).Where(l => l.Trim().Length > 0).ToArray());
+            Button edit = new Button { Text = "Edit", Dock = DockStyle.Bottom };
+            EventHandler editChosen = (s, e) =>
+            {
+                int index = lines.SelectedIndex;
+                string edited = index < 0 ? null : EditLine(lines.Items[index].ToString());
+                if (edited == null)
+                    return;
+                lines.Items[index] = edited;
+                File.WriteAllLines(path, lines.Items.Cast<string>());
+                status.Text = "Edited: " + edited;
+            };
+            edit.Click += editChosen;
+            lines.DoubleClick += editChosen;
+            editor.Controls.Add(lines);
+            editor.Controls.Add(edit);
+            editor.Show(this);
+        }
+
+        /// <summary>
+        /// Edits one command line as the host's sequence editor does: the line becomes a sequence
+        /// item, EditSeqCommand opens the option's editor, and on OK (0) the item's GetFileString is
+        /// the new line. Returns null when the line names no measurement or the edit is cancelled.
+        /// </summary>
+        public string EditLine(string line)
+        {
+            int hMeasure = MeasureHandle(line);
+            if (hMeasure == 0)
+                return null;
+            int hSeq = Option.GetClassItem(hMeasure, 0, 0);
+            Option.ParseCommandString(hMeasure, hSeq, line.Trim());
+            string edited = Option.EditSeqCommand(hMeasure, hSeq) == 0 ? Option.GetFileString(hMeasure, hSeq) : null;
+            Option.DestroySeqCmd(hMeasure, hSeq);
+            return edited;
         }
 
         /// <summary>

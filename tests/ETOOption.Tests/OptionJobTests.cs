@@ -152,5 +152,14 @@ namespace ETOOption.Tests
             Assert.Null(app.actConsoleDlg);
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
+
+        /// <summary>
+        /// Installs the option in this fixture's folder for the other job tests; Dispose closes it.
+        /// </summary>
+        internal HostForm InstalledHost()
+        {
+            Install();
+            return host;
+        }
     }
 }

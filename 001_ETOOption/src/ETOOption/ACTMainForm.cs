@@ -138,11 +138,70 @@ namespace ETOOption
         }
 
         /// <summary>
-        /// Opens the sequence editor of ACTApplication.thePrototypeIndex for theMeasure.
+        /// Opens the sequence editor of ACTApplication.thePrototypeIndex for theMeasure: OK marks
+        /// the command edited, Cancel puts its settings back. Runs on the console's thread; a host
+        /// calling from another thread waits in EditSeqCommand until measureCompleted is set.
         /// </summary>
         public void EditSequenceItem()
         {
-            throw new NotImplementedException();
+            if (InvokeRequired)
+            {
+                BeginInvoke(new MethodInvoker(EditSequenceItem));
+                return;
+            }
+            ACTApplication app = ACTApplication.Instance();
+            Form editor = null;
+            try
+            {
+                switch (app.thePrototypeIndex)
+                {
+                    case 0:
+                        NewDatafileDlg datafileDlg = new NewDatafileDlg();
+                        datafileDlg.BindMeasure(app.theMeasure);
+                        editor = datafileDlg;
+                        break;
+                    case 1:
+                        ResistanceSeqMeasurementDlg resistanceDlg = new ResistanceSeqMeasurementDlg();
+                        resistanceDlg.BindMeasure(app.theMeasure);
+                        editor = resistanceDlg;
+                        break;
+                    case 2:
+                        DVDISeqDlg dvdiDlg = new DVDISeqDlg();
+                        dvdiDlg.BindMeasure(app.theMeasure);
+                        editor = dvdiDlg;
+                        break;
+                    case 3:
+                        IVSeqDlg ivDlg = new IVSeqDlg();
+                        ivDlg.BindMeasure(app.theMeasure);
+                        editor = ivDlg;
+                        break;
+                    case 4:
+                        LogCommentDlg commentDlg = new LogCommentDlg();
+                        commentDlg.BindMeasure(app.theMeasure);
+                        editor = commentDlg;
+                        break;
+                    default:
+                        return;
+                }
+                // The editors write into theMeasure as the user types; its file string restores it.
+                string before = app.theMeasure.GetFileString();
+                if (editor.ShowDialog() == DialogResult.OK)
+                {
+                    app.measureEdited = true;
+                }
+                else
+                {
+                    app.theMeasure.ParseCommandString(before.Substring(before.IndexOf(' ') + 1));
+                }
+            }
+            finally
+            {
+                if (editor != null)
+                {
+                    editor.Dispose();
+                }
+                app.measureCompleted = true;
+            }
         }
 
         public void AddGrabberCallback()
