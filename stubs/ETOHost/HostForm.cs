@@ -48,7 +48,7 @@ namespace ETOHost
             Text = "ETO Host" + (simulating ? " (simulating)" : "");
             ClientSize = new Size(560, 300);
             ToolStripMenuItem file = new ToolStripMenuItem("&File");
-            file.DropDownItems.Add("&Run Sequence...", null, (s, e) => ChooseSequence());
+            file.DropDownItems.Add("&Run Sequence...", null, (s, e) => ChooseSequence(path => _ = RunSequence(path)));
             file.DropDownItems.Add("&Edit Sequence...", null, (s, e) => ChooseSequence(EditSequence));
             file.DropDownItems.Add("E&xit", null, (s, e) => Close());
             menu.Items.Add(file);
@@ -131,18 +131,13 @@ namespace ETOHost
                 action();
         }
 
-        private void ChooseSequence(Action<string> open = null)
+        private void ChooseSequence(Action<string> open)
         {
             using (OpenFileDialog dlg = new OpenFileDialog())
             {
                 dlg.Filter = "Sequence files (*.seq)|*.seq|All files (*.*)|*.*";
                 if (dlg.ShowDialog(this) == DialogResult.OK)
-                {
-                    if (open != null)
-                        open(dlg.FileName);
-                    else
-                        _ = RunSequence(dlg.FileName);
-                }
+                    open(dlg.FileName);
             }
         }
 
