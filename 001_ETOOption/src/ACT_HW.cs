@@ -72,6 +72,8 @@ internal partial class ACT_HW : ACT_HWBase
     // Constructor
     public ACT_HW()
     {
+        LogMessageItem += ETOOption.ACTApplication.Instance().LogMessage;
+
         // Error count for reset
         m_errorCount = 0;
         m_bErrorCheckMode = false;

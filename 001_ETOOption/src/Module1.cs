@@ -149,5 +149,33 @@ internal static class Module1
     [DllImport("cancomm.dll", EntryPoint = "QD_DisableSync", CharSet = CharSet.Auto, SetLastError = true)]
     public static extern short QD_DisableSync(ushort boardhdl);
 
+    [DllImport("cancomm.dll", EntryPoint = "QD_InitBoard", CharSet = CharSet.Auto, SetLastError = true)]
+    public static extern short QD_InitBoard(ref ushort boardhdl, ushort board_type, ushort base_address, byte irq_num, byte o_download);
+
+    [DllImport("cancomm.dll", EntryPoint = "QD_InitInterface", CharSet = CharSet.Auto, SetLastError = true)]
+    public static extern short QD_InitInterface(ushort boardhdl, byte baudtable, byte baudrate);
+
+    /// <summary>
+    /// p_cnfdata (4 bytes) receives the device's SDO abort code when the transfer is aborted.
+    /// </summary>
+    [DllImport("cancomm.dll", EntryPoint = "QD_WriteSDO", CharSet = CharSet.Auto, SetLastError = true)]
+    public static extern short QD_WriteSDO(ushort boardhdl, int node_no, byte sdo_no, ushort idx, ushort subidx, ushort txlen,
+        [MarshalAs(UnmanagedType.LPArray)] byte[] p_txdata, [MarshalAs(UnmanagedType.LPArray)] byte[] p_cnfdata);
+
+    [DllImport("cancomm.dll", EntryPoint = "QD_ReadSDO", CharSet = CharSet.Auto, SetLastError = true)]
+    public static extern short QD_ReadSDO(ushort boardhdl, byte node_no, byte sdo_no, ushort idx, ushort subidx, ref ushort p_rxlen,
+        [MarshalAs(UnmanagedType.LPArray)] byte[] p_rxdat, [MarshalAs(UnmanagedType.LPArray)] byte[] p_cnfdata);
+
+    /// <summary>
+    /// Takes the oldest received PDO off the driver's queue; nonzero when the queue is empty.
+    /// </summary>
+    [DllImport("cancomm.dll", EntryPoint = "QD_ReadPDOEx", CharSet = CharSet.Auto, SetLastError = true)]
+    public static extern short QD_ReadPDOEx(ushort boardhdl, ref byte node_no, ref byte pdo_no, ref byte rxlen,
+        [MarshalAs(UnmanagedType.LPArray)] byte[] p_rxdat, ref double timestamp);
+
+    [DllImport("cancomm.dll", EntryPoint = "QD_GetEmergencyObj", CharSet = CharSet.Auto, SetLastError = true)]
+    public static extern short QD_GetEmergencyObj(ushort boardhdl, ref byte node_no, ref ushort err_value, ref byte err_register,
+        [MarshalAs(UnmanagedType.LPArray)] byte[] p_err_data);
+
     #endregion
 }

@@ -7,4 +7,28 @@ partial class QDCanLongValRetriever : LongValRetriever
   /// Unlike the float retriever, the long variant also keeps a type code in mType.
   /// </summary>
   protected int mNode, mIndex, mSubindex, mType;
+
+  /// <summary>
+  /// Reads the node's object as an integer of type mType (negated when inverted) into the
+  /// grabber's slot.
+  /// </summary>
+  public override unsafe bool TransferData() {
+      bool retVal;
+      int value = 0;
+
+      if ( !Operational ) {
+          return (false);
+      }
+
+      if ( TurnedOff ) {
+          return (false);
+      }
+
+      retVal = pQdCan.GetSDO(mIndex, mSubindex, mType, mNode, &value) == 0;
+      TurnedOff = retVal;
+      if (setMethod != null) {
+          setMethod( index, inverted ? -value : value, retVal );
+      }
+      return ( retVal );
+  }
 }

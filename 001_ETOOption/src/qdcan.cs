@@ -291,6 +291,7 @@ public partial class QdCan : IDisposable
         m_iCanRunning = 0;
         m_bRetrievePdos = false;
         StopPdoNotifierThread();
+        StopEmergencyThread();
 
         // Unregister the callbacks
         Module1.QD_DefineCallbacks((ushort)m_BoardHandle, null, null, null, null);

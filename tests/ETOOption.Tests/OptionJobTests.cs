@@ -152,5 +152,18 @@ namespace ETOOption.Tests
             Assert.Null(app.actConsoleDlg);
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
+
+        /// <summary>For the hardware tests: installs without simulation.</summary>
+        internal void InstallHardware()
+        {
+            host = new HostForm(false);
+            host.Show();
+            Application.DoEvents();
+        }
+
+        internal static string[] LogLines()
+        {
+            return LogWindowLines();
+        }
     }
 }
