@@ -9,7 +9,7 @@ partial class QDCanFloatValRetriever : FloatValRetriever
   protected int mNode, mIndex, mSubindex;
 
   /// <summary>
-  /// Reads the node's object as a float (negated when inverted) into the grabber's slot.
+  /// Reads the node's object as a float into the grabber's slot.
   /// </summary>
   public override unsafe bool TransferData() {
       bool retVal;
@@ -26,7 +26,7 @@ partial class QDCanFloatValRetriever : FloatValRetriever
       retVal = pQdCan.GetSDO(mIndex, mSubindex, 6, mNode, &value) == 0;
       TurnedOff = retVal;
       if (setMethod != null) {
-          setMethod( index, inverted ? -value : value, retVal );
+          setMethod( index, value, retVal );
       }
       return ( retVal );
   }

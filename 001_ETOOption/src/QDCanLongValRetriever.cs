@@ -9,8 +9,7 @@ partial class QDCanLongValRetriever : LongValRetriever
   protected int mNode, mIndex, mSubindex, mType;
 
   /// <summary>
-  /// Reads the node's object as an integer of type mType (negated when inverted) into the
-  /// grabber's slot.
+  /// Reads the node's object as an integer of type mType into the grabber's slot.
   /// </summary>
   public override unsafe bool TransferData() {
       bool retVal;
@@ -27,7 +26,7 @@ partial class QDCanLongValRetriever : LongValRetriever
       retVal = pQdCan.GetSDO(mIndex, mSubindex, mType, mNode, &value) == 0;
       TurnedOff = retVal;
       if (setMethod != null) {
-          setMethod( index, inverted ? -value : value, retVal );
+          setMethod( index, value, retVal );
       }
       return ( retVal );
   }
