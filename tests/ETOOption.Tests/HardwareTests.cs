@@ -1,6 +1,10 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Threading;
+using System.Threading.Tasks;
+using System.Windows.Forms;
+using ETOHost;
 using Xunit;
 
 namespace ETOOption.Tests
@@ -34,6 +38,38 @@ namespace ETOOption.Tests
             return value;
         }
 
+        private static void Pump(Func<bool> done)
+        {
+            for (int i = 0; i < 600 && !done(); i++)
+            {
+                Application.DoEvents();
+                Thread.Sleep(50);
+            }
+        }
+
+        /// <summary>
+        /// Runs one resistance reading on channel 1 (0.5 uA at 17.3 Hz) into a new data file, logging
+        /// the .qmap items given, with a module that sends no PDOs (it is polled); returns the data
+        /// row once the measurement has reset both channels.
+        /// </summary>
+        private string[] MeasureWithMap(params string[] qmapItems)
+        {
+            const string dataFile = @"C:\QdVersaLab\Data\ETO\run.dat";
+            DeclareBus("19 180");
+            File.WriteAllLines("map.qmap", qmapItems);
+            File.WriteAllLines("run.seq", new[] { "ETODF '" + dataFile + "' 0 Title",
+                "ETOR '" + Path.GetFullPath("map.qmap") + "' 0 3 1 2 0.0005 17.3 1 0 0 0 0 0 0" });
+            HostForm host = option.InstallHardware();
+
+            Task<bool> run = host.RunSequence("run.seq");
+            Pump(() => run.IsCompleted);
+            Assert.True(run.IsCompleted && run.Result);
+            Pump(() => OptionJobTests.LogLines().Count(l => l == "Ch. 2 DC current setpoint = 0 mA.") == 2);
+            string[] lines = { };
+            Pump(() => File.Exists(dataFile) && (lines = File.ReadAllLines(dataFile)).SkipWhile(l => l != "[Data]").Skip(3).Any());
+            return lines.Last().Split(',');
+        }
+
         [Fact]
         public void InstallConnectsToModuleAndSetsUpPdos()
         {
@@ -55,6 +91,23 @@ namespace ETOOption.Tests
             string[] lines = OptionJobTests.LogLines();
             Assert.Contains("Error!  Failed to get ETO module device HW version.", lines);
             Assert.Contains("Error!  ETO module not available.", lines);
+        }
+
+        [Fact]
+        public void MeasurementSettingsReachModuleAndReadBack()
+        {
+            string[] row = MeasureWithMap("Channel1 = 19, 0x6110, 0x03, U8, Range Ch1",
+                "Channel2 = 19, 0x6110, 0x06, FLT, Amplitude Ch1", "Channel3 = 19, 0x6160, 0x13, U32, Measure Mode Ch1");
+
+            Assert.Equal(new[] { "1", 0.0005f.ToString(), "0" }, row.Skip(2).Take(3));
+        }
+
+        [Fact]
+        public void QmapColumnOfAnotherNodeCarriesItsValue()
+        {
+            string[] row = MeasureWithMap("Channel1 = 5, 0x2001, 0x01, FLT, Controller T (K)");
+
+            Assert.Equal(295.5f.ToString(), row[2]);
         }
     }
 }

@@ -154,11 +154,12 @@ namespace ETOOption.Tests
         }
 
         /// <summary>For the hardware tests: installs without simulation.</summary>
-        internal void InstallHardware()
+        internal HostForm InstallHardware()
         {
             host = new HostForm(false);
             host.Show();
             Application.DoEvents();
+            return host;
         }
 
         internal static string[] LogLines()
