@@ -48,7 +48,7 @@ namespace ETOOption.Tests
         }
 
         /// <summary>
-        /// Runs one resistance reading on channel 1 (0.5 uA at 17.3 Hz) into a new data file, logging
+        /// Runs one resistance reading on channel 1 (amplitude 0.0005 at 17.3 Hz) into a new data file, logging
         /// the .qmap items given, with a module that sends no PDOs (it is polled); returns the data
         /// row once the measurement has reset both channels.
         /// </summary>
