@@ -161,5 +161,19 @@ namespace ETOOption.Tests
             Install();
             return host;
         }
+
+        /// <summary>For the hardware tests: installs without simulation.</summary>
+        internal HostForm InstallHardware()
+        {
+            host = new HostForm(false);
+            host.Show();
+            Application.DoEvents();
+            return host;
+        }
+
+        internal static string[] LogLines()
+        {
+            return LogWindowLines();
+        }
     }
 }
