@@ -587,6 +587,9 @@ public class ACTLogFile : LogFile
 	{
 		Monitor.Enter(itemListQueue);
 		signalThreadEvent = null;
+		// Rows queued after the last write get a writer of their own.
+		if (itemListQueue.Count > 0)
+			AddDataBlock(new Queue<List<string>>());
 		Monitor.Exit(itemListQueue);
 	}
 

@@ -152,5 +152,15 @@ namespace ETOOption.Tests
             Assert.Null(app.actConsoleDlg);
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
+
+        /// <summary>
+        /// Installs the option in the example host for other job test classes, which keep an
+        /// instance of this class for its working folder and host cleanup.
+        /// </summary>
+        public HostForm InstallHost()
+        {
+            Install();
+            return host;
+        }
     }
 }
