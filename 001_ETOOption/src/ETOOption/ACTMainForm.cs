@@ -232,7 +232,7 @@ namespace ETOOption
         {
             ACTApplication app = ACTApplication.Instance();
             ResistanceParams resParams = seqCheckParams;
-            if (seqCheckTimer == null || app.pMultiVu.GetMacroState() != 0)
+            if (seqCheckTimer == null || resParams == null || app.pMultiVu.GetMacroState() != 0)
             {
                 return;
             }
