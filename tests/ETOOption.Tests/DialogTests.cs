@@ -20,7 +20,7 @@ namespace ETOOption.Tests
 
         public DialogTests()
         {
-            fixture.InstallOption();
+            fixture.InstalledHost();
             messageCloser.Interval = 100;
             messageCloser.Tick += (s, e) =>
             {

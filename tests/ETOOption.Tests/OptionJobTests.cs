@@ -153,12 +153,27 @@ namespace ETOOption.Tests
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
 
-        // For the other job test classes, which run in this fixture's folder and host.
-        internal HostForm Host { get { return host; } }
-
-        internal void InstallOption()
+        /// <summary>
+        /// Installs the option in this fixture's folder for the other job tests; Dispose closes it.
+        /// </summary>
+        internal HostForm InstalledHost()
         {
             Install();
+            return host;
+        }
+
+        /// <summary>For the hardware tests: installs without simulation.</summary>
+        internal HostForm InstallHardware()
+        {
+            host = new HostForm(false);
+            host.Show();
+            Application.DoEvents();
+            return host;
+        }
+
+        internal static string[] LogLines()
+        {
+            return LogWindowLines();
         }
 
         internal ToolStripMenuItem MenuItem(string text)

@@ -16,6 +16,10 @@ namespace ETOOption
         private GroupBox measureGroup;
         private RadioButton[] measureSelect;
         private ListBox dataList;
+        private ProgressBar measureProgress;
+        private Timer progressTimer;
+        private System.Threading.Timer seqCheckTimer;
+        private ResistanceParams seqCheckParams;
         private ACT_HWBase actHW;
         private int currentMeasurementType = -1;
         private MeasureParamsBase currentMeasureParams;
@@ -32,6 +36,8 @@ namespace ETOOption
             measureGroup = new GroupBox();
             measureSelect = new RadioButton[names.Length];
             dataList = new ListBox();
+            measureProgress = new ProgressBar();
+            progressTimer = new Timer();
             SuspendLayout();
             moduleLabel.Location = new Point(12, 9);
             moduleLabel.Size = new Size(260, 20);
@@ -47,10 +53,15 @@ namespace ETOOption
                 measureSelect[i].Click += measureSelect_Click;
                 measureGroup.Controls.Add(measureSelect[i]);
             }
-            dataList.Location = new Point(12, 140);
+            measureProgress.Location = new Point(12, 142);
+            measureProgress.Size = new Size(260, 16);
+            progressTimer.Interval = 100;
+            progressTimer.Tick += progressTimer_Tick;
+            dataList.Location = new Point(12, 166);
             dataList.Size = new Size(260, 108);
-            ClientSize = new Size(284, 256);
+            ClientSize = new Size(284, 282);
             Controls.Add(dataList);
+            Controls.Add(measureProgress);
             Controls.Add(moduleLabel);
             Controls.Add(measureGroup);
             FormBorderStyle = FormBorderStyle.FixedDialog;
@@ -144,21 +155,86 @@ namespace ETOOption
         }
 
         /// <summary>
-        /// Opens the sequence editor of ACTApplication.thePrototypeIndex for theMeasure.
+        /// Opens the sequence editor of ACTApplication.thePrototypeIndex for theMeasure: OK marks
+        /// the command edited, Cancel puts its settings back. Runs on the console's thread; a host
+        /// calling from another thread waits in EditSeqCommand until measureCompleted is set.
         /// </summary>
         public void EditSequenceItem()
         {
-            throw new NotImplementedException();
+            if (InvokeRequired)
+            {
+                BeginInvoke(new MethodInvoker(EditSequenceItem));
+                return;
+            }
+            ACTApplication app = ACTApplication.Instance();
+            Form editor = null;
+            try
+            {
+                switch (app.thePrototypeIndex)
+                {
+                    case 0:
+                        NewDatafileDlg datafileDlg = new NewDatafileDlg();
+                        datafileDlg.BindMeasure(app.theMeasure);
+                        editor = datafileDlg;
+                        break;
+                    case 1:
+                        ResistanceSeqMeasurementDlg resistanceDlg = new ResistanceSeqMeasurementDlg();
+                        resistanceDlg.BindMeasure(app.theMeasure);
+                        editor = resistanceDlg;
+                        break;
+                    case 2:
+                        DVDISeqDlg dvdiDlg = new DVDISeqDlg();
+                        dvdiDlg.BindMeasure(app.theMeasure);
+                        editor = dvdiDlg;
+                        break;
+                    case 3:
+                        IVSeqDlg ivDlg = new IVSeqDlg();
+                        ivDlg.BindMeasure(app.theMeasure);
+                        editor = ivDlg;
+                        break;
+                    case 4:
+                        LogCommentDlg commentDlg = new LogCommentDlg();
+                        commentDlg.BindMeasure(app.theMeasure);
+                        editor = commentDlg;
+                        break;
+                    default:
+                        return;
+                }
+                // The editors write into theMeasure as the user types; its file string restores it.
+                string before = app.theMeasure.GetFileString();
+                if (editor.ShowDialog() == DialogResult.OK)
+                {
+                    app.measureEdited = true;
+                }
+                else
+                {
+                    app.theMeasure.ParseCommandString(before.Substring(before.IndexOf(' ') + 1));
+                }
+            }
+            finally
+            {
+                if (editor != null)
+                {
+                    editor.Dispose();
+                }
+                app.measureCompleted = true;
+            }
         }
 
+        /// <summary>
+        /// Feeds the module's data-ready events to the data grabber, which grabs a row for each
+        /// channel it is retrieving. Calling it again keeps a single subscription.
+        /// </summary>
         public void AddGrabberCallback()
         {
-            throw new NotImplementedException();
+            DataGrabber grabber = ACTApplication.Instance().grabber;
+            actHW.OnTypedReady -= grabber.TypedDataWaitingCallback;
+            actHW.OnTypedReady += grabber.TypedDataWaitingCallback;
         }
 
         public void RemoveGrabberCallback()
         {
-            throw new NotImplementedException();
+            actHW.OnTypedReady -= ACTApplication.Instance().grabber.TypedDataWaitingCallback;
         }
 
         /// <summary>
@@ -189,24 +265,73 @@ namespace ETOOption
             dataList.EndUpdate();
         }
 
+        /// <summary>
+        /// Fills the progress bar over the estimated measure time in seconds.
+        /// </summary>
         public void StartProgressBar(float estimate)
         {
-            throw new NotImplementedException();
+            BeginInvoke((MethodInvoker)delegate
+            {
+                measureProgress.Maximum = Math.Max(1, (int)(estimate * 10));
+                measureProgress.Value = 0;
+                progressTimer.Start();
+            });
         }
 
         public void StopProgressBar()
         {
-            throw new NotImplementedException();
+            BeginInvoke((MethodInvoker)delegate
+            {
+                progressTimer.Stop();
+                measureProgress.Value = 0;
+            });
         }
 
+        private void progressTimer_Tick(object sender, EventArgs e)
+        {
+            if (measureProgress.Value < measureProgress.Maximum)
+            {
+                measureProgress.Value++;
+            }
+        }
+
+        /// <summary>
+        /// While a sequence holds the resistance excitation on, checks every second that the
+        /// sequence still runs; once it has ended, the excitation is turned off.
+        /// </summary>
         public void StartSeqCheck()
         {
-            throw new NotImplementedException();
+            StopSeqCheck();
+            seqCheckParams = currentMeasureParams as ResistanceParams;
+            seqCheckTimer = new System.Threading.Timer(SeqCheck, null, 1000, 1000);
         }
 
         public void StopSeqCheck()
         {
-            throw new NotImplementedException();
+            System.Threading.Timer timer = seqCheckTimer;
+            seqCheckTimer = null;
+            if (timer != null)
+            {
+                timer.Dispose();
+            }
+        }
+
+        private void SeqCheck(object state)
+        {
+            ACTApplication app = ACTApplication.Instance();
+            ResistanceParams resParams = seqCheckParams;
+            if (seqCheckTimer == null || resParams == null || app.pMultiVu.GetMacroState() != 0)
+            {
+                return;
+            }
+            StopSeqCheck();
+            app.LogMessage(0, "Sequence ended, turning the resistance excitation off.");
+            MeasurementHandler.Instance.EnqueueMeasureRequest(delegate
+            {
+                resParams.excitationPersistant[0] = false;
+                resParams.excitationPersistant[1] = false;
+                (resParams.command as MeasureBase).ResetMeasureParameters();
+            });
         }
     }
 }
