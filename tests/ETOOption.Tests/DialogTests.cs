@@ -18,8 +18,13 @@ namespace ETOOption.Tests
         private readonly List<string> messages = new List<string>();
         private readonly Timer messageCloser = new Timer();
 
+        private const string DataFile = @"C:\QdVersaLab\Data\ETO\eto_default.dat";
+
         public DialogTests()
         {
+            // The simulated module; map items of node 5 are read from the stand-in CAN bus.
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "eto-bus.txt"), "bus.txt");
+            Environment.SetEnvironmentVariable("CANCOMM_BUS", Path.GetFullPath("bus.txt"));
             fixture.InstalledHost();
             messageCloser.Interval = 100;
             messageCloser.Tick += (s, e) =>
@@ -36,6 +41,7 @@ namespace ETOOption.Tests
         {
             fixture.Dispose();
             messageCloser.Dispose();
+            Environment.SetEnvironmentVariable("CANCOMM_BUS", null);
         }
 
         private static object Field(object owner, string name)
@@ -44,6 +50,37 @@ namespace ETOOption.Tests
             while (type.GetField(name, BindingFlags.NonPublic | BindingFlags.Instance) == null)
                 type = type.BaseType;
             return type.GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(owner);
+        }
+
+        private static bool Pump(Func<bool> done, int seconds = 30)
+        {
+            for (int i = 0; i < seconds * 20 && !done(); i++)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(50);
+            }
+            return done();
+        }
+
+        /// <summary>
+        /// Clicks Measure and follows the button: Stop while the measure runs, Measure again once it
+        /// has ended (or, with stop, once Stop has been clicked after the first data row).
+        /// </summary>
+        private static void Measure(Button button, bool stop = false)
+        {
+            button.PerformClick();
+            Assert.True(Pump(() => button.Text == "Stop" && button.Enabled));
+            if (stop)
+            {
+                Assert.True(Pump(() => DataRows().Length > 0));
+                button.PerformClick();
+            }
+            Assert.True(Pump(() => button.Text == "Measure" && button.Enabled));
+        }
+
+        private static string[] DataRows()
+        {
+            return File.Exists(DataFile) ? File.ReadAllLines(DataFile).Where(l => l.StartsWith("0,300,")).ToArray() : new string[0];
         }
 
         private T Open<T>(string item) where T : Form
@@ -131,6 +168,85 @@ namespace ETOOption.Tests
             dvdi.ValidateChildren();
             Assert.Equal("1", steps.Text);
             Assert.Equal("Step count must be a non-zero integer value.", messages.Last());
+        }
+
+        [Fact]
+        public void ResistanceMeasureFromDialogWritesRowsWithSampleInfo()
+        {
+            SampleConfigurationDlg samples = Open<SampleConfigurationDlg>("Sample Configuration...");
+            ((TextBox[])Field(samples, "sampleBox"))[0].Text = "Film A";
+            samples.AcceptButton.PerformClick();
+            Assert.False(samples.Visible);
+            SimpleResistanceDialog resistance = Open<SimpleResistanceDialog>("Resistance...");
+            ((TextBox[])Field(resistance, "avgTimeBox"))[0].Text = "0.1";
+
+            Measure((Button)Field(resistance, "okButton"));
+
+            Assert.True(Pump(() => DataRows().Length >= 1, 5));
+            Assert.Contains("INFO, SAMPLE1, Film A", File.ReadAllLines(DataFile));
+            Assert.Equal(0, ((ProgressBar)Field(resistance, "measureProgress")).Value);
+        }
+
+        [Fact]
+        public void IVMeasureLogsTheMapFileAndMaskChosenInDataLogging()
+        {
+            File.WriteAllLines("map.qmap", new[] { "Channel1 = 5, 0x2001, 0x01, FLT, Controller T (K)", "Channel2 = 5, 0x2001, 0x01, FLT, Inverted T (K)" });
+            IVDialog iv = Open<IVDialog>("I-V...");
+            Timer chooser = new Timer();
+            chooser.Tick += (s, e) =>
+            {
+                QmapDlg map = Application.OpenForms.OfType<QmapDlg>().SingleOrDefault(f => f.Visible);
+                if (map == null)
+                    return;
+                chooser.Stop();
+                ((TextBox)Field(map, "pathBox")).Text = Path.GetFullPath("map.qmap");
+                map.GetType().GetMethod("ListItems", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(map, null);
+                ((CheckedListBox)Field(map, "itemsBox")).SetItemChecked(1, true);
+                map.AcceptButton.PerformClick();
+            };
+            chooser.Start();
+            ((Button)Field(iv, "dataLoggingButton")).PerformClick();
+
+            Measure((Button)Field(iv, "okButton"));
+
+            object measure = Field(iv, "measure");
+            Assert.Equal(Path.GetFullPath("map.qmap"), measure.GetType().GetProperty("MapFile").GetValue(measure));
+            Assert.Equal(2, measure.GetType().GetProperty("DataMask").GetValue(measure));
+            Assert.True(Pump(() => DataRows().Length >= 1, 5));
+            Assert.Contains(File.ReadAllLines(DataFile), l => l.StartsWith("Time Stamp (sec),Temperature (K),Controller T (K),Inverted T (K),"));
+            Assert.StartsWith("0,300,295.5,", DataRows().Last());
+        }
+
+        [Fact]
+        public void DVDIMeasureFromDialogWritesRowsUntilStopped()
+        {
+            DVDIDialog dvdi = Open<DVDIDialog>("dV/dI...");
+            ((TextBox)Field(dvdi, "tbAvgTime")).Text = "0.5";
+
+            Measure((Button)Field(dvdi, "okButton"), true);
+
+            Assert.True(DataRows().Length >= 1);
+            Assert.Equal(0, ((ProgressBar)Field(dvdi, "measureProgress")).Value);
+            Assert.False((bool)Field(dvdi, "measuring"));
+        }
+
+        [Fact]
+        public void MeasureButtonWaitsWhileItsRequestIsQueued()
+        {
+            Button iv = (Button)Field(Open<IVDialog>("I-V..."), "okButton");
+            Button dvdi = (Button)Field(Open<DVDIDialog>("dV/dI..."), "okButton");
+
+            // The I-V request sets the module up for some seconds; the dV/dI one waits behind it.
+            iv.PerformClick();
+            Application.DoEvents();
+            dvdi.PerformClick();
+            Pump(() => false, 2);
+            Assert.Equal("Measure", dvdi.Text);
+            Assert.False(dvdi.Enabled);
+
+            Assert.True(Pump(() => dvdi.Text == "Stop" && dvdi.Enabled));
+            dvdi.PerformClick();
+            Assert.True(Pump(() => dvdi.Text == "Measure" && dvdi.Enabled && iv.Text == "Measure" && iv.Enabled));
         }
     }
 }
