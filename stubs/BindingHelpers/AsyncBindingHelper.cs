@@ -1,6 +1,7 @@
 // Stand-in for the outside BindingHelpers library that 001_ETOOption's IVDialog and DVDIDialog call:
 // AsyncBindingHelper.GetBinding binds a control property to a source property whose PropertyChanged
 // may be raised on a worker thread; the change reaches the control on the control's own thread.
+using System;
 using System.ComponentModel;
 using System.Windows.Forms;
 
@@ -13,6 +14,9 @@ namespace BindingHelpers
         private readonly string member;
 
         public event PropertyChangedEventHandler PropertyChanged;
+
+        /// <summary>The same change as PropertyChanged; Mono's Binding listens for this one.</summary>
+        public event EventHandler ValueChanged;
 
         private AsyncBindingHelper(Control control, INotifyPropertyChanged source, string member)
         {
@@ -37,12 +41,15 @@ namespace BindingHelpers
 
         private void SourceChanged(object sender, PropertyChangedEventArgs e)
         {
-            if (e.PropertyName != member || PropertyChanged == null)
+            if (e.PropertyName != member)
                 return;
             if (control.InvokeRequired)
                 control.BeginInvoke(new MethodInvoker(() => SourceChanged(sender, e)));
             else
-                PropertyChanged(this, new PropertyChangedEventArgs("Value"));
+            {
+                PropertyChanged?.Invoke(this, new PropertyChangedEventArgs("Value"));
+                ValueChanged?.Invoke(this, EventArgs.Empty);
+            }
         }
     }
 }

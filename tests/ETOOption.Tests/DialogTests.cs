@@ -17,6 +17,7 @@ namespace ETOOption.Tests
         private readonly OptionJobTests fixture = new OptionJobTests();
         private readonly List<string> messages = new List<string>();
         private readonly Timer messageCloser = new Timer();
+        private readonly ETOHost.HostForm host;
 
         private const string DataFile = @"C:\QdVersaLab\Data\ETO\eto_default.dat";
 
@@ -25,7 +26,7 @@ namespace ETOOption.Tests
             // The simulated module; map items of node 5 are read from the stand-in CAN bus.
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "eto-bus.txt"), "bus.txt");
             Environment.SetEnvironmentVariable("CANCOMM_BUS", Path.GetFullPath("bus.txt"));
-            fixture.InstalledHost();
+            host = fixture.InstalledHost();
             messageCloser.Interval = 100;
             messageCloser.Tick += (s, e) =>
             {
@@ -106,6 +107,9 @@ namespace ETOOption.Tests
 
             fixture.MenuItem("Advanced").PerformClick();
             Open<ResistanceMeasurementDlg>("Resistance...");
+
+            host.Close();
+            Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
 
         [Fact]
@@ -151,6 +155,7 @@ namespace ETOOption.Tests
             measure.PerformClick();
             Application.DoEvents();
             Assert.Equal(new[] { "The number of measurements must be an integer value greater than zero.", "Amplitude must be a value greater than zero." }, messages);
+            Assert.Equal("1", count.Text);
             Assert.Equal("Measure", measure.Text);
             Assert.True(measure.Enabled);
             Assert.False((bool)Field(resistance, "measuring"));

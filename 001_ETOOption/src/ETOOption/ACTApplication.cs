@@ -348,6 +348,7 @@ namespace ETOOption
                         if (resistDlg is SimpleResistanceDialog)
                         {
                             resistDlg = new ResistanceMeasurementDlg();
+                            StartForm(resistDlg);
                         }
                     }
                     else
@@ -355,6 +356,7 @@ namespace ETOOption
                         if (resistDlg is ResistanceMeasurementDlg)
                         {
                             resistDlg = new SimpleResistanceDialog();  
+                            StartForm(resistDlg);
                         }
                     }
                 }

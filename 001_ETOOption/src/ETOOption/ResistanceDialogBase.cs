@@ -150,25 +150,28 @@ namespace ETOOption
 
         private void countBox_Validating(object sender, CancelEventArgs e)
         {
-            Refuse(!Validation.IsGTZInt(((TextBox)sender).Text), "The number of measurements must be an integer value greater than zero.", e);
+            Refuse((TextBox)sender, !Validation.IsGTZInt(((TextBox)sender).Text), "The number of measurements must be an integer value greater than zero.");
         }
 
         private void ampBox_Validating(object sender, CancelEventArgs e)
         {
-            Refuse(!Validation.IsGTZero(((TextBox)sender).Text), "Amplitude must be a value greater than zero.", e);
+            Refuse((TextBox)sender, !Validation.IsGTZero(((TextBox)sender).Text), "Amplitude must be a value greater than zero.");
         }
 
         private void avgTimeBox_Validating(object sender, CancelEventArgs e)
         {
-            Refuse(!Validation.IsGTZero(((TextBox)sender).Text), "Averaging time must be a value greater than zero.", e);
+            Refuse((TextBox)sender, !Validation.IsGTZero(((TextBox)sender).Text), "Averaging time must be a value greater than zero.");
         }
 
-        private void Refuse(bool invalid, string message, CancelEventArgs e)
+        /// <summary>
+        /// An invalid value is not taken: the box shows the stored value again.
+        /// </summary>
+        private void Refuse(TextBox box, bool invalid, string message)
         {
             if (invalid)
             {
                 MessageBox.Show(message);
-                e.Cancel = true;
+                box.DataBindings["Text"].ReadValue();
                 valueRefused = true;
             }
         }
@@ -185,8 +188,8 @@ namespace ETOOption
                 measure.AbortMeasure(0);
                 return;
             }
-            // Mono's ValidateChildren reports only the last box's result, so refusals are counted
-            // here.
+            // A refused value does not cancel validation, so that the dialog can always be
+            // closed; the refusals are counted here.
             valueRefused = false;
             ValidateChildren();
             if (valueRefused || !SetRunModes() || measure.CheckSequenceMeasureRunning())
