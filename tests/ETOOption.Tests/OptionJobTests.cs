@@ -175,5 +175,10 @@ namespace ETOOption.Tests
         {
             return LogWindowLines();
         }
+
+        internal ToolStripMenuItem MenuItem(string text)
+        {
+            return OptionItem(text);
+        }
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using ElectricalTransport;
@@ -14,6 +15,7 @@ namespace ETOOption
         private Label moduleLabel;
         private GroupBox measureGroup;
         private RadioButton[] measureSelect;
+        private ListBox dataList;
         private ProgressBar measureProgress;
         private Timer progressTimer;
         private System.Threading.Timer seqCheckTimer;
@@ -33,6 +35,7 @@ namespace ETOOption
             moduleLabel = new Label();
             measureGroup = new GroupBox();
             measureSelect = new RadioButton[names.Length];
+            dataList = new ListBox();
             measureProgress = new ProgressBar();
             progressTimer = new Timer();
             SuspendLayout();
@@ -54,7 +57,10 @@ namespace ETOOption
             measureProgress.Size = new Size(260, 16);
             progressTimer.Interval = 100;
             progressTimer.Tick += progressTimer_Tick;
-            ClientSize = new Size(284, 170);
+            dataList.Location = new Point(12, 166);
+            dataList.Size = new Size(260, 108);
+            ClientSize = new Size(284, 282);
+            Controls.Add(dataList);
             Controls.Add(measureProgress);
             Controls.Add(moduleLabel);
             Controls.Add(measureGroup);
@@ -231,9 +237,32 @@ namespace ETOOption
             actHW.OnTypedReady -= ACTApplication.Instance().grabber.TypedDataWaitingCallback;
         }
 
+        /// <summary>
+        /// The grabber has new data of channel fragmentNo: the console lists the latest value of
+        /// each logged item. Runs on the grabber's thread, so the list is filled on the console's.
+        /// </summary>
         public void DataCallback(uint fragmentNo)
         {
-            throw new NotImplementedException();
+            if (InvokeRequired)
+            {
+                BeginInvoke(new TypedDataRetrievedHandler(DataCallback), fragmentNo);
+                return;
+            }
+            DataGrabber grabber = ACTApplication.Instance().grabber;
+            List<string> values = new List<string>();
+            grabber.GetDataStringList(values);
+            dataList.BeginUpdate();
+            dataList.Items.Clear();
+            dataList.Items.Add(string.Format("Ch. {0:D} data", fragmentNo + 1));
+            string name = null;
+            for (int i = 0; i < values.Count; i++)
+            {
+                if (values[i] != "" && grabber.GetItemName(i, ref name))
+                {
+                    dataList.Items.Add(name + ": " + values[i]);
+                }
+            }
+            dataList.EndUpdate();
         }
 
         /// <summary>
