@@ -300,6 +300,7 @@ Public Class MainForm
         ' The temp directory is only removed after this.
         zip.Save(FileName)
         filesToDelete.ForEach(AddressOf File.Delete)
+        filesToDelete.Clear()
 
         ' Temporary directory no longer needed
         If Directory.Exists(tempDir) Then Directory.Delete(tempDir, True)

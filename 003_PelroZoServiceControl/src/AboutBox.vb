@@ -70,32 +70,23 @@ Public Class AboutBox
   End Sub
 
   Private Sub AboutBox_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-    ' Any failure reading the application's details is shown here instead of reaching the caller.
-    Try
-      With My.Application.Info
-        Text = "About " & .Title
-        ProductLabel.Text = .ProductName
-        VersionLabel.Text = "Version " & .Version.ToString
-        CopyrightLabel.Text = .Copyright
-        CompanyLabel.Text = .CompanyName
-        DetailsTextBox.Text = .Description
-      End With
-    Catch ex As System.Exception
-      MsgBox("Could not read the application details: " & ex.Message, MsgBoxStyle.Exclamation)
-    End Try
+    With My.Application.Info
+      Text = "About " & .Title
+      ProductLabel.Text = .ProductName
+      VersionLabel.Text = "Version " & .Version.ToString
+      CopyrightLabel.Text = .Copyright
+      CompanyLabel.Text = .CompanyName
+      DetailsTextBox.Text = .Description
+    End With
   End Sub
 
   Private Sub DetailsButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles DetailsButton.Click
-    Try
-      Dim details As New System.Text.StringBuilder
-      details.AppendLine(My.Application.Info.DirectoryPath)
-      For Each asm As System.Reflection.Assembly In My.Application.Info.LoadedAssemblies
-        details.AppendLine(asm.GetName.Name & "  " & asm.GetName.Version.ToString)
-      Next
-      DetailsTextBox.Text = details.ToString
-    Catch ex As System.Exception
-      MsgBox("Could not list the application details: " & ex.Message, MsgBoxStyle.Exclamation)
-    End Try
+    Dim details As New System.Text.StringBuilder
+    details.AppendLine(My.Application.Info.DirectoryPath)
+    For Each asm As System.Reflection.Assembly In My.Application.Info.LoadedAssemblies
+      details.AppendLine(asm.GetName.Name & "  " & asm.GetName.Version.ToString)
+    Next
+    DetailsTextBox.Text = details.ToString
   End Sub
 
 End Class
