@@ -5,6 +5,7 @@ using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
 using Xunit;
+using static ETOOption.Tests.OptionJobTests;
 
 namespace ETOOption.Tests
 {
@@ -26,7 +27,7 @@ namespace ETOOption.Tests
             // The simulated module; map items of node 5 are read from the stand-in CAN bus.
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "eto-bus.txt"), "bus.txt");
             Environment.SetEnvironmentVariable("CANCOMM_BUS", Path.GetFullPath("bus.txt"));
-            host = fixture.InstalledHost();
+            host = fixture.Install();
             messageCloser.Interval = 100;
             messageCloser.Tick += (s, e) =>
             {
@@ -53,16 +54,6 @@ namespace ETOOption.Tests
             return type.GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(owner);
         }
 
-        private static bool Pump(Func<bool> done, int seconds = 30)
-        {
-            for (int i = 0; i < seconds * 20 && !done(); i++)
-            {
-                Application.DoEvents();
-                System.Threading.Thread.Sleep(50);
-            }
-            return done();
-        }
-
         /// <summary>
         /// Clicks Measure and follows the button: Stop while the measure runs, Measure again once it
         /// has ended (or, with stop, once Stop has been clicked after the first data row).
@@ -87,7 +78,7 @@ namespace ETOOption.Tests
         private T Open<T>(string item) where T : Form
         {
             messageCloser.Start();
-            fixture.MenuItem(item).PerformClick();
+            fixture.OptionItem(item).PerformClick();
             Application.DoEvents();
             return Application.OpenForms.OfType<T>().Single(f => f.Visible);
         }
@@ -105,7 +96,7 @@ namespace ETOOption.Tests
             Application.OpenForms.OfType<ACTLogDlg>().Last().Visible = false;
             Open<ACTLogDlg>("Event Log");
 
-            fixture.MenuItem("Advanced").PerformClick();
+            fixture.OptionItem("Advanced").PerformClick();
             Open<ResistanceMeasurementDlg>("Resistance...");
 
             host.Close();
@@ -160,19 +151,18 @@ namespace ETOOption.Tests
             Assert.True(measure.Enabled);
             Assert.False((bool)Field(resistance, "measuring"));
 
-            IVDialog iv = Open<IVDialog>("I-V...");
-            TextBox sweeps = (TextBox)Field(iv, "tbSweepCount");
-            sweeps.Text = "-3";
-            iv.ValidateChildren();
-            Assert.Equal("1", sweeps.Text);
-            Assert.Equal("Sweep count must be an integer value greater than zero.", messages.Last());
+            AssertRefused(Open<IVDialog>("I-V..."), "tbSweepCount", "-3", "Sweep count must be an integer value greater than zero.");
+            AssertRefused(Open<DVDIDialog>("dV/dI..."), "tbSteps", "2.5", "Step count must be a non-zero integer value.");
+        }
 
-            DVDIDialog dvdi = Open<DVDIDialog>("dV/dI...");
-            TextBox steps = (TextBox)Field(dvdi, "tbSteps");
-            steps.Text = "2.5";
-            dvdi.ValidateChildren();
-            Assert.Equal("1", steps.Text);
-            Assert.Equal("Step count must be a non-zero integer value.", messages.Last());
+        /// <summary>The dialog's box, given text and validated, shows its stored 1 again after message.</summary>
+        private void AssertRefused(Form dialog, string box, string text, string message)
+        {
+            TextBox field = (TextBox)Field(dialog, box);
+            field.Text = text;
+            dialog.ValidateChildren();
+            Assert.Equal("1", field.Text);
+            Assert.Equal(message, messages.Last());
         }
 
         [Fact]

@@ -1,11 +1,10 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Threading;
 using System.Threading.Tasks;
-using System.Windows.Forms;
 using ETOHost;
 using Xunit;
+using static ETOOption.Tests.OptionJobTests;
 
 namespace ETOOption.Tests
 {
@@ -38,15 +37,6 @@ namespace ETOOption.Tests
             return value;
         }
 
-        private static void Pump(Func<bool> done)
-        {
-            for (int i = 0; i < 600 && !done(); i++)
-            {
-                Application.DoEvents();
-                Thread.Sleep(50);
-            }
-        }
-
         /// <summary>
         /// Runs one resistance reading on channel 1 (amplitude 0.0005 at 17.3 Hz) into a new data file, logging
         /// the .qmap items given, with a module that sends no PDOs (it is polled); returns the data
@@ -59,12 +49,12 @@ namespace ETOOption.Tests
             File.WriteAllLines("map.qmap", qmapItems);
             File.WriteAllLines("run.seq", new[] { "ETODF '" + dataFile + "' 0 Title",
                 "ETOR '" + Path.GetFullPath("map.qmap") + "' 0 3 1 2 0.0005 17.3 1 0 0 0 0 0 0" });
-            HostForm host = option.InstallHardware();
+            HostForm host = option.Install(false);
 
             Task<bool> run = host.RunSequence("run.seq");
             Pump(() => run.IsCompleted);
             Assert.True(run.IsCompleted && run.Result);
-            Pump(() => OptionJobTests.LogLines().Count(l => l == "Ch. 2 DC current setpoint = 0 mA.") == 2);
+            Pump(() => LogWindowLines().Count(l => l == "Ch. 2 DC current setpoint = 0 mA.") == 2);
             string[] lines = { };
             Pump(() => File.Exists(dataFile) && (lines = File.ReadAllLines(dataFile)).SkipWhile(l => l != "[Data]").Skip(3).Any());
             return lines.Last().Split(',');
@@ -74,9 +64,9 @@ namespace ETOOption.Tests
         public void InstallConnectsToModuleAndSetsUpPdos()
         {
             DeclareBus();
-            option.InstallHardware();
+            option.Install(false);
 
-            Assert.Contains("FW Version: 2.1.4", OptionJobTests.LogLines());
+            Assert.Contains("FW Version: 2.1.4", LogWindowLines());
             Assert.Equal("ETO-0042", ACTApplication.Instance().ACTHW.serialNo);
             Assert.Equal(0x193, NodeValue(19, 0x1800, 1, 1));
             Assert.Equal(0x293, NodeValue(19, 0x1801, 1, 1));
@@ -86,9 +76,9 @@ namespace ETOOption.Tests
         public void InstallWithoutModuleLogsFailure()
         {
             DeclareBus("19 ");
-            option.InstallHardware();
+            option.Install(false);
 
-            string[] lines = OptionJobTests.LogLines();
+            string[] lines = LogWindowLines();
             Assert.Contains("Error!  Failed to get ETO module device HW version.", lines);
             Assert.Contains("Error!  ETO module not available.", lines);
         }

@@ -35,20 +35,25 @@ namespace ETOOption.Tests
             Directory.Delete(folder, true);
         }
 
-        private void Install()
+        /// <summary>
+        /// Installs the option in this fixture's folder, in simulation unless told otherwise, also
+        /// for the other job tests; Dispose closes it.
+        /// </summary>
+        internal HostForm Install(bool simulating = true)
         {
-            host = new HostForm(true);
+            host = new HostForm(simulating);
             host.Show();
             Application.DoEvents();
+            return host;
         }
 
-        private ToolStripMenuItem OptionItem(string text)
+        internal ToolStripMenuItem OptionItem(string text)
         {
             ToolStripMenuItem menu = host.MainMenuStrip.Items.OfType<ToolStripMenuItem>().Single(m => m.Text == "ETO");
             return menu.DropDownItems.OfType<ToolStripMenuItem>().Single(m => m.Text == text);
         }
 
-        private static string[] LogWindowLines()
+        internal static string[] LogWindowLines()
         {
             ACTLogDlg logWindow = Application.OpenForms.OfType<ACTLogDlg>().Last();
             Assert.True(logWindow.Visible);
@@ -153,32 +158,15 @@ namespace ETOOption.Tests
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
 
-        /// <summary>
-        /// Installs the option in this fixture's folder for the other job tests; Dispose closes it.
-        /// </summary>
-        internal HostForm InstalledHost()
+        /// <summary>Runs the message loop until done holds or the time is up; returns done.</summary>
+        internal static bool Pump(Func<bool> done, int seconds = 30)
         {
-            Install();
-            return host;
-        }
-
-        /// <summary>For the hardware tests: installs without simulation.</summary>
-        internal HostForm InstallHardware()
-        {
-            host = new HostForm(false);
-            host.Show();
-            Application.DoEvents();
-            return host;
-        }
-
-        internal static string[] LogLines()
-        {
-            return LogWindowLines();
-        }
-
-        internal ToolStripMenuItem MenuItem(string text)
-        {
-            return OptionItem(text);
+            for (int i = 0; i < seconds * 20 && !done(); i++)
+            {
+                Application.DoEvents();
+                Thread.Sleep(50);
+            }
+            return done();
         }
     }
 }

@@ -20,7 +20,7 @@ namespace ETOOption.Tests
 
         public SequenceEditTests()
         {
-            host = fixture.InstalledHost();
+            host = fixture.Install();
         }
 
         public void Dispose()

@@ -3,9 +3,9 @@ using System.IO;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
-using System.Windows.Forms;
 using ETOHost;
 using Xunit;
+using static ETOOption.Tests.OptionJobTests;
 
 namespace ETOOption.Tests
 {
@@ -26,7 +26,7 @@ namespace ETOOption.Tests
 
         public SequenceTests()
         {
-            host = option.InstalledHost();
+            host = option.Install();
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ETOQmapDefault.qmap"), Map);
         }
 
@@ -41,27 +41,17 @@ namespace ETOOption.Tests
             return host.RunSequence("test.seq");
         }
 
-        private static bool Until(Func<bool> condition, int seconds = 30)
-        {
-            for (int i = 0; i < seconds * 20 && !condition(); i++)
-            {
-                Application.DoEvents();
-                Thread.Sleep(50);
-            }
-            return condition();
-        }
-
         /// <summary>Runs the lines as a sequence file; true when every step released the holdoff in time.</summary>
         private bool Run(params string[] lines)
         {
             Task<bool> run = Start(lines);
-            return Until(() => run.IsCompleted) && run.Result;
+            return Pump(() => run.IsCompleted) && run.Result;
         }
 
         /// <summary>The data file's lines once it holds the awaited line (rows are written each second).</summary>
         private static string[] DataLines(string name, string awaited)
         {
-            Until(() => File.Exists(Data + name) && File.ReadAllLines(Data + name).Contains(awaited), 5);
+            Pump(() => File.Exists(Data + name) && File.ReadAllLines(Data + name).Contains(awaited), 5);
             return File.ReadAllLines(Data + name);
         }
 
@@ -132,7 +122,7 @@ namespace ETOOption.Tests
         {
             Assert.True(Run("ETOR '" + Map + "' 0 1" + Settings + " 0"));
 
-            Assert.True(Until(() => File.ReadAllText(Log).Contains("Sequence ended, turning the resistance excitation off."), 5));
+            Assert.True(Pump(() => File.ReadAllText(Log).Contains("Sequence ended, turning the resistance excitation off."), 5));
         }
 
         [Fact]
@@ -207,12 +197,12 @@ namespace ETOOption.Tests
         {
             Task<bool> run = Start("ETODF '" + Data + "a.dat' 0 Abort", "ETOR '" + Map + "' 0 3 100" + Settings + " 0",
                 "ETODVDI '" + Map + "' 0 0 0.001 10 0 0.1 0 1 0 0 0 0 0.002 0 4 50 0", "ETOLC 'done'");
-            Assert.True(Until(() => File.Exists(Data + "a.dat") && Rows(File.ReadAllLines(Data + "a.dat")) > 0));
+            Assert.True(Pump(() => File.Exists(Data + "a.dat") && Rows(File.ReadAllLines(Data + "a.dat")) > 0));
             host.Option.AbortMeasurement(Handle("ETO Resistance"), 0);
-            Assert.True(Until(() => File.ReadAllText(Log).Contains("--dV/dI Setup Complete Starting Measure--")));
+            Assert.True(Pump(() => File.ReadAllText(Log).Contains("--dV/dI Setup Complete Starting Measure--")));
             host.Option.AbortMeasurement(Handle("ETO dVdI"), 0);
 
-            Assert.True(Until(() => run.IsCompleted, 10) && run.Result);
+            Assert.True(Pump(() => run.IsCompleted, 10) && run.Result);
             Assert.True(Rows(DataLines("a.dat", "done")) < 20);
         }
     }

@@ -1,4 +1,5 @@
 using System.Windows.Forms;
+using ElectricalTransport;
 
 namespace ETOOption
 {
@@ -26,6 +27,21 @@ namespace ETOOption
                 Visible = false;
             }
             base.OnFormClosing(e);
+        }
+
+        /// <summary>
+        /// Starts a measurement dialog's run: it logs the map file and mask chosen in qdlg into a
+        /// new data file, which later writes append to.
+        /// </summary>
+        protected static void RunLoggedMeasure(MeasureParamsBase measure, QmapDlg qdlg)
+        {
+            measure.MapFile = qdlg.MapFilePath;
+            measure.DataMask = qdlg.DataMask;
+            ACTApplication app = ACTApplication.Instance();
+            app.logger.RequestNewFile();
+            app.logger.appendToExisting = true;
+            measure.AutoSave = true;
+            measure.RunMeasure();
         }
     }
 }

@@ -151,14 +151,7 @@ namespace ETOOption
             UpdateGain(0);
             UpdateGain(1);
 
-            measure.MapFile = qdlg.MapFilePath;
-			measure.DataMask = qdlg.DataMask;
-            ACTApplication app = ACTApplication.Instance();
-            // A new log file is requested before the run, and later writes append to it.
-            app.logger.RequestNewFile();
-            app.logger.appendToExisting = true;
-			measure.AutoSave = true;
-			measure.RunMeasure();
+            RunLoggedMeasure(measure, qdlg);
 			float est1 = measure[ch];
 			// Example: est1 = 100 at 10 Hz gives est4 = 30 and est = 10 + 70 + 30 = 110. The timer
 			// adds 1 every 500 ms and is capped at Maximum, which drops the fraction.
@@ -166,7 +159,7 @@ namespace ETOOption
 			float est = (float)(est1 * .1 + 70 + est4); //node wait measurements
 			measureProgress.Maximum = (int)est;
 			stopCheckTimer.Enabled = true;
-            app.actConsoleDlg.StartProgressBar(est);
+            ACTApplication.Instance().actConsoleDlg.StartProgressBar(est);
         }
 
 		protected void StopMeasure()

@@ -72,13 +72,7 @@ namespace ETOOption
             this.measure.set_QuadrantEnd(ch, end);
             this.UpdateFrequency();
             this.UpdateGain(ch);
-            this.measure.MapFile = this.qdlg.MapFilePath;
-            this.measure.DataMask = this.qdlg.DataMask;
-            ACTApplication app = ACTApplication.Instance();
-            app.logger.RequestNewFile();
-            app.logger.appendToExisting = true;
-            this.measure.AutoSave = true;
-            this.measure.RunMeasure();
+            RunLoggedMeasure(this.measure, this.qdlg);
             // One step of the bar for each point of the sweep.
             this.measureProgress.Maximum = Math.Max(1, (end - start) * this.measure.get_StepsPerQuadrant(ch));
             this.quadPicker.HideSelect = true;

@@ -197,14 +197,8 @@ namespace ETOOption
                 okButton.Enabled = true;
                 return;
             }
-            measure.MapFile = qdlg.MapFilePath;
-            measure.DataMask = qdlg.DataMask;
-            ACTApplication app = ACTApplication.Instance();
-            app.logger.RequestNewFile();
-            app.logger.appendToExisting = true;
-            measure.AutoSave = true;
             measuring = true;
-            measure.RunMeasure();
+            RunLoggedMeasure(measure, qdlg);
             measureProgress.Value = 0;
             measureProgress.Maximum = Math.Max(1, CountedMeasures(measure.get_MeasureCount));
             stopCheckTimer.Enabled = true;
