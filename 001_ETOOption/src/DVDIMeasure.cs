@@ -17,7 +17,6 @@ partial class DVDIMeasure : MeasureBase
     /// Quadrant the DC offset ramp is currently in. It starts at 0 when RampToStart is set.
     /// </summary>
     private int currentQuadrant;
-    private float fractionalOffset;
     private float DCOffset;
     private bool retrieveSet;
     private bool abortDVDIMeasure = false;
@@ -560,31 +559,7 @@ partial class DVDIMeasure : MeasureBase
             }
             else
             {
-                this.fractionalOffset = (float)this.rampIncrement / (float)this.dvdiParams.get_StepsPerQuadrant(ch);
-
-                float quadrantOffset;
-                // Even quadrants ramp outward from zero and odd quadrants ramp back toward zero.
-                // In quadrant 1, step 1 of 4 gives 1 - 0.25 = 0.75.
-                if (this.currentQuadrant % 2 == 0)
-                {
-                    quadrantOffset = this.fractionalOffset;
-                }
-                else
-                {
-                    quadrantOffset = 1.0f - this.fractionalOffset;
-                }
-                this.fractionalOffset = quadrantOffset;
-                this.dvdiParams.QuadrantOffset = quadrantOffset;
-
-                int sign = -1;
-                // Quadrants 0 and 1 (mod 4) drive positive, quadrants 2 and 3 negative, matching
-                // the fixed offsets chosen in SetMeasureParameters.
-                if (this.currentQuadrant % 4 <= 1)
-                {
-                    sign = -sign;
-                }
-                double dcAmplitude = this.dvdiParams.get_DCAmplitude(ch);
-                this.actHW.SetDCCurrentSetpoint(ch, (float)(this.fractionalOffset * (double)sign * dcAmplitude));
+                this.SetSweepOffset(ch);
                 this.waitMode = ElectricalTransport.WaitMode.BeforeTakeData;
                 this.SignalWait();
             }

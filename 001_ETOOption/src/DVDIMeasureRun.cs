@@ -53,6 +53,7 @@ partial class DVDIMeasure
         measuring[ch] = false;
         MeasurementHandler.Instance.EnqueueMeasureRequest(delegate
         {
+            dvdiParams.CurrentQuadrant = currentQuadrant;
             SetSweepOffset(ch);
             StartMeasure(ch);
         });
@@ -85,6 +86,7 @@ partial class DVDIMeasure
                 rampIncrement = 0;
                 currentQuadrant++;
             }
+            dvdiParams.CurrentQuadrant = currentQuadrant;
             SetSweepOffset(ch);
             waitMode = WaitMode.BeforeTakeData;
         }
@@ -118,16 +120,23 @@ partial class DVDIMeasure
         return true;
     }
 
+    /// <summary>
+    /// Sets the DC offset of the present point, for the sweep and for RequestMeasure's ramp to
+    /// the start quadrant.
+    /// </summary>
     private void SetSweepOffset(int ch)
     {
         int steps = dvdiParams.get_StepsPerQuadrant(ch);
         float fraction = steps > 0 ? (float)rampIncrement / steps : 0f;
+        // Even quadrants ramp outward from zero and odd quadrants ramp back toward zero.
+        // In quadrant 1, step 1 of 4 gives 1 - 0.25 = 0.75.
         if (currentQuadrant % 2 != 0)
         {
             fraction = 1.0f - fraction;
         }
+        // Quadrants 0 and 1 (mod 4) drive positive, quadrants 2 and 3 negative, matching the
+        // fixed offsets chosen in SetMeasureParameters.
         int sign = (currentQuadrant % 4 <= 1) ? 1 : -1;
-        dvdiParams.CurrentQuadrant = currentQuadrant;
         dvdiParams.QuadrantOffset = fraction;
         actHW.SetDCCurrentSetpoint(ch, sign * fraction * dvdiParams.get_DCAmplitude(ch));
     }

@@ -5,23 +5,18 @@
 /// </summary>
 partial class QDCanFloatValRetriever
 {
-    protected bool inverted;
-
     public QDCanFloatValRetriever(int node, int index, int subindex, bool inverted)
     {
         pQdCan = QdCan.Instance();
         mNode = node;
         mIndex = index;
         mSubindex = subindex;
-        this.inverted = inverted;
         Operational = !inverted;
     }
 }
 
 partial class QDCanLongValRetriever
 {
-    protected bool inverted;
-
     public QDCanLongValRetriever(int node, int index, int subindex, int type, bool inverted)
     {
         pQdCan = QdCan.Instance();
@@ -29,18 +24,14 @@ partial class QDCanLongValRetriever
         mIndex = index;
         mSubindex = subindex;
         mType = type;
-        this.inverted = inverted;
         Operational = !inverted;
     }
 }
 
 internal partial class UnindexedDoubleRetriever
 {
-    protected bool inverted;
-
     public UnindexedDoubleRetriever(bool inverted, DelegateGetUnindexedDouble getter)
     {
-        this.inverted = inverted;
         Operational = !inverted;
         getMethod = getter;
     }

@@ -84,6 +84,12 @@ static value_t *find(int node, int index, int sub)
     return NULL;
 }
 
+/* ok when h is the open board's handle, else R_INVHNDL: the answer of the calls that only check the handle. */
+static short on_board(uint16_t h, short ok)
+{
+    return board && h == board ? ok : R_INVHNDL;
+}
+
 /* SDO transfer: answers as a device would, with an abort code in cnf when the object is missing. */
 static short sdo(uint16_t h, int node, int index, int sub, uint8_t *cnf, value_t **v)
 {
@@ -118,12 +124,12 @@ void QD_ReleaseBoard(uint16_t boardhdl)
 
 short QD_InitInterface(uint16_t boardhdl, uint8_t baudtable, uint8_t baudrate)
 {
-    return boardhdl == board && board ? R_OK : R_INVHNDL;
+    return on_board(boardhdl, R_OK);
 }
 
 short QD_AddNode(uint16_t boardhdl, uint8_t node_no, uint16_t profil, uint16_t dev_type, uint16_t guardtime, uint16_t lifetime)
 {
-    return boardhdl == board && board ? R_OK : R_INVHNDL;
+    return on_board(boardhdl, R_OK);
 }
 
 short QD_SearchNode(uint16_t boardhdl, uint8_t node_no)
@@ -132,7 +138,7 @@ short QD_SearchNode(uint16_t boardhdl, uint8_t node_no)
     return node_no < 128 && nodes[node_no] ? R_OK : R_NO_NODE;
 }
 
-short QD_DeleteNode(uint16_t boardhdl, uint8_t node_no) { return QD_AddNode(boardhdl, node_no, 0, 0, 0, 0); }
+short QD_DeleteNode(uint16_t boardhdl, uint8_t node_no) { return on_board(boardhdl, R_OK); }
 short QD_SetOperational(uint16_t boardhdl, uint8_t node_no) { return QD_SearchNode(boardhdl, node_no); }
 short QD_SetPreOperational(uint16_t boardhdl, uint8_t node_no) { return QD_SearchNode(boardhdl, node_no); }
 
@@ -164,7 +170,7 @@ double QD_TimeStamp(void)
 
 short QD_DefineCallbacks(uint16_t boardhdl, callback_t rx_pdo, callback_t emergency, callback_t net_event, callback_t sync)
 {
-    return QD_InitInterface(boardhdl, 0, 0);
+    return on_board(boardhdl, R_OK);
 }
 
 short QD_CreatePDO(uint16_t boardhdl, uint8_t node_no, uint8_t pdo_no, uint16_t pdo_type, uint16_t mode, uint16_t length,
@@ -175,15 +181,15 @@ short QD_CreatePDO(uint16_t boardhdl, uint8_t node_no, uint8_t pdo_no, uint16_t 
 
 short QD_ReadPDOEx(uint16_t boardhdl, uint8_t *node_no, uint8_t *pdo_no, uint8_t *rxlen, uint8_t *p_rxdat, double *timestamp)
 {
-    return boardhdl == board && board ? R_EMPTY : R_INVHNDL;
+    return on_board(boardhdl, R_EMPTY);
 }
 
 short QD_GetEmergencyObj(uint16_t boardhdl, uint8_t *node_no, uint16_t *err_value, uint8_t *err_register, uint8_t *p_err_data)
 {
-    return QD_ReadPDOEx(boardhdl, NULL, NULL, NULL, NULL, NULL);
+    return on_board(boardhdl, R_EMPTY);
 }
 
 /* Sync object (called by the option's driver wrapper): accepted, no sync message is simulated. */
-short QD_DefSyncObj(uint16_t boardhdl, uint16_t period, uint16_t window) { return QD_InitInterface(boardhdl, 0, 0); }
-short QD_EnableSync(uint16_t boardhdl, uint16_t count) { return QD_InitInterface(boardhdl, 0, 0); }
-short QD_DisableSync(uint16_t boardhdl) { return QD_InitInterface(boardhdl, 0, 0); }
+short QD_DefSyncObj(uint16_t boardhdl, uint16_t period, uint16_t window) { return on_board(boardhdl, R_OK); }
+short QD_EnableSync(uint16_t boardhdl, uint16_t count) { return on_board(boardhdl, R_OK); }
+short QD_DisableSync(uint16_t boardhdl) { return on_board(boardhdl, R_OK); }
