@@ -555,7 +555,7 @@ partial class DVDIMeasure : MeasureBase
                 this.rampIncrement = 0;
                 this.currentQuadrant++;
                 this.dvdiParams.CurrentQuadrant = this.currentQuadrant;
-                this.actHW.RequestMeasure(ch);
+                this.RequestMeasure();
             }
             else
             {
