@@ -125,17 +125,18 @@ internal class ACT_SimHW : ACT_HWBase
             if (rwh != null)
                 rwh.Unregister(null);
         }
-        else
+        else if (System.Threading.Monitor.TryEnter(state))
         {
             // timed out, call simulation task body, then restart timeout
             ((ACTSimTaskInfo)state).parent.UpdateSimVars();
-            // Timed out is the normal tick, once per 1000 ms timeout. The values advance first and
+            // Timed out is the normal tick, once per 1000 ms timeout; a tick that comes while the
+            // previous one still delivers its readings is skipped. The values advance first and
             // then the ready callbacks of both channels fire with a fresh, zero-initialised
             // packet, so listeners read the already-stepped values.
             TxPDO_Type RxPDO = new TxPDO_Type(0);
             ((ACTSimTaskInfo)state).parent.Ch1ReadyCallback(ref RxPDO);
             ((ACTSimTaskInfo)state).parent.Ch2ReadyCallback(ref RxPDO);
-
+            System.Threading.Monitor.Exit(state);
         }
     }
 

@@ -561,10 +561,19 @@ internal partial class IVMeasure : MeasureBase
 
     /// <summary>
     /// Setting the event first makes the pending timeout callback unregister instead of aborting.
-    /// The handler removes itself, so a later ready event cannot run cleanup twice.
+    /// Only the first reading of the measuring channel ends the run; the other channel's readings
+    /// and readings that come while an earlier one is still handled are left alone.
     /// </summary>
     private void MeasureReadyCallback(uint channel)
     {
+        lock (this.measuring)
+        {
+            if (!this.measuring[channel & 1])
+            {
+                return;
+            }
+            this.measuring[channel & 1] = false;
+        }
         this.signalTimeoutThreadEvent.Set();
         this.grabber.Datacount = 1;
         this.actHW.OnTypedReady -= new TypedDataReadyDelegate(this.MeasureReadyCallback);

@@ -126,13 +126,20 @@ namespace ETOOption.Tests
         }
 
         [Fact]
-        public void IVMeasureWritesRowAndReleasesHoldoff()
+        public void IVMeasureOnEitherChannelWritesOneRowAndReleasesHoldoffOnce()
         {
-            Assert.True(Run("ETODF '" + Data + "iv.dat' 0 IV", "ETOIV '" + Map + "' 0 0 0.001 10 0 1 0 1 0 0 0 0 0", "ETOLC 'done'"));
+            // Each I-V run ends once, on its own channel's reading, so the dV/dI step after them
+            // runs on the channel its CH field names (2) and stores its rows.
+            Assert.True(Run("ETODF '" + Data + "iv.dat' 0 IV", "ETOIV '" + Map + "' 0 0 0.001 10 0 1 0 1 0 0 0 0 0", "ETOLC 'ch1'",
+                "ETOIV '" + Map + "' 0 1 0.001 10 0 1 0 1 0 0 0 0 0", "ETOLC 'ch2'",
+                "ETODVDI '" + Map + "' 0 1 0.001 10 0 0.1 0 1 0 0 0 0 0.002 0 1 1 0", "ETOLC 'done'"));
 
-            string[] lines = DataLines("iv.dat", "done");
-            Assert.True(Rows(lines) >= 1);
-            Assert.Equal("done", lines.Last());
+            string[] data = DataLines("iv.dat", "done").SkipWhile(l => l != "[Data]").Skip(3).ToArray();
+            Assert.Equal(new[] { "row", "ch1", "row", "ch2" }, data.Take(4).Select(l => l.StartsWith(Row) ? "row" : l));
+            Assert.True(Rows(data.Skip(4).ToArray()) >= 2);
+            string[] log = File.ReadAllLines(Log);
+            Assert.Equal(2, log.Count(l => l.EndsWith("--IV Measure Disabling Output--")));
+            Assert.EndsWith("Ch. 2 wiring = 4-wire.", log.Last(l => l.Contains("wiring")));
         }
 
         [Fact]
