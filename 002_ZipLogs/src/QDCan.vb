@@ -7,7 +7,7 @@ Friend Class QdCan
     Public BrdHandle As Short
     Private Const CC_SDO_Num As Byte = 1
     Private Shared ThisInstance As QdCan
-    Private NodeAdded(64) As Boolean
+    Private NodeAdded(127) As Boolean
     Public Delegate Sub MyDoEventsDelegate()
     Public MyDoEventsMethod As MyDoEventsDelegate = Nothing
     Private iIsSimulating As Boolean = False
@@ -74,7 +74,7 @@ Friend Class QdCan
 
     End Function
     ''' <summary>
-    ''' NodeAdded has indexes 0 to 64, so a node ID outside that range throws. Because TestNode
+    ''' NodeAdded has indexes 0 to 127, the CANopen node IDs. Because TestNode
     ''' throws instead of returning False, a node that fails is never marked and is tried again on
     ''' the next call.
     ''' </summary>
@@ -255,7 +255,7 @@ Friend Class QdCan
                 sdoData = sdoData.Take(dataLen).ToArray
             End If
 
-            Array.Reverse(sdoData)
+            sdoData = Enumerable.Reverse(sdoData).ToArray
         End If
 
         ' Fixed-size types need exactly their length after the offset, so a 4-byte reply read as
@@ -550,9 +550,9 @@ Friend Class QdCan
                         String.Format("GetValueFromDomain returned error: reading past end of data (offset: {0}, length: {1}, source data length: {2})", _
                                     startOffset, lenType, sdoData.Length))
         End If
-        ' ReDim Preserve builds a new array, so the caller's array is unchanged. With a variable
-        ' type and length 0, only startOffset bytes are kept, which leaves nothing to convert.
-        If LengthOfCANType(valType) = 0 Then
+        ' ReDim Preserve builds a new array, so the caller's array is unchanged. The data is cut
+        ' to the value's end; a variable type with length 0 keeps all data after startOffset.
+        If lenType > 0 Then
             'if type is band or unknown, copy data to new array
             'if unknown type, we want to preserve the size of the internal array data structure
             'otherwise the callor of Read_SDO might not get data total that they want

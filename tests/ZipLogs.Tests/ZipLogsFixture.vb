@@ -26,6 +26,7 @@ Public MustInherit Class ZipLogsFixture
         Directory.CreateDirectory(WorkDir)
         Directory.SetCurrentDirectory(WorkDir)
         Environment.SetEnvironmentVariable("CANCOMM_BUS", Nothing)
+        GetType(QdCan).GetField("ThisInstance", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         AddHandler Closer.Tick, AddressOf CloseModalWindows
         Closer.Start()
     End Sub
@@ -60,9 +61,8 @@ Public MustInherit Class ZipLogsFixture
         File.Copy(Path.Combine(Tools, "Versions.exe"), systemPath & "Tools\Versions.exe")
     End Sub
 
-    ''' <summary>Starts MainForm as the program does, with the CAN driver opened anew.</summary>
+    ''' <summary>Starts MainForm as the program does; the CAN driver opens anew at its first use in a test.</summary>
     Protected Function StartForm() As MainForm
-        GetType(QdCan).GetField("ThisInstance", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Form = New MainForm
         Form.Show()
