@@ -136,21 +136,21 @@ Module EmergencyReader
                 byteNum = CType(1, Byte)
             End If
             ' Placeholders are consumed in text order, each from the next bytes: 2 for the short
-            ' forms, 4 for the long and float forms. For a FIFO text "%d then %f", %d reads bytes
-            ' 4 to 5 and %f reads bytes 6 to 9.
+            ' forms, 4 for the long and float forms, and each replaces only its own occurrence.
+            ' For a FIFO text "%d then %f", %d reads bytes 4 to 5 and %f reads bytes 6 to 9.
             For Each matchStr As Match In Regex.Matches(emcy.ErrorString, "(%d|%u|%x|%ld|%lu|%lx|%f|%g|%e)")
                 Select Case matchStr.Value
                     Case "%d", "%u", "%x"
-                        emcy.ErrorString = emcy.ErrorString.Replace(matchStr.Value, _
-                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.S16, 0, False), String))
+                        emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
+                                        Format(invar.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%d", TCanType.S16, TCanType.U16), 0, False), If(matchStr.Value = "%x", "x", "")), 1)
                         byteNum = CType(byteNum + CType(2, Byte), Byte)
                     Case "%ld", "%lu", "%lx"
-                        emcy.ErrorString = emcy.ErrorString.Replace(matchStr.Value, _
-                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.S32, 0, False), String))
+                        emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
+                                        Format(invar.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%ld", TCanType.S32, TCanType.U32), 0, False), If(matchStr.Value = "%lx", "x", "")), 1)
                         byteNum = CType(byteNum + CType(4, Byte), Byte)
                     Case "%f", "%g", "%e"
-                        emcy.ErrorString = emcy.ErrorString.Replace(matchStr.Value, _
-                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.F32, 0, False), String))
+                        emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
+                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.F32, 0, False), String), 1)
                         byteNum = CType(byteNum + CType(4, Byte), Byte)
                 End Select
             Next
