@@ -202,6 +202,7 @@ Public Class MainForm
                 AddNewestFileInDirectoryWithExtension("C:\QDLogs\PackageListings", "*.pkglist", zip, SystemName)
             Catch ex As FileNotFoundException
                 e.Cancel = True
+                zip.Dispose()
                 Exit Sub
             End Try
         End If
@@ -299,6 +300,7 @@ Public Class MainForm
         ' Temp files must still exist here because the zip reads the added files when it is saved.
         ' The temp directory is only removed after this.
         zip.Save(FileName)
+        zip.Dispose()
         filesToDelete.ForEach(AddressOf File.Delete)
         filesToDelete.Clear()
 
@@ -320,13 +322,18 @@ Public Class MainForm
             MsgBox(String.Format("Failed to locate Versions tool. It should be located at {0}Tools\", SystemPath), 0 & 48, "Error")
             'reset the status labels
             updateStatusText(" ", " ")
+        ElseIf e.Error IsNot Nothing Then
+            ' A failed run (e.g. the zip could not be saved) wrote no output file: it stops the
+            ' SROM worker as above and shows the error in place of the output file.
+            bg_SROM.CancelAsync()
+            updateStatusText("Failed to create zip file: " & e.Error.Message, "none", True)
         Else
             updateStatusText("Output written to " & vbNewLine & FileName, "none")
         End If
 
         btnMakeZip.Enabled = True
         gbZip.Enabled = True
-        btnExploreToFile.Enabled = True
+        btnExploreToFile.Enabled = e.Error Is Nothing
     End Sub
 #End Region
 

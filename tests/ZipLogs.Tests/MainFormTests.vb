@@ -107,6 +107,16 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub ZipThatCannotBeWrittenGivesTheErrorAndNoBrowse()
+        Dim f As MainForm = StartDynaCool()
+        File.WriteAllText("C:\QDLogs\ZipLogs\", "")
+        f.cbIncludeSW.Checked = False
+        MakeZip()
+        Assert.StartsWith("Failed to create zip file: ", f.status_Label.Text)
+        Assert.False(f.btnExploreToFile.Enabled)
+    End Sub
+
+    <Fact>
     Public Sub FirmwareBoxFollowsSoftwareBox()
         Dim f As MainForm = StartDynaCool()
         f.cbIncludeSW.Checked = False
