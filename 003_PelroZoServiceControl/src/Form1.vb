@@ -296,7 +296,7 @@ Public Class Form1
         TemperatureSC.Refresh()
         TemperatureServiceStatus = TemperatureSC.Status
         TemperatureServiceFound = True
-      Catch ex As InvalidOperationException
+      Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TemperatureSC Is Nothing
         TemperatureServiceFound = False
       Catch ex As Exception
 
@@ -308,7 +308,7 @@ Public Class Form1
         MagnetSC.Refresh()
         MagnetServiceStatus = MagnetSC.Status
         MagnetServiceFound = True
-      Catch ex As InvalidOperationException
+      Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse MagnetSC Is Nothing
         MagnetServiceFound = False
       Catch ex As Exception
 
@@ -320,7 +320,7 @@ Public Class Form1
         CryostatSC.Refresh()
         CryostatServiceStatus = CryostatSC.Status
         CryostatServiceFound = True
-      Catch ex As InvalidOperationException
+      Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse CryostatSC Is Nothing
         CryostatServiceFound = False
       Catch ex As Exception
 
@@ -493,6 +493,8 @@ Public Class Form1
 
     MyIcon = System.Drawing.Icon.FromHandle(MyBitmap.GetHicon)
     TrayIcon.Icon = MyIcon
+    g.Dispose()
+    MyBitmap.Dispose()
 
     ' Set the tool tip text. If there are too many characters (> 63) then cause a Exception.
     '  When this Exception is raised clear the tool tip text.
