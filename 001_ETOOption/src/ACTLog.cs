@@ -54,14 +54,19 @@ public class ACTLog : IDisposable
 
 	private void ReleaseResources()
 	{
+		// Logging stops before the file name is cleared, and the event ends the wait, so no later
+		// callback writes with a null file name.
+		Monitor.Enter(this);
+		loggingEnabled = false;
+		Monitor.Exit(this);
 		fileName = null;
 		tempFileName = null;
 		loggerForm = null;
-		signalThreadEvent = null;
 		if (signalThreadEvent != null)
 		{
 			signalThreadEvent.Set();
 		}
+		signalThreadEvent = null;
 	}
 
 	/// <summary>
@@ -268,7 +273,14 @@ public class ACTLog : IDisposable
 	{
 		Monitor.Enter(logItems);
 		signalThreadEvent = null;
+		// A message queued after the drain set the event found this wait still registered, so
+		// it is written here.
+		bool isMore = logItems.Count > 0;
 		Monitor.Exit(logItems);
+		if (isMore)
+		{
+			WriteLogItems();
+		}
 	}
 
 	/// <summary>
