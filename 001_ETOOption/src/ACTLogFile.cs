@@ -289,7 +289,7 @@ public class ACTLogFile : LogFile
 			}
 
 
-			// VerifyFileFormat and NewFileName read fileName, which holds datafilePath only once
+			// VerifyFileFormat and NewFileName are given datafilePath, as fileName holds it only once
 			// the lock is off.
 			var fileInformation = new FileInfo(datafilePath);
 			if (fileInformation.Exists && append)
@@ -297,11 +297,18 @@ public class ACTLogFile : LogFile
 
 				// Rows are appended only to an existing file that passes the format check. A
 				// failing file is reported, the previous name is restored, and false is returned.
-				if (VerifyFileFormat())
+				if (VerifyFileFormat(datafilePath))
 				{
 					var logMessage = "Appending to datafile: " + datafilePath;
 					LogMessageItem?.Invoke(0, logMessage);
-					headerWritten = true;
+					if (!lockFilenameChange)
+					{
+						headerWritten = true;
+					}
+					else
+					{
+						pendingHeaderWritten = true;
+					}
 					writeStatus = true;
 				}
 				else
@@ -331,7 +338,7 @@ public class ACTLogFile : LogFile
 					LogMessageItem?.Invoke(0, logMessage);
 					// "C:\d\run.dat" becomes "C:\d\run_00001.dat", or the first higher number not
 					// yet on disk.
-					var newFileName = NewFileName(fileName, ".dat");
+					var newFileName = NewFileName(datafilePath, ".dat");
 					if (!lockFilenameChange)
 					{
 						fileName = newFileName;
@@ -449,9 +456,9 @@ public class ACTLogFile : LogFile
 	/// TRANSPORT OPTION" comes before "[Data]", ignoring case. Any exception, such as a missing
 	/// file or a line shorter than the text compared, gives false.
 	/// </summary>
-	private bool VerifyFileFormat()
+	private bool VerifyFileFormat(string path)
 	{
-		StreamReader inputStream;
+		StreamReader inputStream = null;
 		string nextLine, findString;
 		var verifyStatus = false;
 
@@ -459,9 +466,10 @@ public class ACTLogFile : LogFile
 		try
 		{
 			Monitor.Enter(itemListQueue);
-			inputStream = new StreamReader(fileName);
 			try
 			{
+				// Opened inside the try, so the lock is released when the file cannot be opened.
+				inputStream = new StreamReader(path);
 				nextLine = inputStream.ReadLine().ToUpper();
 				if (nextLine == "[HEADER]")
 				{

@@ -146,6 +146,8 @@ public class LogFile : System.ComponentModel.INotifyPropertyChanged
 			// The dataBlock lock is held through the file write, so AddDataList callers wait for
 			// it.
 			Monitor.Enter(dataBlock);
+			// Opened before any row is taken: rows stay queued when the file cannot be opened.
+			outputStream = new StreamWriter(fileName, true);
 			while (dataBlock.Count > 0)
 			{
 				theData = dataBlock.Dequeue();
@@ -163,7 +165,6 @@ public class LogFile : System.ComponentModel.INotifyPropertyChanged
 				theLine = "";
 			}
 
-			outputStream = new StreamWriter(fileName, true);
 			while (temp.Count > 0)
 			{
 				theLine = temp.Dequeue();
@@ -171,8 +172,12 @@ public class LogFile : System.ComponentModel.INotifyPropertyChanged
 			}
 
 			outputStream.Close();
-			Monitor.Exit(dataBlock);
 			writeCompleted = true;
+		}
+		catch (IOException)
+		{
+			// For example a file locked by another program: false, and the rows are written
+			// with the next ones.
 		}
 		finally
 		{
@@ -180,6 +185,7 @@ public class LogFile : System.ComponentModel.INotifyPropertyChanged
 			{
 				outputStream.Dispose();
 			}
+			Monitor.Exit(dataBlock);
 		}
 
 		return writeCompleted;

@@ -3,6 +3,7 @@ using System.IO;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
+using System.Windows.Forms;
 using ETOHost;
 using Xunit;
 using static ETOOption.Tests.OptionJobTests;
@@ -79,6 +80,47 @@ namespace ETOOption.Tests
             string[] second = DataLines("run_00001.dat", "b");
             Assert.Contains("TITLE, Second", second);
             Assert.Equal("b", second.Last());
+        }
+
+        [Fact]
+        public void DatafileLockedByAnotherProgramKeepsItsRowsUntilReleased()
+        {
+            Assert.True(Run("ETODF '" + Data + "l.dat' 0 L", "ETOLC 'a'"));
+            DataLines("l.dat", "a");
+            using (System.Windows.Forms.Timer closer = new System.Windows.Forms.Timer { Interval = 100 })
+            using (new FileStream(Data + "l.dat", FileMode.Open, FileAccess.ReadWrite, FileShare.None))
+            {
+                // The append check cannot read the file, so a message box calls its format incorrect and
+                // the step keeps the file; the row's write meets the lock.
+                closer.Tick += (s, e) => Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList().ForEach(f => f.Close());
+                closer.Start();
+                Assert.True(Run("ETODF '" + Data + "l.dat' 1 L", "ETOLC 'b'"));
+                Thread.Sleep(1500);
+            }
+
+            Assert.True(Run("ETOLC 'c'"));
+            Assert.Equal(new[] { "a", "b", "c" }, DataLines("l.dat", "c").SkipWhile(l => l != "[Data]").Skip(3));
+        }
+
+        [Fact]
+        public void DatafileRequestedWhileNameIsLockedTakesEffectOnUnlock()
+        {
+            // The name is locked as while an I-V or dV/dI sweep runs; each request waits 3 s for the unlock.
+            Assert.True(Run("ETODF '" + Data + "b.dat' 0 B", "ETOLC 'b'", "ETODF '" + Data + "a.dat' 0 A", "ETOLC 'a'"));
+            DataLines("a.dat", "a");
+            ACTLogFile logger = ACTApplication.Instance().logger;
+
+            logger.LockFilenameChange = true;
+            Assert.True(logger.StartDatafileWrite(Data + "b.dat", "B", true));
+            logger.LockFilenameChange = false;
+            Assert.True(Run("ETOLC 'appended'"));
+            Assert.Equal(new[] { "b", "appended" }, DataLines("b.dat", "appended").SkipWhile(l => l != "[Data]").Skip(3));
+
+            logger.LockFilenameChange = true;
+            Assert.True(logger.StartDatafileWrite(Data + "a.dat", "New", false));
+            logger.LockFilenameChange = false;
+            Assert.True(Run("ETOLC 'new'"));
+            Assert.Equal("new", DataLines("a_00001.dat", "new").Last());
         }
 
         [Fact]
