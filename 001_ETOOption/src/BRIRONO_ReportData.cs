@@ -134,8 +134,8 @@ public class DataGrabber : IDisposable
 
     /// <summary>
     /// Signals the background wait and blocks the caller, polling every 100 ms, until WaitProc has
-    /// finished a Grabem pass and set getComplete. Does nothing when no wait is registered, because
-    /// Grabbing has never been set above zero.
+    /// finished a Grabem pass and set getComplete, or grabbing has stopped and so cleared the event.
+    /// Does nothing when no wait is registered, because Grabbing has never been set above zero.
     /// </summary>
     public void DataWaitingCallback()
     {
@@ -150,7 +150,7 @@ public class DataGrabber : IDisposable
                 do
                 {
                     Thread.Sleep(100);
-                } while (!getComplete);
+                } while (!getComplete && signalThreadEvent == wait);
             }
         }
 
@@ -202,7 +202,7 @@ public class DataGrabber : IDisposable
                         do
                         {
                             Thread.Sleep(100);
-                        } while (!getComplete);
+                        } while (!getComplete && signalThreadEvent == wait);
                     }
                 }
 
@@ -274,8 +274,8 @@ public class DataGrabber : IDisposable
 
                 idx = retriever.Count;
 
-                // Here anything that is not a long or float retriever is cast to
-                // DoubleValRetriever.
+                // As in AddNamedItem, anything that is not a long, float or double retriever is
+                // cast to StringValRetriever.
                 if (item is LongValRetriever)
                 {
                     (item as LongValRetriever).Setter = SetInbuffItem;
@@ -286,9 +286,14 @@ public class DataGrabber : IDisposable
                     (item as FloatValRetriever).Setter = SetInbuffItem;
                     type = (int)NamedLogItem.ValTypes.f_Val;
                 }
-                else {
+                else if (item is DoubleValRetriever)
+                {
                     (item as DoubleValRetriever).Setter = SetInbuffItem;
                     type = (int)NamedLogItem.ValTypes.d_Val;
+                }
+                else {
+                    (item as StringValRetriever).Setter = SetInbuffItem;
+                    type = (int)NamedLogItem.ValTypes.s_Val;
                 };
 
                 retriever[(int)index] = item;
@@ -484,7 +489,7 @@ public class DataGrabber : IDisposable
         }
     }
 
-	public bool GetDataItem(string name, string sVal)
+	public bool GetDataItem(string name, ref string sVal)
     {
         bool bRet = false;
         int type, idx;
@@ -499,7 +504,7 @@ public class DataGrabber : IDisposable
                 type = outBuff[idx].type;
             };
             if (type == (sbyte)NamedLogItem.ValTypes.s_Val)
-            { bRet = GetDataItem(idx, sVal); };
+            { bRet = GetDataItem(idx, ref sVal); };
         }
         return bRet;
     }
@@ -562,7 +567,7 @@ public class DataGrabber : IDisposable
 	/// Returns the item's goodValue flag. It returns false for an index past the buffer or for a
 	/// different stored type.
 	/// </summary>
-	public bool GetDataItem(int index, string sVal)
+	public bool GetDataItem(int index, ref string sVal)
     {
         bool bRet = true;
         lock (outBuff)
@@ -712,11 +717,12 @@ public class DataGrabber : IDisposable
 
     public bool GetDataStringLists(Queue<List<string>> dataLists)
     {
+        // Locks on the same object as CopyBuffer, so a row cannot be enqueued while the queue
+        // is being drained; the lock taken is the one released, even if the buffers are resized.
+        NamedLogItem[] lockedBuff = outBuff;
         try
         {
-            // Locks on the same object as CopyBuffer, so a row cannot be enqueued while the queue
-            // is being drained.
-            Monitor.Enter(outBuff);
+            Monitor.Enter(lockedBuff);
             while (dataQueue.Count > 0)
             {
                 dataLists.Enqueue(dataQueue.Dequeue());
@@ -724,7 +730,7 @@ public class DataGrabber : IDisposable
         }
         finally
         {
-            Monitor.Exit(outBuff);
+            Monitor.Exit(lockedBuff);
         }
         return true;
     }
@@ -753,13 +759,11 @@ public class DataGrabber : IDisposable
                 }
                 else
                 {
-                    // Every item after the first is preceded by a comma, and a non-operational
-                    // item adds one more comma.
+                    // Every item after the first is preceded by a comma; a non-operational item
+                    // leaves its field blank.
                     if (i > 0) data = string.Format("{0:G},", data);
 
-                    if (!retriever[i].Operational)
-                    { data = string.Format("{0:G},", data); }
-                    else
+                    if (retriever[i].Operational)
                     {
                         NamedLogItem item = outBuff[i];
                         type = item.type;
@@ -1106,6 +1110,8 @@ public class DataGrabber : IDisposable
     [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()]
     protected virtual void Dispose(bool disposing)
     {
+        // Ends the wait first, so no later timeout grabs into the released buffers.
+        KillGrabbing();
         if (disposing)
         {
             DisposeManaged();

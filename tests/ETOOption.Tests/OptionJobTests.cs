@@ -158,6 +158,22 @@ namespace ETOOption.Tests
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
         }
 
+        [Fact]
+        public void DisposedGrabberStopsGrabbing()
+        {
+            // Disposed while its thread-pool wait is registered: a later timeout would grab into
+            // the released buffers and throw on a pool thread.
+            int grabs = 0;
+            DataGrabber grabber = new DataGrabber();
+            grabber.Period = 100;
+            grabber.retrievedHandler += () => grabs++;
+            Assert.True(Pump(() => grabs > 0, 2));
+
+            grabber.Dispose();
+
+            Assert.False(grabber.Grabbing);
+        }
+
         /// <summary>Runs the message loop until done holds or the time is up; returns done.</summary>
         internal static bool Pump(Func<bool> done, int seconds = 30)
         {

@@ -124,6 +124,19 @@ namespace ETOOption.Tests
         }
 
         [Fact]
+        public void GrabberDataStringHasOneFieldPerItem()
+        {
+            DataGrabber grabber = ACTApplication.Instance().grabber;
+            // With time stamp and temperature off too, every field is blank.
+            grabber.set_ItemLogging(0, false);
+            grabber.set_ItemLogging(1, false);
+            string data = null;
+
+            Assert.True(grabber.GetDataString(ref data, true));
+            Assert.Equal(new string(',', grabber.ItemsLogging.Count - 1), data);
+        }
+
+        [Fact]
         public void CommentCommandWritesCommentRow()
         {
             Assert.True(Run("ETODF '" + Data + "c.dat' 0 Comments", "ETOLC 'sample mounted'"));
