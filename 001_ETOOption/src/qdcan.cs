@@ -326,8 +326,12 @@ public partial class QdCan : IDisposable
     /// </summary>
     void ClearEmergenciesAndPdos()
     {
+        Monitor.Enter(emergencyQueue);
         emergencyQueue.Clear();
+        Monitor.Exit(emergencyQueue);
+        Monitor.Enter(pdoQueue);
         pdoQueue.Clear();
+        Monitor.Exit(pdoQueue);
         nodeSimMode = null;
         _instance = null;
     }

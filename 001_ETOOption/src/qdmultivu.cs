@@ -54,7 +54,7 @@ public partial class QdMultiVu : IDisposable
     /// </summary>
     void tr ()
     {
-      while (Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
+      while (objVersaLab != null && Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
       objTypeVersaLab = null;
     }
@@ -69,7 +69,7 @@ public partial class QdMultiVu : IDisposable
     }
     void ts ()
     {
-      while (Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
+      while (objVersaLab != null && Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
       objTypeVersaLab = null;
     }
@@ -392,6 +392,8 @@ public partial class QdMultiVu : IDisposable
 		//Send GETDAT WITH VALUE
 		SendPpmsCommand("GETDAT? " + tworesult.ToString(), ref readMsg, ref writeMsg , 0, 0.0);
 		
+		if (readMsg == "")
+			return 1;
 		// parse out results, delimiting by comma and space
 		 remtempParse = readMsg.Substring(0,readMsg.Length - 1).Split(delimitChars); 
 		Converter<string, double> convertToDoubleagain = Double.Parse;

@@ -79,10 +79,10 @@ namespace ETOOption
         private void DeactivateApp()
         {
             // stop the grabber thread
-            grabber.KillGrabbing();
+            if (null != grabber) grabber.KillGrabbing();
 
             // put message in the log
-            eventLogger.ShutdownLogging();
+            if (null != eventLogger) eventLogger.ShutdownLogging();
 
             // so that forms can be destroyed
             MakeFormsClosable();
