@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
+using ElectricalTransport;
 using Xunit;
 using static ETOOption.Tests.OptionJobTests;
 
@@ -223,6 +224,57 @@ namespace ETOOption.Tests
             Assert.True(DataRows().Length >= 1);
             Assert.Equal(0, ((ProgressBar)Field(dvdi, "measureProgress")).Value);
             Assert.False((bool)Field(dvdi, "measuring"));
+        }
+
+        [Fact]
+        public void IVMeasureKeepsTheOtherChannelsGain()
+        {
+            IVDialog iv = Open<IVDialog>("I-V...");
+            ((RadioButton)Field(iv, "rbSample2Select")).Checked = true;
+            ((ComboBox)Field(iv, "gainBox")).SelectedIndex = 3;
+            ((RadioButton)Field(iv, "rbSample1Select")).Checked = true;
+
+            Measure((Button)Field(iv, "okButton"));
+
+            MeasureParamsBase measure = (MeasureParamsBase)Field(iv, "measure");
+            Assert.Equal(new[] { 1, 1 }, new[] { measure.get_PGAGain(1), measure.get_ModuleGain(1) });
+        }
+
+        [Fact]
+        public void ChoosingAChannelShowsItsSettingsUnchanged()
+        {
+            foreach (Form dialog in new Form[] { Open<IVDialog>("I-V..."), Open<DVDIDialog>("dV/dI...") })
+            {
+                ((RadioButton)Field(dialog, "rbSample2Select")).Checked = true;
+                ((ComboBox)Field(dialog, "cbWiring")).SelectedIndex = 1;
+                ((ComboBox)Field(dialog, "gainBox")).SelectedIndex = 3;
+                ((ComboBox)Field(dialog, "cbFreq")).SelectedIndex = 2;
+                MeasureParamsBase measure = (MeasureParamsBase)Field(dialog, "measure");
+                float frequency = measure.get_Frequency(1);
+
+                ((RadioButton)Field(dialog, "rbSample1Select")).Checked = true;
+                ((RadioButton)Field(dialog, "rbSample2Select")).Checked = true;
+
+                Assert.Equal(new[] { 2f, 1f, 1f, frequency }, new[] { measure.get_PreampConfig(1), measure.get_PGAGain(1), measure.get_ModuleGain(1), measure.get_Frequency(1) });
+            }
+        }
+
+        [Fact]
+        public void DVDIStepsAndTwoWireOffsetStayWithinTheirLimits()
+        {
+            DVDIDialog dvdi = Open<DVDIDialog>("dV/dI...");
+            TextBox stepSize = (TextBox)Field(dvdi, "tbStepSize");
+            TextBox offset = (TextBox)Field(dvdi, "tbDCPeak");
+            string peak = offset.Text;
+            stepSize.Focus();
+            stepSize.Text = "1000";
+            ((TextBox)Field(dvdi, "tbAvgTime")).Focus();
+            Assert.Equal("1", ((TextBox)Field(dvdi, "tbSteps")).Text);
+            Assert.Equal(peak, stepSize.Text);
+
+            ((ComboBox)Field(dvdi, "cbWiring")).SelectedIndex = 1;
+            Assert.Equal("10", offset.Text);
+            Assert.Equal(10f, ((MeasureParamsBase)Field(dvdi, "measure")).get_DCAmplitude(0));
         }
 
         [Fact]

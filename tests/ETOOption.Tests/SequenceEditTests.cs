@@ -118,6 +118,51 @@ namespace ETOOption.Tests
             Assert.Equal(fromLine, host.Option.GetFileString(hMeasure, hSeq));
         }
 
+        public static IEnumerable<object[]> TwoChannelLines()
+        {
+            // channel 2 in 4-wire with a high range (and, for I-V, drive feedback off), at a
+            // frequency other than the first; then channel 1 in 2-wire, which the editor opens on
+            yield return new object[] { "ETOIV 'C:\\QdVersaLab\\default_ETO.qmap' 0 1 1 10 0 1 0 3 1 0 0 0 1",
+                "ETOIV 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 1 10 0 1 0 2 0 0 0 1 1" };
+            yield return new object[] { "ETODVDI 'C:\\QdVersaLab\\default_ETO.qmap' 0 1 2 30 0 1 0 3 1 0 0 100 50 0 4 10 0",
+                "ETODVDI 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 2 10 0 1 0 2 0 0 0 100 5 0 4 10 1" };
+        }
+
+        [Theory]
+        [MemberData(nameof(TwoChannelLines))]
+        public void ChoosingTheOtherChannelShowsItsSettingsUnchanged(string channel2, string channel1)
+        {
+            int hMeasure = host.MeasureHandle(channel2);
+            int hSeq = host.Option.GetClassItem(hMeasure, 0, 0);
+            host.Option.ParseCommandString(hMeasure, hSeq, channel2);
+            host.Option.ParseCommandString(hMeasure, hSeq, channel1);
+
+            Assert.Equal(0, Edit(hMeasure, hSeq, Set("rbSample2Select", true, true)));
+            Assert.Equal(channel2, host.Option.GetFileString(hMeasure, hSeq));
+        }
+
+        [Fact]
+        public void ADCOffsetBelowTwiceTheACAmplitudeIsRaisedToTwiceIt()
+        {
+            const string line = "ETODVDI 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 2 10 0 1 0 1 0 0 0 100 50 0 4 10 0";
+            int hMeasure = host.MeasureHandle(line);
+            int hSeq = host.Option.GetClassItem(hMeasure, 0, 0);
+            host.Option.ParseCommandString(hMeasure, hSeq, line);
+            string corrected = null;
+
+            Edit(hMeasure, hSeq, form =>
+            {
+                Set("tbDCPeak", "3", true)(form);
+                Control offset = form.Controls.Find("tbDCPeak", true).Single();
+                corrected = offset.Text;
+                offset.Text = "50";
+                Press((Button)form.CancelButton);
+            });
+
+            Assert.Equal(new[] { "DC Amplitude must be set to at least 2x AC Amplitude." }, messages);
+            Assert.Equal("4.00", corrected);
+        }
+
         public static IEnumerable<object[]> InvalidValues()
         {
             // a line, the box and the invalid text, the editor's message, the line after OK
@@ -127,6 +172,8 @@ namespace ETOOption.Tests
                 "Averaging time must be a numeric value.", "ETODVDI 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 2 10 0 1 0 1 0 0 0 100 50 0 4 10 0" };
             yield return new object[] { "ETOIV 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 10 10 0 2 0 1 0 0 0 0 0", "tbSweepCount", "0",
                 "Sweep count must be an integer value greater than zero.", "ETOIV 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 10 10 0 1 0 1 0 0 0 0 0" };
+            yield return new object[] { "ETODVDI 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 2 10 0 1 0 1 0 0 0 100 50 0 4 10 0", "tbSteps", "0",
+                "Step count must be a non-zero integer value.", "ETODVDI 'C:\\QdVersaLab\\default_ETO.qmap' 0 0 2 10 0 1 0 1 0 0 0 100 50 0 4 1 0" };
         }
 
         [Theory]

@@ -33,6 +33,10 @@ namespace ETOOption
         /// truncated labels.
         /// </summary>
         private List<float> freqlist;
+        /// <summary>
+        /// Set while a channel's stored settings are shown, so that the handlers write nothing.
+        /// </summary>
+        private bool stopUpdates;
         protected QmapDlg qdlg;
         private TextBox tbSettlingCycles;
         private Label label2;
@@ -702,11 +706,13 @@ namespace ETOOption
         private void rbSample1Select_CheckedChanged(object sender, EventArgs e)
         {
             // CheckedChanged also fires on the radio being unchecked. Only the newly checked
-            // channel rebinds and reloads its frequency list.
+            // channel reloads its frequency list and shows its stored settings in it.
             if (!this.rbSample1Select.Checked)
                 return;
-            this.BindChannel(0);
+            this.stopUpdates = true;
             this.GetFreqRange();
+            this.BindChannel(0);
+            this.stopUpdates = false;
             this.lblGain.Text = this.measure.RangeToGainStr(this.gainBox.SelectedIndex);
             this.lblGain.Visible = !this.cbAutoRange.Checked;
         }
@@ -715,8 +721,10 @@ namespace ETOOption
         {
             if (!this.rbSample2Select.Checked)
                 return;
-            this.BindChannel(1);
+            this.stopUpdates = true;
             this.GetFreqRange();
+            this.BindChannel(1);
+            this.stopUpdates = false;
             this.lblGain.Text = this.measure.RangeToGainStr(this.gainBox.SelectedIndex);
             this.lblGain.Visible = !this.cbAutoRange.Checked;
         }
@@ -742,7 +750,7 @@ namespace ETOOption
                 });
                 this.gainBox.Text = "4 V";
                 // Setting SelectedIndex raises gainBox_SelectedIndexChanged, so the preamp config
-                // follows the new wiring.
+                // follows the new wiring (unless stopUpdates is set).
                 this.gainBox.SelectedIndex = 0;
                 this.dcAmpLabel1.Text = "mA";
                 this.dcAmpLabel2.Text = "mA";
@@ -765,10 +773,18 @@ namespace ETOOption
                 });
                 this.gainBox.Text = "400 nA";
                 this.gainBox.SelectedIndex = 0;
-                // 2-wire excitation is in volts with a 10 V maximum, so a larger AC value left
-                // from 4-wire mA is clamped.
-                if (Convert.ToDouble(this.tbACPeak.Text) > 10.0)
+                // 2-wire excitation is in volts with a 10 V maximum, so a larger AC value or DC
+                // offset left from 4-wire mA is clamped.
+                if (!this.stopUpdates && Convert.ToDouble(this.tbACPeak.Text) > 10.0)
+                {
                     this.tbACPeak.Text = "10";
+                    this.measure.set_Amplitude(this.measure.ChannelSelect, 10f);
+                }
+                if (!this.stopUpdates && Convert.ToDouble(this.tbDCPeak.Text) > 10.0)
+                {
+                    this.tbDCPeak.Text = "10";
+                    this.measure.set_DCAmplitude(this.measure.ChannelSelect, 10f);
+                }
                 this.dcAmpLabel1.Text = "V";
                 this.dcAmpLabel2.Text = "V";
                 this.ampLabel.Text = "V";
@@ -784,7 +800,8 @@ namespace ETOOption
 
         private void cbFreq_SelectedIndexChanged(object sender, EventArgs e)
         {
-            this.UpdateFrequency();
+            if (!this.stopUpdates)
+                this.UpdateFrequency();
         }
 
         private void tbStepSize_Validating(object sender, CancelEventArgs e)
@@ -834,9 +851,9 @@ namespace ETOOption
         {
             double num1 = Convert.ToSingle(this.tbDCPeak.Text);
             double num2 = Convert.ToSingle(this.tbStepSize.Text);
-            // The step count is rounded, then the size is recomputed so that steps × size equals
-            // the peak. For example, peak 100 with size 7 gives 14 steps of 7.142857.
-            int num3 = (int)Math.Round(num1 / num2);
+            // The step count is rounded, to at least 1, then the size is recomputed so that steps
+            // × size equals the peak. For example, peak 100 with size 7 gives 14 steps of 7.142857.
+            int num3 = Math.Max(1, (int)Math.Round(num1 / num2));
             double num4 = num1 / num3;
             this.tbStepSize.Text = ((float)num4).ToString();
             this.tbSteps.Text = string.Format("{0:D}", (object)num3);
@@ -850,6 +867,8 @@ namespace ETOOption
 
         private void gainBox_SelectedIndexChanged(object sender, EventArgs e)
         {
+            if (this.stopUpdates)
+                return;
             if (this.rbSample1Select.Checked)
                 this.UpdateGain(0);
             else

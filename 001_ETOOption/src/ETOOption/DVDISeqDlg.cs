@@ -916,11 +916,14 @@ namespace ETOOption
 		{
 			if (this.rbSample1Select.Checked)
 			{
-				// Rebinds to channel 0 before rebuilding the frequency list, since the list
-				// depends on the checked channel. The gain label stays hidden while autorange is
-				// on.
-				this.BindChannel(0);
+				// Rebuilds the frequency list of the checked channel, then shows the channel's
+				// stored settings in it; nothing is written to measure meanwhile. The gain label
+				// stays hidden while autorange is on.
+				bool stopped = this.stopUpdates;
+				this.stopUpdates = true;
 				this.GetFreqRange();
+				this.BindChannel(0);
+				this.stopUpdates = stopped;
 				this.lblGain.Text = this.measure.RangeToGainStr(this.gainBox.SelectedIndex);
 				this.lblGain.Visible = (!this.cbAutoRange.Checked);
 			}
@@ -930,8 +933,11 @@ namespace ETOOption
 		{
 			if (this.rbSample2Select.Checked)
 			{
-				this.BindChannel(1);
+				bool stopped = this.stopUpdates;
+				this.stopUpdates = true;
 				this.GetFreqRange();
+				this.BindChannel(1);
+				this.stopUpdates = stopped;
 				this.lblGain.Text = this.measure.RangeToGainStr(this.gainBox.SelectedIndex);
 				this.lblGain.Visible = (!this.cbAutoRange.Checked);
 			}
@@ -939,55 +945,61 @@ namespace ETOOption
 
 		private void cbWiring_SelectedIndexChanged(object sender, EventArgs e)
 		{
-			if (!this.stopUpdates)
+			// The lists follow the wiring shown, also while a channel's stored wiring is shown;
+			// the gain reset below reaches measure only when stopUpdates is clear.
+			if (this.cbWiring.SelectedIndex == 0)
 			{
-				if (this.cbWiring.SelectedIndex == 0)
+				this.gainBox.Items.Clear();
+				this.gainBox.Items.AddRange(new object[]
 				{
-					this.gainBox.Items.Clear();
-					this.gainBox.Items.AddRange(new object[]
-					{
-						"4 V",
-						"1.3 V",
-						"0.4 V",
-						"130 mV",
-						"40 mV",
-						"13 mV",
-						"4.4 mV",
-						"1.3 mV",
-						"440 uV",
-						"130 uV",
-						"44 uV"
-					});
-					this.gainBox.Text = "4 V";
-					this.gainBox.SelectedIndex = 0;
-					this.dcAmpLabel1.Text = "mA";
-					this.dcAmpLabel2.Text = "mA";
-					this.ampLabel.Text = "mA";
-				}
-				else
+					"4 V",
+					"1.3 V",
+					"0.4 V",
+					"130 mV",
+					"40 mV",
+					"13 mV",
+					"4.4 mV",
+					"1.3 mV",
+					"440 uV",
+					"130 uV",
+					"44 uV"
+				});
+				this.gainBox.Text = "4 V";
+				this.gainBox.SelectedIndex = 0;
+				this.dcAmpLabel1.Text = "mA";
+				this.dcAmpLabel2.Text = "mA";
+				this.ampLabel.Text = "mA";
+			}
+			else
+			{
+				this.gainBox.Items.Clear();
+				this.gainBox.Items.AddRange(new object[]
 				{
-					this.gainBox.Items.Clear();
-					this.gainBox.Items.AddRange(new object[]
-					{
-						"400 nA",
-						"130 nA",
-						"40 nA",
-						"13 nA",
-						"4 nA",
-						"1.3 nA"
-					});
-					this.gainBox.Text = "400 nA";
-					this.gainBox.SelectedIndex = 0;
-					// In 2-wire mode amplitudes are in V with an upper limit of 10, so a larger
-					// value carried over from 4-wire mode is cut back.
-					if (double.Parse(this.tbACPeak.Text) > 10.0)
-					{
-						this.tbACPeak.Text = "10";
-					}
-					this.dcAmpLabel1.Text = "V";
-					this.dcAmpLabel2.Text = "V";
-					this.ampLabel.Text = "V";
+					"400 nA",
+					"130 nA",
+					"40 nA",
+					"13 nA",
+					"4 nA",
+					"1.3 nA"
+				});
+				this.gainBox.Text = "400 nA";
+				this.gainBox.SelectedIndex = 0;
+				// In 2-wire mode amplitudes are in V with an upper limit of 10, so a larger AC
+				// value or DC offset carried over from 4-wire mode is cut back, in the box and in
+				// measure.
+				if (!this.stopUpdates && double.Parse(this.tbACPeak.Text) > 10.0)
+				{
+					this.tbACPeak.Text = "10";
+					this.measure.set_Amplitude(this.measure.ChannelSelect, 10f);
 				}
+				if (!this.stopUpdates && double.Parse(this.tbDCPeak.Text) > 10.0)
+				{
+					this.tbDCPeak.Text = "10";
+					this.measure.set_DCAmplitude(this.measure.ChannelSelect, 10f);
+				}
+				this.dcAmpLabel1.Text = "V";
+				this.dcAmpLabel2.Text = "V";
+				this.ampLabel.Text = "V";
 			}
 		}
 
@@ -1041,7 +1053,7 @@ namespace ETOOption
 					else if (double.Parse(((TextBox)sender).Text) < (double)(this.measure.get_Amplitude(this.measure.ChannelSelect) * 2f))
 					{
 						MessageBox.Show("DC Amplitude must be set to at least 2x AC Amplitude.");
-						((TextBox)sender).Text = string.Format("{0:F}", this.measure.get_Amplitude(this.measure.ChannelSelect) * 0.5f);
+						((TextBox)sender).Text = string.Format("{0:F}", this.measure.get_Amplitude(this.measure.ChannelSelect) * 2f);
 						e.Cancel = true;
 					}
 				}
@@ -1069,10 +1081,10 @@ namespace ETOOption
 
 		private void tbSteps_Validating(object sender, CancelEventArgs e)
 		{
-			if (!Validation.IsPositive(((TextBox)sender).Text))
+			if (!Validation.IsGTZInt(((TextBox)sender).Text))
 			{
-				MessageBox.Show("DC Peak must be a non-negative value.");
-				((TextBox)sender).Text = "0";
+				MessageBox.Show("Step count must be a non-zero integer value.");
+				((TextBox)sender).Text = "1";
 				e.Cancel = true;
 			}
 		}
@@ -1089,10 +1101,10 @@ namespace ETOOption
 		{
 			float num = Convert.ToSingle(this.tbDCPeak.Text);
 			float num2 = Convert.ToSingle(this.tbStepSize.Text);
-			// Step count is rounded to the nearest integer, then step size is recomputed so count
-			// × size equals the DC peak again. For example, peak 100 with size 30 gives 3.33,
-			// rounded to 3 steps, so size becomes 33.333.
-			int num3 = (int)Math.Round((double)((double)num / (double)num2));
+			// Step count is rounded to the nearest integer, at least 1, then step size is
+			// recomputed so count × size equals the DC peak again. For example, peak 100 with size
+			// 30 gives 3.33, rounded to 3 steps, so size becomes 33.333.
+			int num3 = Math.Max(1, (int)Math.Round((double)((double)num / (double)num2)));
 			float num4 = (float)((double)num / (double)((float)num3));
 			this.tbStepSize.Text = num4.ToString();
 			this.tbSteps.Text = string.Format("{0:D}", num3);

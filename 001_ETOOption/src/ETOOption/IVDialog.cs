@@ -31,6 +31,10 @@ namespace ETOOption
 		private System.Windows.Forms.Label lblGain;
 		private List<float> freqlist;
         protected QmapDlg qdlg;
+		/// <summary>
+		/// Set while a channel's stored settings are shown, so that the handlers write nothing.
+		/// </summary>
+		private bool stopUpdates;
 
         public IVDialog()
 		{
@@ -146,10 +150,9 @@ namespace ETOOption
 				ch = 1;
 
             // Pushes the on-screen frequency and gain into measure in case no change event fired.
-            // Both gain calls read the same wiring and gain selection.
+            // They are the selected channel's; the other channel keeps its own gain.
             UpdateFrequency();
-            UpdateGain(0);
-            UpdateGain(1);
+            UpdateGain(ch);
 
             RunLoggedMeasure(measure, qdlg);
 			float est1 = measure[ch];
@@ -885,7 +888,9 @@ namespace ETOOption
 		{
 			if(rbSample1Select.Checked)
 			{
+				stopUpdates = true;
 				BindChannel(0);
+				stopUpdates = false;
 				lblGain.Text = measure.RangeToGainStr(gainBox.SelectedIndex);
 				lblGain.Visible = (cbAutoRange.Checked == false);
 			}
@@ -895,7 +900,9 @@ namespace ETOOption
 		{
 			if(rbSample2Select.Checked)
 			{
+				stopUpdates = true;
 				BindChannel(1);
+				stopUpdates = false;
 				lblGain.Text = measure.RangeToGainStr(gainBox.SelectedIndex);
 				lblGain.Visible = (cbAutoRange.Checked == false);
 			}
@@ -903,11 +910,14 @@ namespace ETOOption
 
 		private void cbFreq_SelectedIndexChanged(object sender, System.EventArgs e)
 		{
-			UpdateFrequency();
+			if(!stopUpdates)
+				UpdateFrequency();
 		}
 
 		private void gainBox_SelectedIndexChanged(object sender, System.EventArgs e)
 		{
+			if(stopUpdates)
+				return;
 			if(rbSample1Select.Checked)
 				UpdateGain(0);
 			else
@@ -995,7 +1005,7 @@ namespace ETOOption
 		{
 			if(!Validation.IsPositive(((TextBox)sender).Text))
 			{
-				((TextBox)sender).Text = "0";
+				((TextBox)sender).Text = (cbWiring.SelectedIndex == 0) ? "0.00001" : "0.01";
 				MessageBox.Show("AC Peak must be a non-negative value.");
 			}
 			else
@@ -1069,7 +1079,8 @@ namespace ETOOption
 			if(cbWiring.SelectedIndex==0)
 			{
 				// Clearing the items resets the selection. Setting index 0 afterwards raises the
-				// gain event, so measure gets range 0 for the new list.
+				// gain event, so measure gets range 0 for the new list (unless stopUpdates is set,
+				// while a channel's stored wiring is shown).
 				gainBox.Items.Clear();
 				gainBox.Items.AddRange(new object[]{"4 V","1.3 V","0.4 V",
 							"130 mV","40 mV","13 mV","4.4 mV","1.3 mV","440 uV",
@@ -1077,10 +1088,13 @@ namespace ETOOption
 				gainBox.Text = "4 V";
 				gainBox.SelectedIndex = 0;
 				ampUnits.Text = "mA";
-                if(measure.ChannelSelect == 0)
-                    measure.set_DisableDriveFeedback(0, false);
-                else
-                    measure.set_DisableDriveFeedback(1, false);
+                if(!stopUpdates)
+                {
+                    if(measure.ChannelSelect == 0)
+                        measure.set_DisableDriveFeedback(0, false);
+                    else
+                        measure.set_DisableDriveFeedback(1, false);
+                }
                 cbDriveFeedback.Enabled = true;
 			}
 			else
@@ -1091,15 +1105,21 @@ namespace ETOOption
 				gainBox.SelectedIndex = 0;
 
 				// 2-wire amplitude is in volts, so values are capped at the 10 V maximum.
-				if(double.Parse(tbACPeak.Text) > 10)
+				if(!stopUpdates && double.Parse(tbACPeak.Text) > 10)
+				{
 					tbACPeak.Text="10";
+					measure.set_Amplitude(measure.ChannelSelect, 10);
+				}
 				ampUnits.Text = "V";
                 // 2-wire always disables drive feedback and locks the checkbox. 4-wire turns
                 // feedback back on.
-                if(measure.ChannelSelect == 0)
-                    measure.set_DisableDriveFeedback(0, true);
-                else
-                    measure.set_DisableDriveFeedback(1, true);
+                if(!stopUpdates)
+                {
+                    if(measure.ChannelSelect == 0)
+                        measure.set_DisableDriveFeedback(0, true);
+                    else
+                        measure.set_DisableDriveFeedback(1, true);
+                }
                 cbDriveFeedback.Enabled = false;
 			}
 		}

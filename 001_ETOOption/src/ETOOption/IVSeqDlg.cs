@@ -181,6 +181,9 @@ namespace ETOOption
                 cbAutoRange.DataBindings.Clear();
                 cbWiring.DataBindings.Clear();
                 cbDriveFeedback.DataBindings.Clear();
+                // Showing the channel's stored wiring rebuilds the gain list but writes nothing
+                // (see WiringChanged), so its gain and drive feedback are read back below.
+                bool stopped = stopUpdates;
                 if (ch == 0)
                 {
                     // With OnValidation, typed text reaches measure only when the box validates,
@@ -188,7 +191,9 @@ namespace ETOOption
                     tbSweepCount.DataBindings.Add("Text", measure, "SweepCount1", false, DataSourceUpdateMode.OnValidation);
                     tbACPeak.DataBindings.Add("Text", measure, "Amplitude1", false, DataSourceUpdateMode.OnValidation);
                     cbAutoRange.DataBindings.Add("Checked", measure, "AutoRange1", false, DataSourceUpdateMode.OnPropertyChanged);
+                    stopUpdates = true;
                     cbWiring.DataBindings.Add("SelectedIndex", measure, "WireSetup1", false, DataSourceUpdateMode.OnPropertyChanged);
+                    stopUpdates = stopped;
                     cbDriveFeedback.DataBindings.Add("Checked", this.measure, "DisableDriveFeedbackCh1", false, DataSourceUpdateMode.OnPropertyChanged);
                 }
                 else if (ch == 1)
@@ -196,7 +201,9 @@ namespace ETOOption
                     tbSweepCount.DataBindings.Add("Text", measure, "SweepCount2", false, DataSourceUpdateMode.OnValidation);
                     tbACPeak.DataBindings.Add("Text", measure, "Amplitude2", false, DataSourceUpdateMode.OnValidation);
                     cbAutoRange.DataBindings.Add("Checked", measure, "AutoRange2", false, DataSourceUpdateMode.OnPropertyChanged);
+                    stopUpdates = true;
                     cbWiring.DataBindings.Add("SelectedIndex", measure, "WireSetup2", false, DataSourceUpdateMode.OnPropertyChanged);
+                    stopUpdates = stopped;
                     cbDriveFeedback.DataBindings.Add("Checked", this.measure, "DisableDriveFeedbackCh2", false, DataSourceUpdateMode.OnPropertyChanged);
                 }
                 // This maps the stored preamp settings back to a gainBox index, the inverse of
@@ -1072,7 +1079,7 @@ namespace ETOOption
             // Cancel stays false, so focus can leave with the replaced text.
             if (!Validation.IsPositive(((TextBox)sender).Text))
             {
-                ((TextBox)sender).Text = "0";
+                ((TextBox)sender).Text = (cbWiring.SelectedIndex == 0) ? "0.00001" : "0.01";
                 MessageBox.Show("AC Peak must be a non-negative value.");
             }
             else if (cbWiring.SelectedIndex == 0)
@@ -1182,42 +1189,46 @@ namespace ETOOption
 
         private void WiringChanged()
         {
-            // While stopUpdates is set, for example while bindings push WireSetup during setup,
-            // the gain list is left alone. BindMeasure builds it instead.
-            if (!stopUpdates)
+            // The gain list always follows the wiring shown. While stopUpdates is set, for example
+            // while bindings push a channel's stored WireSetup, nothing is written to measure.
+            if (cbWiring.SelectedIndex == 0)
             {
-                if (cbWiring.SelectedIndex == 0)
+                // 4-wire
+                gainBox.Items.Clear();
+                gainBox.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
+                gainBox.Text = "4 V";
+                // Setting the index raises gainBox_SelectedIndexChanged, so UpdateGain writes
+                // range 0 for the new wiring into measure unless stopUpdates is set.
+                gainBox.SelectedIndex = 0;
+                ampLabel.Text = "mA";
+                if (!stopUpdates)
                 {
-                    // 4-wire
-                    gainBox.Items.Clear();
-                    gainBox.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
-                    gainBox.Text = "4 V";
-                    // Setting the index raises gainBox_SelectedIndexChanged, so UpdateGain writes
-                    // range 0 for the new wiring into measure.
-                    gainBox.SelectedIndex = 0;
-                    ampLabel.Text = "mA";
                     measure.set_DisableDriveFeedback(measure.ChannelSelect, false);
-                    cbDriveFeedback.Enabled = true;
                 }
-                else
+                cbDriveFeedback.Enabled = true;
+            }
+            else
+            {
+                // 2-wire
+                gainBox.Items.Clear();
+                gainBox.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
+                gainBox.Text = "400 nA";
+                gainBox.SelectedIndex = 0;
+                // The 2-wire limit is 10 V, so a larger mA value is cut down, in the box and in
+                // measure, before the unit label changes to V.
+                if (!stopUpdates && Double.Parse(tbACPeak.Text) > 10)
                 {
-                    // 2-wire
-                    gainBox.Items.Clear();
-                    gainBox.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
-                    gainBox.Text = "400 nA";
-                    gainBox.SelectedIndex = 0;
-                    // The 2-wire limit is 10 V, so a larger mA value is cut down before the unit
-                    // label changes to V.
-                    if (Double.Parse(tbACPeak.Text) > 10)
-                    {
-                        tbACPeak.Text = "10";
-                    }
-                    ampLabel.Text = "V";
-                    // 2-wire always forces drive feedback off and locks the checkbox. 4-wire turns
-                    // it back on and unlocks it.
-                    measure.set_DisableDriveFeedback(measure.ChannelSelect, true);
-                    cbDriveFeedback.Enabled = false;
+                    tbACPeak.Text = "10";
+                    measure.set_Amplitude(measure.ChannelSelect, 10);
                 }
+                ampLabel.Text = "V";
+                // 2-wire always forces drive feedback off and locks the checkbox. 4-wire turns
+                // it back on and unlocks it.
+                if (!stopUpdates)
+                {
+                    measure.set_DisableDriveFeedback(measure.ChannelSelect, true);
+                }
+                cbDriveFeedback.Enabled = false;
             }
         }
     }
