@@ -92,7 +92,7 @@ namespace ETOOption.Tests
             Open<IVDialog>("I-V...");
             Open<SampleConfigurationDlg>("Sample Configuration...");
             Open<SampleInstallationWizard>("Sample Installation Wizard...");
-            Open<StatusCalculator>("Status Calculator...");
+            StatusCalculator calculator = Open<StatusCalculator>("Status Calculator...");
             Open<AboutDialog>("About...");
             Application.OpenForms.OfType<ACTLogDlg>().Last().Visible = false;
             Open<ACTLogDlg>("Event Log");
@@ -102,6 +102,7 @@ namespace ETOOption.Tests
 
             host.Close();
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
+            Assert.True(calculator.IsDisposed);
         }
 
         [Fact]

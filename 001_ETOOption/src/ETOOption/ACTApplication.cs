@@ -588,6 +588,10 @@ namespace ETOOption
             {
                 this.aboutDlg.Closable = true;
             }
+            if (this.statCalcDlg != null)
+            {
+                this.statCalcDlg.Closable = true;
+            }
         }
 
         private void SetDlgsTopmost([MarshalAs(UnmanagedType.U1)] Boolean setting)

@@ -877,9 +877,11 @@ namespace ETOOption
 
         private void DVDIDialog_FormClosing(object sender, FormClosingEventArgs e)
         {
-            // Closing is always cancelled. The form is only hidden so it keeps its settings, and
-            // it stays open while measuring.
-            e.Cancel = true;
+            // ETOBaseForm has cancelled the close unless the option made the form closable on
+            // shutdown, where it closes. Otherwise the form is only hidden so it keeps its
+            // settings, and it stays open while measuring.
+            if (!e.Cancel)
+                return;
             if (this.measuring)
             {
                 MessageBox.Show("Dialog may not be closed while a measurement is running.");

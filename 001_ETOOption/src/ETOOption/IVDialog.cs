@@ -926,9 +926,11 @@ namespace ETOOption
 
 		private void IVDialog_FormClosing(object sender, System.Windows.Forms.FormClosingEventArgs e)
 		{
-			// The form is never actually closed, only hidden. This keeps bindings and settings
-			// alive between uses.
-			e.Cancel = true;
+			// ETOBaseForm has cancelled the close unless the option made the form closable on
+			// shutdown, where it closes. Otherwise it is only hidden, which keeps bindings and
+			// settings alive between uses.
+			if(!e.Cancel)
+				return;
 			if(measuring)
 				MessageBox.Show("Dialog may not be closed while measurement is running.");
 			else

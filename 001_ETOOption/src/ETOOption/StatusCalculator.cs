@@ -182,11 +182,12 @@ namespace ETOOption
         }
 
         /// <summary>
-        /// Cancelling the close keeps the form from being disposed when the user closes the window;
-        /// it is only hidden.
+        /// ETOBaseForm cancels the close, so that the form is only hidden, until the option makes
+        /// the form closable on shutdown; then it closes.
         /// </summary>
         private void StatusCalculator_FormClosing(object sender, System.Windows.Forms.FormClosingEventArgs e) {
-            e.Cancel = true;
+            if (!e.Cancel)
+                return;
             this.Visible = false;
         }
     }
