@@ -141,6 +141,20 @@ namespace ETOOption.Tests
             Assert.Equal(channel2, host.Option.GetFileString(hMeasure, hSeq));
         }
 
+        [Theory]
+        [InlineData("cbCh1Wiring", "ETOR 'C:\\QdVersaLab\\default_ETO.qmap' 0 3 5 0 5 10 1.00 0 2 0 0 1 3 5 0 10 10 1.00 0 1 0 0 0")]
+        [InlineData("cbCh2Wiring", "ETOR 'C:\\QdVersaLab\\default_ETO.qmap' 0 3 5 0 10 10 1.00 0 1 0 0 0 3 5 0 5 10 1.00 0 2 0 0 1")]
+        public void TwoWireWiringCutsTheAmplitudeToFiveVolts(string wiring, string after)
+        {
+            const string line = "ETOR 'C:\\QdVersaLab\\default_ETO.qmap' 0 3 5 0 10 10 1.00 0 1 0 0 0 3 5 0 10 10 1.00 0 1 0 0 0";
+            int hMeasure = host.MeasureHandle(line);
+            int hSeq = host.Option.GetClassItem(hMeasure, 0, 0);
+            host.Option.ParseCommandString(hMeasure, hSeq, line);
+
+            Assert.Equal(0, Edit(hMeasure, hSeq, Set(wiring, 1, true)));
+            Assert.Equal(after, host.Option.GetFileString(hMeasure, hSeq));
+        }
+
         [Fact]
         public void ADCOffsetBelowTwiceTheACAmplitudeIsRaisedToTwiceIt()
         {

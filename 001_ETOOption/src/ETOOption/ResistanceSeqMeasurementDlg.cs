@@ -1570,10 +1570,11 @@ namespace ETOOption
             gainBox1.Text = "400 nA";
             gainBox1.SelectedIndex = 0;
             // A 2-wire amplitude is in volts with a 5 V limit, so a larger value carried over from
-            // mA is cut to 5. Parse throws on non-numeric text.
+            // mA is cut to 5, in the box and in measure. Parse throws on non-numeric text.
             if (double.Parse(tbACPeak_Ch1.Text) > 5)
             {
                 tbACPeak_Ch1.Text = "5";
+                measure.set_Amplitude(0, 5);
             }
             ampUnits1.Text = "V";
         }
@@ -1602,6 +1603,7 @@ namespace ETOOption
             if (double.Parse(tbACPeak_Ch2.Text) > 5)
             {
                 tbACPeak_Ch2.Text = "5";
+                measure.set_Amplitude(1, 5);
             }
             ampUnits2.Text = "V";
         }
@@ -1628,7 +1630,7 @@ namespace ETOOption
         {
             if (!Validation.IsPositive(((System.Windows.Forms.TextBox)sender).Text))
             {
-                ((System.Windows.Forms.TextBox)sender).Text = "0";
+                ((System.Windows.Forms.TextBox)sender).Text = (cbCh1Wiring.SelectedIndex == 0) ? "0.00001" : "0.01";
                 MessageBox.Show("AC Amplitude must be a positive numeric value.");
                 return;
             }
@@ -1678,7 +1680,7 @@ namespace ETOOption
         {
             if (!Validation.IsPositive(((System.Windows.Forms.TextBox)sender).Text))
             {
-                ((System.Windows.Forms.TextBox)sender).Text = "0";
+                ((System.Windows.Forms.TextBox)sender).Text = (cbCh2Wiring.SelectedIndex == 0) ? "0.00001" : "0.01";
                 MessageBox.Show("AC Amplitude must be a positive numeric value.");
                 return;
             }
