@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
@@ -175,6 +176,22 @@ namespace ETOOption.Tests
 
             Assert.Equal(new[] { "DC Amplitude must be set to at least 2x AC Amplitude." }, messages);
             Assert.Equal("4.00", corrected);
+        }
+
+        [Fact]
+        public void NewDataFileEditorShowsItsTitleBox()
+        {
+            int hMeasure = host.MeasureHandle("ETODF");
+            Rectangle client = Rectangle.Empty;
+            Rectangle[] title = null;
+
+            Edit(hMeasure, 0, form =>
+            {
+                client = form.ClientRectangle;
+                title = new[] { "titleBox", "label3" }.Select(name => form.Controls.Find(name, true).Single().Bounds).ToArray();
+                Press((Button)form.CancelButton);
+            });
+            Assert.All(title, bounds => Assert.True(client.Contains(bounds), bounds + " lies outside " + client));
         }
 
         public static IEnumerable<object[]> InvalidValues()

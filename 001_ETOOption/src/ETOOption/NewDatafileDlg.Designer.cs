@@ -180,15 +180,15 @@ namespace ETOOption
             // 
             // titleBox
             // 
-            this.titleBox.Location = new System.Drawing.Point(38, 218);
+            this.titleBox.Location = new System.Drawing.Point(38, 158);
             this.titleBox.Name = "titleBox";
-            this.titleBox.Size = new System.Drawing.Size(286, 20);
+            this.titleBox.Size = new System.Drawing.Size(278, 20);
             this.titleBox.TabIndex = 5;
             // 
             // label3
             // 
             this.label3.AutoSize = true;
-            this.label3.Location = new System.Drawing.Point(3, 225);
+            this.label3.Location = new System.Drawing.Point(3, 161);
             this.label3.Name = "label3";
             this.label3.Size = new System.Drawing.Size(27, 13);
             this.label3.TabIndex = 2;
@@ -208,7 +208,7 @@ namespace ETOOption
             this.AutoScaleDimensions = new System.Drawing.SizeF(6F, 13F);
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.CancelButton = this.cancelButton;
-            this.ClientSize = new System.Drawing.Size(317, 154);
+            this.ClientSize = new System.Drawing.Size(317, 184);
             this.Controls.Add(this.panel1);
             this.Controls.Add(this.titleBox);
             this.Controls.Add(this.label3);
