@@ -279,6 +279,44 @@ namespace ETOOption.Tests
         }
 
         [Fact]
+        public void SetupWizardGoesOnePageAtATime()
+        {
+            using (MeasurementSetupWizard wizard = new MeasurementSetupWizard())
+            {
+                wizard.Show();
+                Button next = (Button)Field(wizard, "btnNext");
+                Control.ControlCollection page = ((GroupBox)Field(wizard, "gbWizardMain")).Controls;
+                next.PerformClick();
+                CheckBox choice = (CheckBox)page[0];
+                choice.Checked = true;
+
+                next.PerformClick();
+                Assert.Same(choice, page.Cast<Control>().Single());
+                ((Button)Field(wizard, "btnPrev")).PerformClick();
+                Assert.Equal("CHOOSE WISELY!", page.Cast<Control>().Single().Text);
+                next.PerformClick();
+                next.PerformClick();
+                Assert.Equal("again", page.Cast<Control>().Single().Text);
+            }
+        }
+
+        [Fact]
+        public void PolarDisplayZoomsByTheDragsRatioOfDistances()
+        {
+            using (PolarDisplay polar = new PolarDisplay { Size = new System.Drawing.Size(200, 200) })
+            {
+                // Centre (100, 100): 30 px out to 90 px makes the scale 3 -> 9, then 90 -> 60 px 9 -> 6.
+                foreach (int[] drag in new[] { new[] { 130, 190 }, new[] { 190, 160 } })
+                {
+                    foreach (string handler in new[] { "OnMouseDown", "OnMouseMove", "OnMouseUp" })
+                        typeof(Control).GetMethod(handler, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(polar,
+                            new object[] { new MouseEventArgs(MouseButtons.Left, 1, handler == "OnMouseDown" ? drag[0] : drag[1], 100, 0) });
+                }
+                Assert.Equal(6f, (float)Field(polar, "rScale"), 3);
+            }
+        }
+
+        [Fact]
         public void MeasureButtonWaitsWhileItsRequestIsQueued()
         {
             Button iv = (Button)Field(Open<IVDialog>("I-V..."), "okButton");

@@ -119,13 +119,14 @@ namespace ETOOption
 		#endregion
 
 		/// <summary>
-		/// Shows the first page. Prev is disabled because there is no earlier page. Handlers are
-		/// added with += and never removed, so each visit adds one more subscription to
-		/// btnNext.Click.
+		/// Shows the first page. Prev is disabled because there is no earlier page. Each page
+		/// removes the handlers of the page it leaves, so Next and Prev lead only to their page.
 		/// </summary>
 		private void next_to_base_form_click(object sender, System.EventArgs e)
 		{
 			btnPrev.Enabled = false;
+			btnPrev.Click -= new System.EventHandler(this.next_to_base_form_click);
+			btnNext.Click -= new System.EventHandler(this.next_to_form1_click);
 			this.SuspendLayout();
 			gbWizardMain.SuspendLayout();
 			// Removes from the end so no remaining control shifts index; an empty group box skips
@@ -161,6 +162,7 @@ namespace ETOOption
 		/// </summary>
 		private void next_to_form0_click(object sender, System.EventArgs e)
 		{
+			btnNext.Click -= new System.EventHandler(this.next_to_form0_click);
 			this.SuspendLayout();
 			gbWizardMain.SuspendLayout();
 			int count = gbWizardMain.Controls.Count;

@@ -232,6 +232,7 @@ namespace ETOOption
 						float ny = (float)((double)r.Y + yMid - 15.0);
 						Font drawFont = new Font("Arial", 8);
 						g.DrawString(String.Format("{0:D}", i), drawFont, solidBlackBrush, nx, ny);
+						drawFont.Dispose();
 					}
 					i = i + 1;
 				}
@@ -296,8 +297,15 @@ namespace ETOOption
 				float indicatorY = (float)(r * Math.Cos(theta) + x_mid);
 				float indicatorX = (float)(r * Math.Sin(theta) + y_mid);
 				Color indicatorColor = indicators[i].IndicatorColor;
-				g.DrawLine(new Pen(indicatorColor, 2), x_mid, y_mid, indicatorY, indicatorX);
+				using (Pen indicatorPen = new Pen(indicatorColor, 2))
+					g.DrawLine(indicatorPen, x_mid, y_mid, indicatorY, indicatorX);
 			}
+			f.Dispose();
+			templatePen.Dispose();
+			semiTemplatePen.Dispose();
+			thetaPen.Dispose();
+			solidBlackBrush.Dispose();
+			greyPen.Dispose();
 		}
 		/// <summary>
 		/// zFactor counts how many divisions by 5 bring the integer part of the scale to 5 or
@@ -322,9 +330,10 @@ namespace ETOOption
 
 			int midX = this.Size.Width/2;
 			int midY = this.Size.Height/2;
-			// Later moves scale rScale by the ratio of the new distance to this one.
-			clickDist = (float)Math.Sqrt(Math.Pow((e.Y-midY),2) + Math.Pow((e.X-midX),2));
-			resizing = true;
+			// Later moves scale rScale by the ratio of the new distance to this one; both carry the
+			// same power of 5. A click on the centre starts no zoom.
+			clickDist = (float)Math.Sqrt(Math.Pow((e.Y-midY),2) + Math.Pow((e.X-midX),2))*(float)Math.Pow(5.0,zFactor);
+			resizing = clickDist > 0;
 		}
 
 

@@ -287,6 +287,7 @@ namespace ETOOption
             {
                 Font drawFont = new Font("Arial", 16);
                 g.DrawString("MEASURING", drawFont, Brushes.Red, (float)0, (float)((float)this.height * 0.5 - 11));
+                drawFont.Dispose();
             }
 
             // If we are not measuring, draw the select control
@@ -355,6 +356,11 @@ namespace ETOOption
                     g.FillEllipse(Brushes.Red, points[i].X - 5, points[i].Y - 5, 10, 10);
                 }
             }
+            blackEdge.Dispose();
+            greyEdge.Dispose();
+            greenEdge.Dispose();
+            greenEdge1.Dispose();
+            redEdge1.Dispose();
         }
 
         protected override void OnMouseMove(MouseEventArgs e)
