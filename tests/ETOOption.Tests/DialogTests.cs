@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
+using ElectricalTransport;
 using Xunit;
 using static ETOOption.Tests.OptionJobTests;
 
@@ -91,7 +92,7 @@ namespace ETOOption.Tests
             Open<IVDialog>("I-V...");
             Open<SampleConfigurationDlg>("Sample Configuration...");
             Open<SampleInstallationWizard>("Sample Installation Wizard...");
-            Open<StatusCalculator>("Status Calculator...");
+            StatusCalculator calculator = Open<StatusCalculator>("Status Calculator...");
             Open<AboutDialog>("About...");
             Application.OpenForms.OfType<ACTLogDlg>().Last().Visible = false;
             Open<ACTLogDlg>("Event Log");
@@ -101,6 +102,7 @@ namespace ETOOption.Tests
 
             host.Close();
             Assert.DoesNotContain(Application.OpenForms.OfType<ETOBaseForm>(), f => f.Visible);
+            Assert.True(calculator.IsDisposed);
         }
 
         [Fact]
@@ -223,6 +225,95 @@ namespace ETOOption.Tests
             Assert.True(DataRows().Length >= 1);
             Assert.Equal(0, ((ProgressBar)Field(dvdi, "measureProgress")).Value);
             Assert.False((bool)Field(dvdi, "measuring"));
+        }
+
+        [Fact]
+        public void IVMeasureKeepsTheOtherChannelsGain()
+        {
+            IVDialog iv = Open<IVDialog>("I-V...");
+            ((RadioButton)Field(iv, "rbSample2Select")).Checked = true;
+            ((ComboBox)Field(iv, "gainBox")).SelectedIndex = 3;
+            ((RadioButton)Field(iv, "rbSample1Select")).Checked = true;
+
+            Measure((Button)Field(iv, "okButton"));
+
+            MeasureParamsBase measure = (MeasureParamsBase)Field(iv, "measure");
+            Assert.Equal(new[] { 1, 1 }, new[] { measure.get_PGAGain(1), measure.get_ModuleGain(1) });
+        }
+
+        [Fact]
+        public void ChoosingAChannelShowsItsSettingsUnchanged()
+        {
+            foreach (Form dialog in new Form[] { Open<IVDialog>("I-V..."), Open<DVDIDialog>("dV/dI...") })
+            {
+                ((RadioButton)Field(dialog, "rbSample2Select")).Checked = true;
+                ((ComboBox)Field(dialog, "cbWiring")).SelectedIndex = 1;
+                ((ComboBox)Field(dialog, "gainBox")).SelectedIndex = 3;
+                ((ComboBox)Field(dialog, "cbFreq")).SelectedIndex = 2;
+                MeasureParamsBase measure = (MeasureParamsBase)Field(dialog, "measure");
+                float frequency = measure.get_Frequency(1);
+
+                ((RadioButton)Field(dialog, "rbSample1Select")).Checked = true;
+                ((RadioButton)Field(dialog, "rbSample2Select")).Checked = true;
+
+                Assert.Equal(new[] { 2f, 1f, 1f, frequency }, new[] { measure.get_PreampConfig(1), measure.get_PGAGain(1), measure.get_ModuleGain(1), measure.get_Frequency(1) });
+            }
+        }
+
+        [Fact]
+        public void DVDIStepsAndTwoWireOffsetStayWithinTheirLimits()
+        {
+            DVDIDialog dvdi = Open<DVDIDialog>("dV/dI...");
+            TextBox stepSize = (TextBox)Field(dvdi, "tbStepSize");
+            TextBox offset = (TextBox)Field(dvdi, "tbDCPeak");
+            string peak = offset.Text;
+            stepSize.Focus();
+            stepSize.Text = "1000";
+            ((TextBox)Field(dvdi, "tbAvgTime")).Focus();
+            Assert.Equal("1", ((TextBox)Field(dvdi, "tbSteps")).Text);
+            Assert.Equal(peak, stepSize.Text);
+
+            ((ComboBox)Field(dvdi, "cbWiring")).SelectedIndex = 1;
+            Assert.Equal("10", offset.Text);
+            Assert.Equal(10f, ((MeasureParamsBase)Field(dvdi, "measure")).get_DCAmplitude(0));
+        }
+
+        [Fact]
+        public void SetupWizardGoesOnePageAtATime()
+        {
+            using (MeasurementSetupWizard wizard = new MeasurementSetupWizard())
+            {
+                wizard.Show();
+                Button next = (Button)Field(wizard, "btnNext");
+                Control.ControlCollection page = ((GroupBox)Field(wizard, "gbWizardMain")).Controls;
+                next.PerformClick();
+                CheckBox choice = (CheckBox)page[0];
+                choice.Checked = true;
+
+                next.PerformClick();
+                Assert.Same(choice, page.Cast<Control>().Single());
+                ((Button)Field(wizard, "btnPrev")).PerformClick();
+                Assert.Equal("CHOOSE WISELY!", page.Cast<Control>().Single().Text);
+                next.PerformClick();
+                next.PerformClick();
+                Assert.Equal("again", page.Cast<Control>().Single().Text);
+            }
+        }
+
+        [Fact]
+        public void PolarDisplayZoomsByTheDragsRatioOfDistances()
+        {
+            using (PolarDisplay polar = new PolarDisplay { Size = new System.Drawing.Size(200, 200) })
+            {
+                // Centre (100, 100): 30 px out to 90 px makes the scale 3 -> 9, then 90 -> 60 px 9 -> 6.
+                foreach (int[] drag in new[] { new[] { 130, 190 }, new[] { 190, 160 } })
+                {
+                    foreach (string handler in new[] { "OnMouseDown", "OnMouseMove", "OnMouseUp" })
+                        typeof(Control).GetMethod(handler, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(polar,
+                            new object[] { new MouseEventArgs(MouseButtons.Left, 1, handler == "OnMouseDown" ? drag[0] : drag[1], 100, 0) });
+                }
+                Assert.Equal(6f, (float)Field(polar, "rScale"), 3);
+            }
         }
 
         [Fact]
