@@ -327,8 +327,11 @@ internal partial class ACT_HW : ACT_HWBase
     {
         // Set module pre-op
         pQdCan.SetPreOperational(m_NodeID);
+        // Connect adds these again when the system is started once more.
+        pQdCan.LogMessageItem -= LogCANMessage;
+        pQdCan.ClearPdoEvents();
         m_Running = false;
-        return false;
+        return true;
     }
 
     public override bool ModuleIsRecovering()

@@ -84,6 +84,16 @@ namespace ETOOption.Tests
         }
 
         [Fact]
+        public void ResetSystemReconnectsToModule()
+        {
+            DeclareBus();
+            option.Install(false);
+
+            Assert.True(ACTApplication.Instance().ACTHW.ResetSystem());
+            Assert.True(Pump(() => LogWindowLines().Count(l => l == "FW Version: 2.1.4") == 2, 5));
+        }
+
+        [Fact]
         public void MeasurementSettingsReachModuleAndReadBack()
         {
             string[] row = MeasureWithMap("Channel1 = 19, 0x6110, 0x03, U8, Range Ch1",
