@@ -153,7 +153,8 @@ partial class DVDIMeasure : MeasureBase
             }
         }
 
-        rtn = base.actHW.SetLowZCorrectionEnabled(ch, false);
+        // The drive is enabled only once every earlier write has succeeded.
+        rtn = success && base.actHW.SetLowZCorrectionEnabled(ch, false);
         if (rtn == true)
         {
             rtn = base.actHW.SetCurrentDriveEnabled(ch, true);
@@ -290,6 +291,11 @@ partial class DVDIMeasure : MeasureBase
             raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting dV/dI measurement.");
             base.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
+            if (base.isSequenceCommand == true)
+            {
+                isSequenceCommand = false;
+                ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState((int)ElectricalTransport.ETOHoldoffState.Off);
+            }
         }
 
 

@@ -180,6 +180,12 @@ internal partial class IVMeasure : MeasureBase
             this.raise_LogMessageItem(0, "Not all parameter successfully, aborting IV measurement.");
             this.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
+            this.MeasureStatus = MeasureBase.MeasurementStatus.MS_Aborted;
+            if (this.isSequenceCommand)
+            {
+                this.isSequenceCommand = false;
+                this.app.pMultiVu.SetHoldoffState(0);
+            }
         }
     }
 

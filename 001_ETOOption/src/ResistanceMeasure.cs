@@ -305,9 +305,10 @@ internal partial class ResistanceMeasure : MeasureBase
 			int num4 = 0;
 			do
 			{
-				// runMode 1 only applies excitation and marks it persistent. Mode 2 runs
-				// continuously. Mode 3 runs a counted measurement. Modes 4 and 5 stop and clear
-				// persistence. Any other value leaves the channel alone.
+				// runMode 1 only applies excitation and, once it is set, marks it persistent. Mode 2
+				// runs continuously. Mode 3 runs a counted measurement. Modes 4 and 5 stop and clear
+				// persistence. Any other value leaves the channel alone. A measurement starts only
+				// after its settings were written.
 				bool continuousMeasure = resParams.runMode[num4] == 2;
 				resParams.set_ContinuousMeasure(num4, continuousMeasure);
 				switch (resParams.runMode[num4])
@@ -315,9 +316,12 @@ internal partial class ResistanceMeasure : MeasureBase
 				case 1:
 					if (flag2)
 					{
-						SetMeasureParameters(num4);
+						flag2 = SetMeasureParameters(num4);
 						Thread.Sleep(200);
-						flag2 = actHW.SetMeasureMode(num4, 0);
+						if (flag2)
+						{
+							flag2 = actHW.SetMeasureMode(num4, 0);
+						}
 						Thread.Sleep(500);
 						if (flag2)
 						{
@@ -325,19 +329,22 @@ internal partial class ResistanceMeasure : MeasureBase
 						}
 						app.actConsoleDlg.StartSeqCheck();
 					}
-					else
+					if (!flag2)
 					{
 						actHW.SetCallbackMode(0);
 						raise_LogMessageItem(0u, "Not all parameters successfully written, Excitation not set.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
-					resParams.excitationPersistant[num4] = true;
+					resParams.excitationPersistant[num4] = flag2;
 					break;
 				case 2:
 					if (flag2)
 					{
 						flag2 = SetMeasureParameters(num4);
+					}
+					if (flag2)
+					{
 						StartMeasure(num4);
 						actHW.SetCallbackMode(1);
 					}
@@ -356,8 +363,14 @@ internal partial class ResistanceMeasure : MeasureBase
 						{
 							flag2 = SetMeasureParameters(num4);
 						}
+					}
+					if (flag2)
+					{
 						StartMeasure(num4);
 						actHW.SetCallbackMode(1);
+						// A counted measurement keeps the sequence holdoff. It is released later,
+						// when the count is reached or on timeout.
+						flag = false;
 					}
 					else
 					{
@@ -366,9 +379,6 @@ internal partial class ResistanceMeasure : MeasureBase
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
-					// A counted measurement keeps the sequence holdoff. It is released later, when
-					// the count is reached or on timeout.
-					flag = false;
 					break;
 				case 4:
 				case 5:

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
+using ElectricalTransport;
 using ETOHost;
 using Xunit;
 using static ETOOption.Tests.OptionJobTests;
@@ -91,6 +92,33 @@ namespace ETOOption.Tests
 
             Assert.True(ACTApplication.Instance().ACTHW.ResetSystem());
             Assert.True(Pump(() => LogWindowLines().Count(l => l == "FW Version: 2.1.4") == 2, 5));
+        }
+
+        [Fact]
+        public void MeasurementWhoseSettingsAreRefusedDoesNotStartAndReleasesItsStep()
+        {
+            // The module refuses channel 1's averaging time, a setting every measurement writes.
+            DeclareBus("19 6160 1 ");
+            File.WriteAllLines("map.qmap", new[] { "Channel1 = 19, 0x6110, 0x03, U8, Range Ch1" });
+            string map = "'" + Path.GetFullPath("map.qmap") + "' 0 ";
+            const string settings = " 0 0.001 10 0.1 0 1 0 0 0";
+            File.WriteAllLines("run.seq", new[] { "ETOR " + map + "1" + settings + " 0", "ETOR " + map + "2" + settings + " 0",
+                "ETOR " + map + "3 1" + settings + " 0", "ETODVDI " + map + "0 0.001 10 0 0.1 0 1 0 0 0 0 0.002 0 1 1 0",
+                "ETOIV " + map + "0 0.001 10 0 1 0 1 0 0 0 0 0", "ETOR " + map + "5 5" });
+            HostForm host = option.Install(false);
+
+            Task<bool> run = host.RunSequence("run.seq");
+            Assert.True(Pump(() => run.IsCompleted, 60) && run.Result);
+            string[] lines = LogWindowLines();
+            Assert.Contains("Not all parameters successfully written, Excitation not set.", lines);
+            Assert.Equal(2, lines.Count(l => l == "Not all parameters successfully written, aborting Resistance measurement."));
+            Assert.DoesNotContain("--Resistance Setup Complete Starting Measure--", lines);
+            Assert.Contains("Not all parameters successfully written, aborting dV/dI measurement.", lines);
+            Assert.DoesNotContain("--dV/dI Setup Complete Starting Measure--", lines);
+            Assert.Contains("Not all parameter successfully, aborting IV measurement.", lines);
+            int hIV = Enumerable.Range(1001, 5).Single(h => host.Option.GetToolbarString(h, 0) == "ETO IV");
+            // 2: aborted, no longer running.
+            Assert.Equal(2, ((MeasureParamsBase)ACTApplication.Instance().MeasureManager.GetPrototypeFromHandle(hIV)).MeasureStatus);
         }
 
         [Fact]
