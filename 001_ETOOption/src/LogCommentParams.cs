@@ -110,8 +110,8 @@ internal class LogCommentParams : CommandParamsBase
 
     public override string GetFileString()
     {
-        // The comment is always single-quoted, so a comment holding an apostrophe splits into more
-        // than three parts and fails to parse back.
+        // The comment is always single-quoted; ParseCommandString takes all between the first and
+        // the last quote, so a comment holding an apostrophe parses back whole.
         return "ETOLC '" + logComment + "'";
     }
 
@@ -134,11 +134,11 @@ internal class LogCommentParams : CommandParamsBase
             char[] separator2 = new char[1] { '"' };
             array = cmd.Split(separator2);
         }
-        // For any other part count, the old comment is kept and 0 is returned, so the step is not
-        // run.
-        if (array.Length == 3)
+        // Quotes inside the comment give more parts, which are joined back. With fewer than three
+        // parts the old comment is kept and 0 is returned, so the step is not run.
+        if (array.Length >= 3)
         {
-            logComment = array[1];
+            logComment = string.Join(cmd.Contains("'") ? "'" : "\"", array, 1, array.Length - 2);
             result = 1;
         }
         return result;

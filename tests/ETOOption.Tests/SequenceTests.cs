@@ -84,9 +84,11 @@ namespace ETOOption.Tests
         [Fact]
         public void CommentCommandWritesCommentRow()
         {
-            Assert.True(Run("ETODF '" + Data + "c.dat' 0 Comments", "ETOLC 'sample mounted'"));
+            // A comment with an apostrophe, as GetFileString saves it, runs whole.
+            Assert.True(Run("ETODF '" + Data + "c.dat' 0 Comments", "ETOLC 'sample mounted'", "ETOLC 'it's cold'"));
 
-            Assert.Equal("sample mounted", DataLines("c.dat", "sample mounted").Last());
+            string[] lines = DataLines("c.dat", "it's cold");
+            Assert.Equal(new[] { "sample mounted", "it's cold" }, lines.Skip(lines.Length - 2));
         }
 
         [Fact]
