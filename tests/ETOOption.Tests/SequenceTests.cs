@@ -147,12 +147,15 @@ namespace ETOOption.Tests
         [Fact]
         public void DVDISweepWritesRowsAndReleasesHoldoff()
         {
-            // Quadrant 0 to 1 in one step: two points, at 0 and at the full DC offset.
+            // Quadrant 0 to 1 in one step: two points, at 0 and at the full DC offset; then a sweep
+            // of quadrant 1 alone, ramped to its start offset first: one point.
             Assert.True(Run("ETODF '" + Data + "d.dat' 0 DVDI",
-                "ETODVDI '" + Map + "' 0 0 0.001 10 0 0.1 0 1 0 0 0 0 0.002 0 1 1 0", "ETOLC 'done'"));
+                "ETODVDI '" + Map + "' 0 0 0.001 10 0 0.1 0 1 0 0 0 0 0.002 0 1 1 0", "ETOLC 'ramp'",
+                "ETODVDI '" + Map + "' 0 0 0.001 10 0 0.1 0 1 0 0 1 0 0.002 1 1 1 0", "ETOLC 'done'"));
 
             string[] lines = DataLines("d.dat", "done");
-            Assert.True(Rows(lines) >= 2);
+            Assert.True(Rows(lines.TakeWhile(l => l != "ramp").ToArray()) >= 2);
+            Assert.True(Rows(lines.SkipWhile(l => l != "ramp").ToArray()) >= 1);
             Assert.Equal("done", lines.Last());
         }
 
@@ -197,6 +200,7 @@ namespace ETOOption.Tests
             Assert.Equal(0, eto.ParseCommandString(hResistance, resistance, "ETOR '" + Map + "' 0"));
             Assert.Equal(0, eto.ParseCommandString(hResistance, resistance, "ETOR '" + Map + "' 0 3"));
             Assert.Equal(0, eto.ParseCommandString(hResistance, resistance, "ETOR '" + Map + "' 0 3 5 0 0.001"));
+            Assert.Equal(0, eto.ParseCommandString(hResistance, resistance, "ETOR '" + Map + "' 0 3 5 0 0.001 10 0.1 0 1 0"));
             Assert.Equal(0, eto.ParseCommandString(hResistance, resistance, "ETOR '" + Map + "' 0 4"));
             Assert.Equal(1, eto.ParseCommandString(hResistance, 1, "ETOR '" + Map + "' 0 4 4"));
         }
