@@ -1011,9 +1011,11 @@ internal class ACT_SimHW : ACT_HWBase
 
             try
             {
-                // If StartSystemOperation never ran, the event is null and this throws. The
-                // finally block still disposes the base, and the exception then propagates.
-                ReleaseSimThread();
+                // The tick runs only once StartSystemOperation has started it.
+                if (terminateSimThreadEvent != null)
+                {
+                    ReleaseSimThread();
+                }
             }
             finally
             {

@@ -336,6 +336,7 @@ internal partial class IVMeasure : MeasureBase
         this.ResetMeasureParameters();
         this.grabber.retrievedHandler -= new DataRetrievedHandler(this.app.GrabberCallback);
         this.actHW.OnTypedReady -= new TypedDataReadyDelegate(this.MeasureReadyCallback);
+        this.actHW.OnTypedReady -= new TypedDataReadyDelegate(this.AutorangeReadyCallback);
         this.actHW.SetCallbackMode(0);
         this.actHW.SelectIVSweepCount(1);
         this.actHW.SetACTMeasurementMode(0);
