@@ -688,7 +688,7 @@ internal class ACT_SimHW : ACT_HWBase
     [return: System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
     public override unsafe bool GetVoltageWaveformPoint(int channel, float* voltage)
     {
-        *voltage = currentPoints[waveformDatapointCount - waveformCountdown];
+        *voltage = voltagePoints[waveformDatapointCount - waveformCountdown];
         voltageWFPointRetrieved = true;
         if (currentWFPointRetrieved)
         {

@@ -217,6 +217,7 @@ partial class DVDIMeasure : MeasureBase
         if ((base.measuring[0] == false && base.measuring[1] == false))
         {            
             base.actHW.OnTypedReady += new TypedDataReadyDelegate(MeasureReadyCallback);            
+            this.rampIncrement = 0;
 
             // Data is stored only when AutoSave is on or the run is part of a sequence.
             if (!dvdiParams.AutoSave && !base.isSequenceCommand)
@@ -237,7 +238,6 @@ partial class DVDIMeasure : MeasureBase
                 base.grabber.StoreData = true;                
                 base.grabber.retrievedHandler += new DataRetrievedHandler(app.GrabberCallback);
                 base.grabber[ch] = true;
-                this.rampIncrement = 0;
 
             }
 

@@ -119,6 +119,7 @@ partial class DVDIParams : MeasureParamsBase
             return this;
         }
         // First copy standard values from base
+        base.op_Assign(b);
         m_selectedChannel = b.m_selectedChannel;
         // now copy our special values
         for (int ch = 0; ch < 2; ++ch)

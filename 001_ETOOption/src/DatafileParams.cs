@@ -219,21 +219,20 @@ internal class DatafileParams : CommandParamsBase
         }
         if (array.Length == 3)
         {
-            datafilePath = array[1];
             char[] separator3 = new char[1] { ' ' };
             string[] array3 = array[2].Trim().Split(separator3);
             // A title with a space in it yields more than two fields, so the line is rejected with
             // 0.
             if (array3.Length == 2)
             {
-                datafileTitle = array3[1];
-                appendToExisting = Convert.ToInt32(array3[0]) != 0;
                 char[] separator4 = new char[1] { '\\' };
-                string[] array4 = datafilePath.Split(separator4);
-                // A path with no backslash returns 0, but path, title and append flag have already
-                // been overwritten by then.
+                string[] array4 = array[1].Split(separator4);
+                // A path with no backslash returns 0 and leaves path, title and append flag as they
+                // were.
                 if (array4.Length > 1)
                 {
+                    datafileTitle = array3[1];
+                    appendToExisting = Convert.ToInt32(array3[0]) != 0;
                     // The folder is rebuilt with a trailing backslash, which DatafileCommand
                     // relies on when it appends the file name.
                     datafilePath = "";

@@ -177,7 +177,8 @@ internal abstract partial class MeasureBase : CommandBase
                                 ok = actHW.SetAutorangeEnable(ch, mParams.get_AutoRange(ch));
                                 if (mParams.get_AutoRange(ch))
                                 {
-                                    string s = string.Format("Channel {0:D} autoranging enabled", ch);
+                                    string s = string.Format("Channel {0:D} autoranging enabled", ch + 1);
+                                    LogMessageItem?.Invoke(0, s);
                                 }
                                 if (ok)
                                 {

@@ -1042,7 +1042,7 @@ namespace ElectricalTransport
             set
             {
                 set_WireSetup(0, value);
-                OnPropertyChanged("WiringSetup1");
+                OnPropertyChanged("WireSetup1");
             }
             get
             {
@@ -1055,7 +1055,7 @@ namespace ElectricalTransport
             set
             {
                 set_WireSetup(1, value);
-                OnPropertyChanged("WiringSetup2");
+                OnPropertyChanged("WireSetup2");
             }
             get
             {
