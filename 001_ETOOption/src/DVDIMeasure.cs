@@ -153,7 +153,8 @@ partial class DVDIMeasure : MeasureBase
             }
         }
 
-        rtn = base.actHW.SetLowZCorrectionEnabled(ch, false);
+        // The drive is enabled only once every earlier write has succeeded.
+        rtn = success && base.actHW.SetLowZCorrectionEnabled(ch, false);
         if (rtn == true)
         {
             rtn = base.actHW.SetCurrentDriveEnabled(ch, true);
@@ -216,6 +217,7 @@ partial class DVDIMeasure : MeasureBase
         if ((base.measuring[0] == false && base.measuring[1] == false))
         {            
             base.actHW.OnTypedReady += new TypedDataReadyDelegate(MeasureReadyCallback);            
+            this.rampIncrement = 0;
 
             // Data is stored only when AutoSave is on or the run is part of a sequence.
             if (!dvdiParams.AutoSave && !base.isSequenceCommand)
@@ -236,7 +238,6 @@ partial class DVDIMeasure : MeasureBase
                 base.grabber.StoreData = true;                
                 base.grabber.retrievedHandler += new DataRetrievedHandler(app.GrabberCallback);
                 base.grabber[ch] = true;
-                this.rampIncrement = 0;
 
             }
 
@@ -290,6 +291,11 @@ partial class DVDIMeasure : MeasureBase
             raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting dV/dI measurement.");
             base.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
+            if (base.isSequenceCommand == true)
+            {
+                isSequenceCommand = false;
+                ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState((int)ElectricalTransport.ETOHoldoffState.Off);
+            }
         }
 
 

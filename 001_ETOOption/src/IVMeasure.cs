@@ -180,6 +180,12 @@ internal partial class IVMeasure : MeasureBase
             this.raise_LogMessageItem(0, "Not all parameter successfully, aborting IV measurement.");
             this.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
+            this.MeasureStatus = MeasureBase.MeasurementStatus.MS_Aborted;
+            if (this.isSequenceCommand)
+            {
+                this.isSequenceCommand = false;
+                this.app.pMultiVu.SetHoldoffState(0);
+            }
         }
     }
 
@@ -330,6 +336,7 @@ internal partial class IVMeasure : MeasureBase
         this.ResetMeasureParameters();
         this.grabber.retrievedHandler -= new DataRetrievedHandler(this.app.GrabberCallback);
         this.actHW.OnTypedReady -= new TypedDataReadyDelegate(this.MeasureReadyCallback);
+        this.actHW.OnTypedReady -= new TypedDataReadyDelegate(this.AutorangeReadyCallback);
         this.actHW.SetCallbackMode(0);
         this.actHW.SelectIVSweepCount(1);
         this.actHW.SetACTMeasurementMode(0);
