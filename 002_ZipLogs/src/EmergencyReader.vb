@@ -101,7 +101,7 @@ Module EmergencyReader
                     date1 = date1.AddSeconds(CType(invar.GetValueFromDomain(data, 8, TCanType.U32, 0, False) / 10 _
                                     - invar.ReadSDO(node, &H2002S, 2, TCanType.F32, 0), Double))
                     ' Stored as seconds since QD_TIME_ORIGIN.
-                    .TimeStamp = CType(date1.Subtract(invar.QD_TIME_ORIGIN).TotalSeconds, Double)
+                    .TimeStamp = date1.Subtract(invar.QD_TIME_ORIGIN).TotalSeconds
                 End With
             End If
             ' The subindex from the record selects this alarm's entry in both the severity table
@@ -111,12 +111,12 @@ Module EmergencyReader
             '       Alarm Strings:  {subsystem,error number} error description.  The indicated number may be
             '       followed by an argument (when reading data in hex, it is formated as %x), or by a stream
             '       of data.
-            words = errString.Split(CType("}", Char))
+            words = errString.Split("}"c)
             If words.Length > 1 Then
                 ' A header that is not numeric, or a subsystem above 255, throws. That falls to
                 ' the general handler below and leaves the remaining fields as they were.
-                emcy.Subsystem = CType(Replace(words(0).Split(CType(",", Char))(0), "{", ""), Byte)
-                emcy.ErrorNum = CType(words(0).Split(CType(",", Char))(1), Short)
+                emcy.Subsystem = CType(Replace(words(0).Split(","c)(0), "{", ""), Byte)
+                emcy.ErrorNum = CType(words(0).Split(","c)(1), Short)
                 emcy.ErrorString = words(1).Trim
             Else
                 '           in case there is no subsystem and error number information
@@ -131,9 +131,9 @@ Module EmergencyReader
             '       PRECISION, which can also be 2 (Direct), 4 (Full), or 8 (Double Precision).
             If SourceIsFIFO Then
                 ' Arguments start at byte 4 in a FIFO record and at byte 1 otherwise.
-                byteNum = CType(4, Byte)
+                byteNum = 4
             Else
-                byteNum = CType(1, Byte)
+                byteNum = 1
             End If
             ' Placeholders are consumed in text order, each from the next bytes: 2 for the short
             ' forms, 4 for the long and float forms, and each replaces only its own occurrence.
@@ -143,15 +143,15 @@ Module EmergencyReader
                     Case "%d", "%u", "%x"
                         emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
                                         Format(invar.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%d", TCanType.S16, TCanType.U16), 0, False), If(matchStr.Value = "%x", "x", "")), 1)
-                        byteNum = CType(byteNum + CType(2, Byte), Byte)
+                        byteNum += 2
                     Case "%ld", "%lu", "%lx"
                         emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
                                         Format(invar.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%ld", TCanType.S32, TCanType.U32), 0, False), If(matchStr.Value = "%lx", "x", "")), 1)
-                        byteNum = CType(byteNum + CType(4, Byte), Byte)
+                        byteNum += 4
                     Case "%f", "%g", "%e"
                         emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
                                         CType(invar.GetValueFromDomain(data, byteNum, TCanType.F32, 0, False), String), 1)
-                        byteNum = CType(byteNum + CType(4, Byte), Byte)
+                        byteNum += 4
                 End Select
             Next
         Catch anyCANException_ex As CANException
@@ -182,7 +182,7 @@ Module EmergencyReader
         ''' <returns>a string containing node and error</returns>
         Public Overrides Function ToString() As String
             ' Example: "Node 5: {32, 3000} text".
-            Return "Node " & NodeID & ": {" & Subsystem & ", " & CType(ErrorNum, Integer) & "} " & ErrorString
+            Return "Node " & NodeID & ": {" & Subsystem & ", " & ErrorNum & "} " & ErrorString
         End Function
 
     End Class

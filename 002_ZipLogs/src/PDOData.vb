@@ -13,7 +13,7 @@ Friend Class PDOData
     ''' Indexed by PDO number minus 1, with the node added to the entry. Node 3 with PDO 2 gives 640
     ''' + 3 = 643.
     ''' </summary>
-    Private Shared ReadOnly PDONumToCOBID() As Short = New Short() {CType(384, Short), CType(640, Short), CType(896, Short), CType(1152, Short), CType(448, Short), CType(704, Short), CType(960, Short), CType(1216, Short), CType(576, Short), CType(832, Short), CType(1088, Short), CType(1344, Short)}
+    Private Shared ReadOnly PDONumToCOBID() As Short = New Short() {384, 640, 896, 1152, 448, 704, 960, 1216, 576, 832, 1088, 1344}
     ''' <summary>
     ''' This is the inverse of the table above, indexed by (COBID &gt;&gt; 6) - 6. For 643: 643
     ''' &gt;&gt; 6 = 10, and 10 - 6 = 4, so entry 4 gives PDO 2. Zero entries mean no PDO.
@@ -64,7 +64,7 @@ Friend Class PDOData
     End Property
 
     Friend Shared Function DescriptionFromNodeAndPDONum(ByVal inNode As Byte, ByVal inPDONum As Byte) As String
-        Return CType(inNode & "," & inPDONum, String)
+        Return inNode & "," & inPDONum
     End Function
     Friend Shared Function COBIDFromNodeAndPDONum(ByVal inNode As Byte, ByVal inPDONum As Byte) As Short
         Dim outVal As Short
