@@ -13,14 +13,12 @@ Module EmergencyReader
     Friend Function ReadFirstAlarmFromFIFO(ByVal node As Byte) As Emergency
         Dim invar As QdCan
         Dim outVar As New Emergency
-        Dim tNode As Byte
         Dim value() As Byte
 
         invar = QdCan.Instance(False)
 
-        tNode = node
         value = CType(invar.ReadSDO(node, &H2008, 0, TCanType.Bin, 0), Byte())
-        GetEmergencyFromByteData(tNode, value, outVar)
+        GetEmergencyFromByteData(node, value, outVar)
 
         ' GetEmergencyFromByteData sets outVar to Nothing when the FIFO is empty, hence the check.
         If outVar IsNot Nothing Then outVar.Source = "F"

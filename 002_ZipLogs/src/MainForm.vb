@@ -458,8 +458,7 @@ Public Class MainForm
     ''' them.
     ''' </summary>
     Private Sub SetupForSystemType(selectedSystem As String)
-        Dim value = selectedSystem
-        Select Case value
+        Select Case selectedSystem
             Case systemTypes.MPMS3.ToString()
                 SystemPath = "C:\QDSquidVSM\"
                 SystemName = "MPMS3"
