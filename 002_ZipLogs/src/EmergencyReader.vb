@@ -11,13 +11,13 @@ Module EmergencyReader
     ''' Read and del(ete) the first alarm from a NAxis controller.
     ''' </summary>
     Friend Function ReadFirstAlarmFromFIFO(ByVal node As Byte) As Emergency
-        Dim invar As QdCan
+        Dim can As QdCan
         Dim outVar As New Emergency
         Dim value() As Byte
 
-        invar = QdCan.Instance(False)
+        can = QdCan.Instance(False)
 
-        value = CType(invar.ReadSDO(node, &H2008, 0, TCanType.Bin, 0), Byte())
+        value = CType(can.ReadSDO(node, &H2008, 0, TCanType.Bin, 0), Byte())
         GetEmergencyFromByteData(node, value, outVar)
 
         ' GetEmergencyFromByteData sets outVar to Nothing when the FIFO is empty, hence the check.
@@ -63,15 +63,15 @@ Module EmergencyReader
 
     Friend Function AlarmSubIndex(ByRef data() As Byte) As Byte
 
-        Dim invar As QdCan
+        Dim can As QdCan
         Dim subIndex As Byte
 
-        invar = QdCan.Instance(False)
+        can = QdCan.Instance(False)
 
         Try
             ' A CANException is reported as subindex 0, so an undecodable record looks the same as
             ' an empty FIFO.
-            subIndex = CType(invar.GetValueFromDomain(data, 2, TCanType.U8, 0, False), Byte)
+            subIndex = CType(can.GetValueFromDomain(data, 2, TCanType.U8, 0, False), Byte)
         Catch ex As CANException
             subIndex = 0
         End Try
@@ -79,11 +79,11 @@ Module EmergencyReader
     End Function
     ' Parse the specifically formatted string in the Emergency object.
     Friend Sub ParseEmergency(ByVal node As Byte, ByVal subIndex As Byte, ByRef data() As Byte, ByVal SourceIsFIFO As Boolean, ByRef emcy As Emergency)
-        Dim invar As QdCan
+        Dim can As QdCan
         Dim errString As String
         Dim words() As String
         Dim byteNum As Byte
-        invar = QdCan.Instance(False)
+        can = QdCan.Instance(False)
 
         Try
             If SourceIsFIFO Then
@@ -96,16 +96,16 @@ Module EmergencyReader
                     ' subindex 2 holds the node's current time in seconds. Their difference dates
                     ' the alarm relative to now. Example: 12000 tenths is 1200 s, the node is at
                     ' 1250 s, so the alarm was 50 s ago.
-                    date1 = date1.AddSeconds(CType(invar.GetValueFromDomain(data, 8, TCanType.U32, 0, False) / 10 _
-                                    - invar.ReadSDO(node, &H2002S, 2, TCanType.F32, 0), Double))
+                    date1 = date1.AddSeconds(CType(can.GetValueFromDomain(data, 8, TCanType.U32, 0, False) / 10 _
+                                    - can.ReadSDO(node, &H2002S, 2, TCanType.F32, 0), Double))
                     ' Stored as seconds since QD_TIME_ORIGIN.
-                    .TimeStamp = date1.Subtract(invar.QD_TIME_ORIGIN).TotalSeconds
+                    .TimeStamp = date1.Subtract(can.QD_TIME_ORIGIN).TotalSeconds
                 End With
             End If
             ' The subindex from the record selects this alarm's entry in both the severity table
             ' 0x2007 and the text table 0x2004.
-            emcy.Severity = CType(invar.ReadSDO(node, &H2007S, subIndex, TCanType.S8, 0), SByte)
-            errString = CType(invar.ReadSDO(node, &H2004S, subIndex, TCanType.STR, 0), String)
+            emcy.Severity = CType(can.ReadSDO(node, &H2007S, subIndex, TCanType.S8, 0), SByte)
+            errString = CType(can.ReadSDO(node, &H2004S, subIndex, TCanType.STR, 0), String)
             '       Alarm Strings:  {subsystem,error number} error description.  The indicated number may be
             '       followed by an argument (when reading data in hex, it is formated as %x), or by a stream
             '       of data.
@@ -140,15 +140,15 @@ Module EmergencyReader
                 Select Case matchStr.Value
                     Case "%d", "%u", "%x"
                         emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
-                                        Format(invar.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%d", TCanType.S16, TCanType.U16), 0, False), If(matchStr.Value = "%x", "x", "")), 1)
+                                        Format(can.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%d", TCanType.S16, TCanType.U16), 0, False), If(matchStr.Value = "%x", "x", "")), 1)
                         byteNum += 2
                     Case "%ld", "%lu", "%lx"
                         emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
-                                        Format(invar.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%ld", TCanType.S32, TCanType.U32), 0, False), If(matchStr.Value = "%lx", "x", "")), 1)
+                                        Format(can.GetValueFromDomain(data, byteNum, If(matchStr.Value = "%ld", TCanType.S32, TCanType.U32), 0, False), If(matchStr.Value = "%lx", "x", "")), 1)
                         byteNum += 4
                     Case "%f", "%g", "%e"
                         emcy.ErrorString = New Regex(matchStr.Value).Replace(emcy.ErrorString, _
-                                        CType(invar.GetValueFromDomain(data, byteNum, TCanType.F32, 0, False), String), 1)
+                                        CType(can.GetValueFromDomain(data, byteNum, TCanType.F32, 0, False), String), 1)
                         byteNum += 4
                 End Select
             Next
