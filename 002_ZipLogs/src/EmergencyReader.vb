@@ -152,7 +152,7 @@ Module EmergencyReader
                         byteNum += 4
                 End Select
             Next
-        Catch anyCANException_ex As CANException
+        Catch ex As CANException
             '       This handles normal conditions where we have read emergency codes on an node 
             '       which we have just found, but is not ready to talk yet.  It just creates an indication
             '       of that delay in the emergency data.
@@ -160,7 +160,7 @@ Module EmergencyReader
             emcy.Subsystem = 0
             emcy.ErrorNum = 0
             emcy.Severity = 0
-        Catch otherException_ex As Exception
+        Catch ex As Exception
             ' This is only logged. The caller still receives the alarm with whatever fields were
             ' filled before the failure.
             Console.WriteLine("Error reading alarm from node " & node & ".")
