@@ -403,17 +403,17 @@ Friend Class QdCan
 
     Public Overridable Function ReadSDO(ByVal nodeID As Long, ByVal sdIndex As Long, ByVal sdSubIndex As Long, _
                            ByVal valType As TCanType, Optional ByVal offset As Byte = 0) As Object
-        Dim iSDOlen As Integer, sdData(255) As Byte, sdReturnData(3) As Byte, use As Integer, sdReturnCode As Integer = 0
+        Dim iSDOlen As Integer, sdData(255) As Byte, sdReturnData(3) As Byte, iErrCode As Integer, sdReturnCode As Integer = 0
         Dim i As Integer
 
         AddNode(nodeID)
         For i = 1 To numAttempts
             If MyDoEventsMethod IsNot Nothing Then MyDoEventsMethod.Invoke()
-            use = CANCOMM.QD_ReadSDO(CUShort(BrdHandle), CByte(nodeID), CC_SDO_Num, CUShort(sdIndex), CUShort(sdSubIndex), iSDOlen, sdData, sdReturnData)
+            iErrCode = CANCOMM.QD_ReadSDO(CUShort(BrdHandle), CByte(nodeID), CC_SDO_Num, CUShort(sdIndex), CUShort(sdSubIndex), iSDOlen, sdData, sdReturnData)
             sdReturnCode = CInt(ByteArrayToData(sdReturnData, TCanType.U32))
             If MyDoEventsMethod IsNot Nothing Then MyDoEventsMethod.Invoke()
-            If use <> 0 Then
-                ErrorString(use)
+            If iErrCode <> 0 Then
+                ErrorString(iErrCode)
                 Dim sTry As String
                 If bRetry Then
                     If i < numAttempts Then
@@ -431,7 +431,7 @@ Friend Class QdCan
                 Dim ErrMessage As String = String.Format("ReadSDO returned error ""{0}"" while reading {1}: 0x{2}, 0x{3}{4}", _
                                                          ErrorString(sdReturnCode, True), nodeID, Hex(sdIndex), Hex(sdSubIndex), sTry)
                 If i = numAttempts Then
-                    Throw New CANException(ErrMessage, use, CUInt(sdReturnCode))
+                    Throw New CANException(ErrMessage, iErrCode, CUInt(sdReturnCode))
                 End If
             Else
                 i = numAttempts
