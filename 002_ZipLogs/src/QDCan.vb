@@ -509,21 +509,21 @@ Friend Class QdCan
 
         ' Generate local variables
         ' ---------------------
-        Dim pNodeID As UInt16
-        Dim distEintraege As Byte
+        Dim errValue As UInt16
+        Dim errRegister As Byte
         Dim pEmergency(255) As Byte
 
         ' The timestamp is taken after the driver call, whatever error code it returned.
-        Dim iErrorCode As Short = CANCOMM.QD_GetEmergencyObj(CUShort(BrdHandle), emcy.NodeID, pNodeID, distEintraege, pEmergency)
+        Dim iErrorCode As Short = CANCOMM.QD_GetEmergencyObj(CUShort(BrdHandle), emcy.NodeID, errValue, errRegister, pEmergency)
         emcy.TimeStamp = CANCOMM.QD_TimeStamp()
 
         If iErrorCode = 0 Then
             ' With no entries, emcy is reset to Nothing, which discards the timestamp just set.
-            If distEintraege = 0 Then
+            If errRegister = 0 Then
                 emcy = Nothing
                 Return iErrorCode
             Else
-                EmergencyReader.ParseEmergency(emcy.NodeID, distEintraege, pEmergency, False, emcy)
+                EmergencyReader.ParseEmergency(emcy.NodeID, errRegister, pEmergency, False, emcy)
                 emcy.Source = "E"
             End If
         End If
