@@ -227,7 +227,7 @@ Public Class MainForm
 
         updateStatusText("Getting task information...")
 
-        Dim Process As New System.Diagnostics.Process()
+        Dim tasklist As New System.Diagnostics.Process()
         ' /V gives verbose task details and /FO LIST one field per line; output is redirected so
         ' no console window appears.
         Dim startInfo As ProcessStartInfo = New ProcessStartInfo("tasklist.exe", "/V /FO LIST")
@@ -236,13 +236,13 @@ Public Class MainForm
         startInfo.CreateNoWindow = True
         startInfo.RedirectStandardOutput = True
 
-        Process.StartInfo = startInfo
-        Process.Start()
+        tasklist.StartInfo = startInfo
+        tasklist.Start()
 
         Using output As New StreamWriter(Path.Combine(tmpSystemDir, "TaskList.txt"))
             ' Reads all output before the writer closes; the call returns only when tasklist
             ' closes its output.
-            output.Write(Process.StandardOutput.ReadToEnd())
+            output.Write(tasklist.StandardOutput.ReadToEnd())
         End Using
 
         AddFilesInDirectoryWithExtension(tmpSystemDir, "*.txt", zip, "System")
@@ -339,15 +339,15 @@ Public Class MainForm
 
 #Region "Zipping Methods"
     Private Sub AddNewestFileInDirectoryWithExtension(directoryToSearch As String, extension As String, ByRef zip As Ionic.Zip.ZipFile, directoryInZipFile As String)
-        Dim appEventsDir As New DirectoryInfo(directoryToSearch)
+        Dim searchDir As New DirectoryInfo(directoryToSearch)
 
         ' A missing directory is treated like no matching files: nothing is added and no error is
         ' raised.
-        If Not appEventsDir.Exists Then Exit Sub
+        If Not searchDir.Exists Then Exit Sub
 
         Try
             'Select the most recently written file with the extension
-            Dim latestFile As FileInfo = (From f In appEventsDir.GetFiles(extension) Order By f.LastWriteTime).Last()
+            Dim latestFile As FileInfo = (From f In searchDir.GetFiles(extension) Order By f.LastWriteTime).Last()
 
             zip.AddFile(latestFile.FullName, directoryInZipFile)
         Catch ex As InvalidOperationException
@@ -358,20 +358,20 @@ Public Class MainForm
     Private filesToDelete As New List(Of String)
 
     Private Sub AddFilesInDirectoryWithExtension(directoryToSearch As String, extension As String, ByRef zip As Ionic.Zip.ZipFile, directoryInZipFile As String, Optional deleteAfterAdding As Boolean = False)
-        Dim appEventsDir As New DirectoryInfo(directoryToSearch)
-        Dim appEventFiles As IEnumerable(Of String)
+        Dim searchDir As New DirectoryInfo(directoryToSearch)
+        Dim filePaths As IEnumerable(Of String)
 
         ' A missing directory adds nothing; extension is a GetFiles search pattern such as
         ' "BRLog*.dat".
-        If Not appEventsDir.Exists Then Exit Sub
+        If Not searchDir.Exists Then Exit Sub
 
-        Dim files As FileInfo() = appEventsDir.GetFiles(extension)
-        appEventFiles = From eachFile In files Select eachFile.FullName
+        Dim files As FileInfo() = searchDir.GetFiles(extension)
+        filePaths = From eachFile In files Select eachFile.FullName
 
-        zip.AddFiles(appEventFiles, directoryInZipFile)
+        zip.AddFiles(filePaths, directoryInZipFile)
 
         ' DotNetZip reads the files at Save, so they are deleted after it.
-        If deleteAfterAdding Then filesToDelete.AddRange(appEventFiles)
+        If deleteAfterAdding Then filesToDelete.AddRange(filePaths)
     End Sub
 #End Region
 
@@ -426,13 +426,13 @@ Public Class MainForm
                 Exit Sub
             End If
 
-            Dim module1 As New CanModule(node)
+            Dim nodeModule As New CanModule(node)
 
             updateStatusText("", $"Checking node {node}...")
             ' Only nodes with a non-empty nodeName are written out.
-            If Not String.IsNullOrEmpty(module1.nodeName) Then
+            If Not String.IsNullOrEmpty(nodeModule.nodeName) Then
                 updateStatusText("", $"Reading SROM from node {node}...")
-                module1.printToDirectory(tmpSROMDir)
+                nodeModule.printToDirectory(tmpSROMDir)
                 updateStatusText("", $"SROM read from node {node}.")
             End If
         Next
