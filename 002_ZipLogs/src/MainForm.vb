@@ -319,7 +319,7 @@ Public Class MainForm
             ' temp directory after the run is abandoned.
             bg_SROM.CancelAsync()
             'File Not Found Exception Press OK To Exit
-            MsgBox(String.Format("Failed to locate Versions tool. It should be located at {0}Tools\", SystemPath), 0 & 48, "Error")
+            MsgBox(String.Format("Failed to locate Versions tool. It should be located at {0}Tools\", SystemPath), MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation, "Error")
             'reset the status labels
             updateStatusText(" ", " ")
         ElseIf e.Error IsNot Nothing Then
