@@ -130,44 +130,44 @@ Friend Class QdCan
         Dim Result As String
         bRetry = False
         Select Case errNum
-            Case &H5030000 : Result = "Toggle bit not attenuated" : bRetry = True
-            Case &H5040001 : Result = "client/server command specifier not valid or unknown" : bRetry = True
-            Case &H5040005 : Result = "out of memory" : bRetry = True
-            Case &H6010000 : Result = "unsupported access to an object"
-            Case &H6010001 : Result = "attempt to read a write only object"
-            Case &H6010002 : Result = "attempt to write a read only object"
-            Case &H6090011 : Result = "subindex does not exist"
-            Case &H6090031 : Result = "value of parameter too high"
-            Case &H6090032 : Result = "value of parameter too low"
-            Case &H6070010 : Result = "datatype does not match, length of service parameter does not match"
-            Case &H6070012 : Result = "datatype does not match, length of service parameter too high"
-            Case &H6070013 : Result = "datatype does not match, length of service parameter too low"
-            Case &H6040041 : Result = "object cannot be mapped to the appeal"
-            Case &H6040042 : Result = "the number and length of the ojects to be mapped would exceed PDO length"
-            Case &H6040043 : Result = "general parameter incompatibility error"
-            Case &H8000000 : Result = "CAN Open internal error"
-            Case &H6020000 : Result = "object does not exist in object directory" : bRetry = True
-            Case &H6060000
+            Case CANOpenError.COP_k_WRONG_TOGGLEBIT : Result = "Toggle bit not attenuated" : bRetry = True
+            Case CANOpenError.COP_k_UNKNOWN_SPECIFIER : Result = "client/server command specifier not valid or unknown" : bRetry = True
+            Case CANOpenError.COP_k_OUT_OF_MEMORY : Result = "out of memory" : bRetry = True
+            Case CANOpenError.COP_k_READ_WRITE_ONLY : Result = "unsupported access to an object"
+            Case CANOpenError.COP_k_READ_WRITE_ONLY_READ : Result = "attempt to read a write only object"
+            Case CANOpenError.COP_k_READ_WRITE_ONLY_WRITE : Result = "attempt to write a read only object"
+            Case CANOpenError.COP_k_NO_SUBINDEX : Result = "subindex does not exist"
+            Case CANOpenError.COP_k_RANGE_OVERFLOW : Result = "value of parameter too high"
+            Case CANOpenError.COP_k_RANGE_UNDERFLOW : Result = "value of parameter too low"
+            Case CANOpenError.COP_k_UNKNOWN_DATATYPE : Result = "datatype does not match, length of service parameter does not match"
+            Case CANOpenError.COP_k_DATATYPE_LENGTH_TO_HIGH : Result = "datatype does not match, length of service parameter too high"
+            Case CANOpenError.COP_k_DATATYPE_LENGTH_TO_LOW : Result = "datatype does not match, length of service parameter too low"
+            Case CANOpenError.COP_k_NO_MAPPING : Result = "object cannot be mapped to the appeal"
+            Case CANOpenError.COP_k_PDO_TOO_LONG : Result = "the number and length of the ojects to be mapped would exceed PDO length"
+            Case CANOpenError.COP_k_INVALID_VALUE : Result = "general parameter incompatibility error"
+            Case CANOpenError.COP_k_NO : Result = "CAN Open internal error"
+            Case CANOpenError.COP_k_NO_OBJECT : Result = "object does not exist in object directory" : bRetry = True
+            Case CANOpenError.COP_k_LOAD_ERR
                 If bRead Then
                     Result = "load failed due to hardware error"
                 Else
                     Result = "save failed due to hardware error"
                 End If
                 bRetry = True
-            Case &H6040047 : Result = "general interrupt error" : bRetry = True
-            Case &H60A0023 : Result = "resource not available" : bRetry = True
-            Case &H8000021
+            Case CANOpenError.COP_k_GEN_INT_ERR : Result = "general interrupt error" : bRetry = True
+            Case CANOpenError.COP_k_RES_NOT_AVAIL : Result = "resource not available" : bRetry = True
+            Case CANOpenError.COP_k_LOCAL_CONTROL
                 Result = "data cannot be transferred of stored to the application because of local control" : bRetry = True
-            Case &H8000022
+            Case CANOpenError.COP_k_PRESENT_DEVICE_STATE
                 Result = "data cannot be transferred or stored to the application because of the present device state" : bRetry = True
-            Case &H8000020
+            Case CANOpenError.COP_k_SERVICE_NOT_EXECUTED
                 Result = "data cannot be transferred or stored to the application" : bRetry = True
-            Case &H6090030 : Result = "value range of parameter exceeded" : bRetry = True
-            Case &H5040003
+            Case CANOpenError.COP_k_RANGE_EXCEEDED : Result = "value range of parameter exceeded" : bRetry = True
+            Case CANOpenError.COP_k_INVALID_SEQ_NUM
                 Result = "invalid sequence number" : bRetry = True
-            Case &H5040002
+            Case CANOpenError.COP_k_INVALID_BLK_SIZE
                 Result = "invalid block size" : bRetry = True
-            Case &H5040004
+            Case CANOpenError.COP_k_CRC_ERR
                 Result = "CRC checksum error" : bRetry = True
             Case Else
                 Result = String.Format("error 0x{0}", Hex(errNum))
@@ -263,10 +263,10 @@ Friend Class QdCan
         ' accept any length.
         If sdoData.Length < dataLen Then
             Throw New CANException(String.Format("ByteArrayToData returned error: passed an insufficient number of bytes ({0}) for specified type ({1}, {2} bytes)", _
-                                                   sdoData.Length, dataType.ToString, dataLen), 0, &H6070013UI)
+                                                   sdoData.Length, dataType.ToString, dataLen), 0, CANOpenError.COP_k_DATATYPE_LENGTH_TO_LOW)
         ElseIf dataLen > 0 AndAlso sdoData.Length > dataLen Then
             Throw New CANException(String.Format("ByteArrayToData returned error: passed an excessive number of bytes ({0}) for specified type ({1}, {2} bytes)", _
-                                                   sdoData.Length, dataType.ToString, dataLen), 0, &H6070012UI)
+                                                   sdoData.Length, dataType.ToString, dataLen), 0, CANOpenError.COP_k_DATATYPE_LENGTH_TO_HIGH)
         End If
         Try
             Select Case dataType
