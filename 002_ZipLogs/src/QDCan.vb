@@ -632,7 +632,7 @@ Friend Class QdCan
 
         ' send the reboot command over can bus
         Try
-            WriteSDO(CInt(nodeID), 24575, 1, 1234, TCanType.U32)
+            WriteSDO(CInt(nodeID), &H5FFF, 1, 1234, TCanType.U32)
         Catch ex As CANException
             ' The original CAN error is not kept in this exception.
             Throw New CANException(String.Format("Failed to reboot module at node {0}.", nodeID))
@@ -657,7 +657,7 @@ Friend Class QdCan
             ' Read errors are expected while the module restarts and are swallowed so polling goes
             ' on. Each failing read can still take up to one second per retryable attempt.
             Try
-                If ReadSDO(nodeID, 4104, 0, TCanType.STR) = "CanLoader" Then
+                If ReadSDO(nodeID, &H1008, 0, TCanType.STR) = "CanLoader" Then
                     success = True
                 End If
             Catch ex As CANException
@@ -678,7 +678,7 @@ Friend Class QdCan
             System.Threading.Thread.Sleep(100)
 
             Try
-                If ReadSDO(nodeID, 4104, 0, TCanType.STR) <> "CanLoader" Then
+                If ReadSDO(nodeID, &H1008, 0, TCanType.STR) <> "CanLoader" Then
                     success = True
                 End If
             Catch ex As CANException
