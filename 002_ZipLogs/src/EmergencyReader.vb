@@ -88,18 +88,18 @@ Module EmergencyReader
         Try
             If SourceIsFIFO Then
                 With emcy
-                    Dim date1 As Date
+                    Dim alarmTime As Date
                     ' fifo emergency timestamp is in nodetime, so convert it to a 
                     ' normal time stamp as in the logfile.
-                    date1 = Date.Now
+                    alarmTime = Date.Now
                     ' Byte 8 holds the alarm time in tenths of a second, and object 0x2002
                     ' subindex 2 holds the node's current time in seconds. Their difference dates
                     ' the alarm relative to now. Example: 12000 tenths is 1200 s, the node is at
                     ' 1250 s, so the alarm was 50 s ago.
-                    date1 = date1.AddSeconds(CType(can.GetValueFromDomain(data, 8, TCanType.U32, 0, False) / 10 _
+                    alarmTime = alarmTime.AddSeconds(CType(can.GetValueFromDomain(data, 8, TCanType.U32, 0, False) / 10 _
                                     - can.ReadSDO(node, &H2002S, 2, TCanType.F32, 0), Double))
                     ' Stored as seconds since QD_TIME_ORIGIN.
-                    .TimeStamp = date1.Subtract(can.QD_TIME_ORIGIN).TotalSeconds
+                    .TimeStamp = alarmTime.Subtract(can.QD_TIME_ORIGIN).TotalSeconds
                 End With
             End If
             ' The subindex from the record selects this alarm's entry in both the severity table
