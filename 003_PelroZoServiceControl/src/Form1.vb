@@ -722,7 +722,7 @@ Public Class Form1
     ' vbCritical + vbOKOnly = 0 + 16
     MsgBox("Service Control does not have permission to start and stop services. Please restart Service Control with adminstrator permissions. To do this:" & vbCrLf & vbCrLf & _
            "Close Service Control by right-clicking its icon in the system tray and selecting ""Exit""." & vbCrLf & vbCrLf & _
-           "In " + System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location()) & "\" & ", right click on ServiceControl.exe and select ""Run as administrator"".", 0 & 16, "PelroZo Service Control")
+           "In " + System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location()) & "\" & ", right click on ServiceControl.exe and select ""Run as administrator"".", vbCritical + vbOKOnly, "PelroZo Service Control")
   End Sub
 
 End Class
