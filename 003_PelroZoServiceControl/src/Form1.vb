@@ -77,8 +77,7 @@ Public Class Form1
     Dim IniFileName As String
 
     'Set the window icon
-    Dim SMA As SingleInstanceApp = SingleInstanceApp.Instance
-    ShowMsg = SMA.ShowFirstInstanceMsg
+    ShowMsg = SingleInstanceApp.Instance.ShowFirstInstanceMsg
 
 
     Icon = My.Resources.ServiceIcon3
@@ -363,7 +362,6 @@ Public Class Form1
     ToolTipText = ""
 
     ' Draw the icon
-    Dim MyIcon As Icon
     ' The tray icon is rebuilt on a 16x16 transparent bitmap. Each used service gets a 6x6 square
     ' at (0,0), (5,5) or (10,10). The squares overlap by one pixel, and later services draw on
     ' top.
@@ -491,8 +489,7 @@ Public Class Form1
       g.FillRectangle(MyBrush, 10, 10, 6, 6)
     End If
 
-    MyIcon = System.Drawing.Icon.FromHandle(MyBitmap.GetHicon)
-    TrayIcon.Icon = MyIcon
+    TrayIcon.Icon = System.Drawing.Icon.FromHandle(MyBitmap.GetHicon)
     g.Dispose()
     MyBitmap.Dispose()
 
