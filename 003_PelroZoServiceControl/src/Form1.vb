@@ -77,8 +77,7 @@ Public Class Form1
     Dim IniFileName As String
 
     'Set the window icon
-    Dim SMA As SingleInstanceApp = SingleInstanceApp.Instance
-    ShowMsg = SMA.ShowFirstInstanceMsg
+    ShowMsg = SingleInstanceApp.Instance.ShowFirstInstanceMsg
 
 
     Icon = My.Resources.ServiceIcon3
@@ -363,7 +362,6 @@ Public Class Form1
     ToolTipText = ""
 
     ' Draw the icon
-    Dim MyIcon As Icon
     ' The tray icon is rebuilt on a 16x16 transparent bitmap. Each used service gets a 6x6 square
     ' at (0,0), (5,5) or (10,10). The squares overlap by one pixel, and later services draw on
     ' top.
@@ -491,8 +489,7 @@ Public Class Form1
       g.FillRectangle(MyBrush, 10, 10, 6, 6)
     End If
 
-    MyIcon = System.Drawing.Icon.FromHandle(MyBitmap.GetHicon)
-    TrayIcon.Icon = MyIcon
+    TrayIcon.Icon = System.Drawing.Icon.FromHandle(MyBitmap.GetHicon)
     g.Dispose()
     MyBitmap.Dispose()
 
@@ -722,7 +719,7 @@ Public Class Form1
     ' vbCritical + vbOKOnly = 0 + 16
     MsgBox("Service Control does not have permission to start and stop services. Please restart Service Control with adminstrator permissions. To do this:" & vbCrLf & vbCrLf & _
            "Close Service Control by right-clicking its icon in the system tray and selecting ""Exit""." & vbCrLf & vbCrLf & _
-           "In " + System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location()) & "\" & ", right click on ServiceControl.exe and select ""Run as administrator"".", 0 & 16, "PelroZo Service Control")
+           "In " + System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location()) & "\" & ", right click on ServiceControl.exe and select ""Run as administrator"".", vbCritical + vbOKOnly, "PelroZo Service Control")
   End Sub
 
 End Class
