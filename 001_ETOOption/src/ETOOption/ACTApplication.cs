@@ -153,12 +153,12 @@ namespace ETOOption
                 IniFile initFile = new IniFile(ETOOptionInterface.baseDirectory + "\\Electrical Transport\\System\\" + "ETO.ini");
                 eventLogger.DebugMessagesOn = initFile.GetValue("Config", "DebugMessagesOn", false);
 
-                eventLogger.LogEvent(1u, "----------------------------------------");
-                eventLogger.LogEvent(1u, "Electrical Transport Option Startup");
+                eventLogger.LogEvent((uint)LoggingSeverity.Status, "----------------------------------------");
+                eventLogger.LogEvent((uint)LoggingSeverity.Status, "Electrical Transport Option Startup");
 
                 Version versionInfo = Assembly.GetExecutingAssembly().GetName().Version;
                 object[] args = new object[] { versionInfo.Major, versionInfo.Minor, versionInfo.Build, versionInfo.Revision };
-                eventLogger.LogEvent(1u, String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args));
+                eventLogger.LogEvent((uint)LoggingSeverity.Status, String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args));
 
                 ACT_HWBase hw = Module1.CreateACT_HW();
                 actHW = hw;
@@ -257,7 +257,7 @@ namespace ETOOption
         /// </summary>
         public void GrabberCallback()
         {
-            eventLogger.LogEvent(4u, "Grabber Callback request");
+            eventLogger.LogEvent((uint)LoggingSeverity.Debug, "Grabber Callback request");
 
             if (!autoRanging)
             {

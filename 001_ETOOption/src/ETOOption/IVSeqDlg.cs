@@ -223,16 +223,16 @@ namespace ETOOption
                 // Any other code leaves the current radio choice as it is.
                 switch (measure.get_Waveform(ch))
                 {
-                    case 0:
+                    case (int)IVWaveform.kTriangle:
                         rbTriangle.Checked = true;
                         break;
-                    case 1:
+                    case (int)IVWaveform.kInvertedTriangle:
                         rbInvertedTriangle.Checked = true;
                         break;
-                    case 2:
+                    case (int)IVWaveform.kCarrot:
                         rbCarrot.Checked = true;
                         break;
-                    case 3:
+                    case (int)IVWaveform.kInvertedCarrot:
                         rbInvertedCarrot.Checked = true;
                         break;
                     default:
@@ -1032,7 +1032,7 @@ namespace ETOOption
         {
             if (!stopUpdates)
             {
-                SetWaveform(0);
+                SetWaveform((int)IVWaveform.kTriangle);
             }
         }
 
@@ -1043,7 +1043,7 @@ namespace ETOOption
         {
             if (!stopUpdates)
             {
-                SetWaveform(1);
+                SetWaveform((int)IVWaveform.kInvertedTriangle);
             }
         }
 
@@ -1054,7 +1054,7 @@ namespace ETOOption
         {
             if (!stopUpdates)
             {
-                SetWaveform(2);
+                SetWaveform((int)IVWaveform.kCarrot);
             }
         }
 
@@ -1065,7 +1065,7 @@ namespace ETOOption
         {
             if (!this.stopUpdates)
             {
-                SetWaveform(3);
+                SetWaveform((int)IVWaveform.kInvertedCarrot);
             }
         }
         // end Radio button handlers
