@@ -136,11 +136,10 @@ namespace ETOOption
                 VerifyFileStructure();
 
                 // Create child dialogs
-                ACTMainForm newActConsoleDlg = new ACTMainForm();
-                this.actConsoleDlg = newActConsoleDlg;
+                this.actConsoleDlg = new ACTMainForm();
                 // Parents the console to the host main window, so gHW must be assigned before this
                 // call.
-                this.StartForm(newActConsoleDlg);
+                this.StartForm(actConsoleDlg);
 
                 if (ETOOptionInterface.IsMpms3)
                 {
@@ -160,9 +159,8 @@ namespace ETOOption
                 object[] args = new object[] { versionInfo.Major, versionInfo.Minor, versionInfo.Build, versionInfo.Revision };
                 eventLogger.LogEvent((uint)LoggingSeverity.Status, String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args));
 
-                ACT_HWBase hw = Module1.CreateACT_HW();
-                actHW = hw;
-                hw.StartSystemOperation();
+                actHW = Module1.CreateACT_HW();
+                actHW.StartSystemOperation();
 
                 this.actConsoleDlg.ConnectToDataSource();
 
@@ -239,9 +237,8 @@ namespace ETOOption
         {
             // Wraps the host main window in a NativeWindow so the form is shown as owned by the
             // host. Both objects are queued so KillForms can release and close them later.
-            IntPtr wndhandle = (IntPtr)(gHW);
             NativeWindow newWindow = new System.Windows.Forms.NativeWindow();
-            newWindow.AssignHandle(wndhandle);
+            newWindow.AssignHandle((IntPtr)gHW);
             form.Show(newWindow);
             windows.Enqueue(newWindow);
             forms.Enqueue(form);
@@ -295,8 +292,7 @@ namespace ETOOption
             {
                 if (sampleDlg == null)
                 {
-                    SampleConfigurationDlg newDlg = new SampleConfigurationDlg();
-                    sampleDlg = newDlg;
+                    sampleDlg = new SampleConfigurationDlg();
                     StartForm(sampleDlg);
                 }
                 return sampleDlg;
@@ -309,8 +305,7 @@ namespace ETOOption
             {
                 if (installDlg == null)
                 {
-                    SampleInstallationWizard newDlg = new SampleInstallationWizard();
-                    installDlg = newDlg;
+                    installDlg = new SampleInstallationWizard();
                     StartForm(installDlg);
                 }
                 return installDlg;
@@ -370,8 +365,7 @@ namespace ETOOption
             {
                 if (simpleResDlg == null)
                 {
-                    SimpleResistanceDialog newDlg = new SimpleResistanceDialog();
-                    simpleResDlg = newDlg;
+                    simpleResDlg = new SimpleResistanceDialog();
                     simpleResDlg.Visible = false;
                     StartForm(simpleResDlg);
                 }
@@ -385,8 +379,7 @@ namespace ETOOption
             {
                 if (dvdiDlg == null)
                 {
-                    DVDIDialog newDlg = new DVDIDialog();
-                    dvdiDlg = newDlg;
+                    dvdiDlg = new DVDIDialog();
                     dvdiDlg.Visible = false;
                     StartForm(dvdiDlg);
                 }
@@ -400,8 +393,7 @@ namespace ETOOption
             {
                 if (ivDlg == null)
                 {
-                    IVDialog newDlg = new IVDialog();
-                    ivDlg = newDlg;
+                    ivDlg = new IVDialog();
                     ivDlg.Visible = false;
                     StartForm(ivDlg);
                 }
@@ -415,8 +407,7 @@ namespace ETOOption
             {
                 if (aboutDlg == null)
                 {
-                    AboutDialog newDlg = new AboutDialog();
-                    aboutDlg = newDlg;
+                    aboutDlg = new AboutDialog();
                     // Reads actHW, so this getter needs Startup to have created the hardware
                     // object.
                     aboutDlg.SetACTSerial(actHW.serialNo);
@@ -433,8 +424,7 @@ namespace ETOOption
             {
                 if (statCalcDlg == null)
                 {
-                    StatusCalculator newDlg = new StatusCalculator();
-                    statCalcDlg = newDlg;
+                    statCalcDlg = new StatusCalculator();
                     statCalcDlg.Visible = false;
                     StartForm(statCalcDlg);
                 }
@@ -657,8 +647,7 @@ namespace ETOOption
         {
             Version versionInfo = Assembly.GetExecutingAssembly().GetName().Version;
             object[] args = new object[] { versionInfo.Major, versionInfo.Minor, versionInfo.Build, versionInfo.Revision };
-            String version = String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args);
-            return version;
+            return String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args);
         }
 
 

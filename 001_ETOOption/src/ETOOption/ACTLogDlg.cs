@@ -53,13 +53,9 @@ namespace ETOOption
 		{
 			if (base.InvokeRequired)
 			{
-				object[] array = new object[]
-				{
-					message
-				};
 				// Controls must be updated on the UI thread; Invoke blocks the caller until this
 				// runs.
-				base.Invoke(new ACTLogDlg.ShowMessageDelegate(this.ShowNewMessage), array);
+				base.Invoke(new ACTLogDlg.ShowMessageDelegate(this.ShowNewMessage), message);
 				return;
 			}
 			// On Mpms3, only show the window while ACT is activated; the message is added either

@@ -201,11 +201,7 @@ namespace ETOOption
             this.cbFreq.Text = ((float)(Math.Truncate(num4 * 10.0) / 10.0)).ToString();
             // The drop-down is about 10 px per character of the longest label plus 4, e.g. 5 chars
             // give 54 px. It is never narrower than the box itself.
-            int val1 = num2 * 10 + 4;
-            Size size = this.cbFreq.Size;
-            int width = size.Width;
-            int num5 = Math.Max(val1, width);
-            this.cbFreq.DropDownWidth = num5;
+            this.cbFreq.DropDownWidth = Math.Max(num2 * 10 + 4, this.cbFreq.Size.Width);
         }
 
         /// <summary>
@@ -928,10 +924,9 @@ namespace ETOOption
                 this.qo = this.measure.QuadrantOffset;
             }
             this.measure.IsSeqMeasureRunning();
-            DVDIParams dvdiParams = this.measure;
             // Once this returns without continuing, the dialog goes back to the idle state and the
             // timer stops.
-            if (!(dvdiParams.command as MeasureBase).measureStopped && !dvdiParams.IsSeqMeasureRunning())
+            if (!(this.measure.command as MeasureBase).measureStopped && !this.measure.IsSeqMeasureRunning())
                 return;
             this.okButton.Text = "Measure";
             this.measuring = false;

@@ -164,13 +164,12 @@ namespace ETOOption
 			bool result = false;
 			this.measure = (rMeasure as DVDIParams);
 			this.GetFreqRange();
-			DVDIParams dVDIParams = this.measure;
-			if (dVDIParams != null)
+			if (this.measure != null)
 			{
 				result = true;
 				// Sample 2 checked corresponds to ChannelSelect 1, sample 1 to ChannelSelect 0.
 				// The radio buttons are then set explicitly to match the stored channel.
-				this.rbSample2Select.DataBindings.Add("Checked", dVDIParams, "ChannelSelect", false, DataSourceUpdateMode.OnPropertyChanged);
+				this.rbSample2Select.DataBindings.Add("Checked", this.measure, "ChannelSelect", false, DataSourceUpdateMode.OnPropertyChanged);
 				if (this.measure.ChannelSelect == 0)
 				{
 					this.rbSample1Select.Checked = true;
@@ -181,9 +180,7 @@ namespace ETOOption
 				}
 				this.qdlg.MapFilePath = this.measure.MapFile;
 				this.qdlg.DataMask = this.measure.DataMask;
-				int num = this.measure.get_QuadrantStart(this.measure.ChannelSelect);
-				int num2 = this.measure.get_QuadrantEnd(this.measure.ChannelSelect);
-				this.quadPicker.SetQuadrants(num, num2);
+				this.quadPicker.SetQuadrants(this.measure.get_QuadrantStart(this.measure.ChannelSelect), this.measure.get_QuadrantEnd(this.measure.ChannelSelect));
 				// Wire setup 0 (4-wire) lists voltage ranges and shows excitation in mA. Any other
 				// value lists current ranges and shows excitation in V.
 				if (this.measure.get_WireSetup(this.measure.ChannelSelect) == 0)
@@ -276,8 +273,7 @@ namespace ETOOption
 			double num2 = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(num)) / 100.0 * 2.0;
 			if ((double)((double)this.measure.get_AveragingTime(num)) < num2)
 			{
-				string text = string.Format("{0:F}", num2);
-				this.tbAvgTime.Text = text;
+				this.tbAvgTime.Text = string.Format("{0:F}", num2);
 				this.measure.set_AveragingTime(num, (float)num2);
 			}
 		}
@@ -346,24 +342,10 @@ namespace ETOOption
 			}
 			// Reads element 0, so the permitted frequency list for the channel must not be empty.
 			float num5 = aCTApplication.ACTHW.get_PermittedDVDIFrequencies(num)[0];
-			string text2 = ((float)(Math.Truncate((double)num5 * 10.0) / 10.0)).ToString();
-			this.cbFreq.Text = text2;
+			this.cbFreq.Text = ((float)(Math.Truncate((double)num5 * 10.0) / 10.0)).ToString();
 			// Allows about 10 px per character plus 4 px, but never narrower than the box. For
 			// example, a longest text of 6 characters gives 64 px against a 46 px box.
-			int val = num2 * 10 + 4;
-			Size size = this.cbFreq.Size;
-			int num6;
-			if (val >= size.Width)
-			{
-				num6 = val;
-			}
-			else
-			{
-				Size size2 = this.cbFreq.Size;
-				num6 = size2.Width;
-			}
-			int num7 = num6;
-			this.cbFreq.DropDownWidth = num7;
+			this.cbFreq.DropDownWidth = Math.Max(num2 * 10 + 4, this.cbFreq.Size.Width);
 		}
 
 		private void InitializeComponent()
@@ -1224,8 +1206,7 @@ namespace ETOOption
 			else if (num3 < num2)
 			{
 				MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", num2));
-				string text = string.Format("{0:F}", num2);
-				((TextBox)sender).Text = text;
+				((TextBox)sender).Text = string.Format("{0:F}", num2);
 				e.Cancel = true;
 			}
 		}

@@ -248,7 +248,6 @@ namespace ETOOption
         [DispId(14)]
         public int EditSeqCommand(int hMeasure, int hSeqCmd)
         {
-            ACTApplication thisApp = ACTApplication.Instance();
             return ACTApplication.Instance().EditSeqCommand(hMeasure, hSeqCmd);
         }
 

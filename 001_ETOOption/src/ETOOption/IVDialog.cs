@@ -130,7 +130,6 @@ namespace ETOOption
                 string s = String.Format("{0:F}",Math.Truncate(measure.get_Frequency(ch) * 10) / 10);
                 for(int i = 0; i < cbFreq.Items.Count; i++)
                 {
-                    string stemp = String.Format("{0:F}", cbFreq.Items[i]);
                     // Assumes freqlist[i] holds the value behind cbFreq.Items[i].
                     float freq = freqlist[i];
                     if(freq == measure.get_Frequency(ch))
@@ -841,10 +840,9 @@ namespace ETOOption
                 if (OkToRunMeasure() == true)
                 {
                     ACTApplication app = ACTApplication.Instance();
-                    ACTMainForm dlg = app.actConsoleDlg;
                     // DataCallback is removed again in stopCheckTimer_Tick when the run ends.
                     // Every start must pass through the timer to keep this balanced.
-                    app.grabber.trecHandler += dlg.DataCallback;
+                    app.grabber.trecHandler += app.actConsoleDlg.DataCallback;
                     measuring = true;
                     StartMeasure();
                 }
@@ -947,8 +945,7 @@ namespace ETOOption
 			// stops polling.
 			if(measure.IsSeqMeasureRunning())
 			{
-                ACTMainForm dlg = app.actConsoleDlg;
-                app.grabber.trecHandler -= dlg.DataCallback;
+                app.grabber.trecHandler -= app.actConsoleDlg.DataCallback;
                 measureProgress.Value = 0;
 				okButton.Text = "Measure";
 				measuring = false;
@@ -970,8 +967,7 @@ namespace ETOOption
                 // A stopped run unsubscribes, resets progress and frees the dialog to close.
                 if(mbase.measureStopped)
 				{
-                    ACTMainForm dlg = app.actConsoleDlg;
-                    app.grabber.trecHandler -= dlg.DataCallback;
+                    app.grabber.trecHandler -= app.actConsoleDlg.DataCallback;
                     measureProgress.Value = 0;
 					okButton.Text = "Measure";
 					measuring = false;

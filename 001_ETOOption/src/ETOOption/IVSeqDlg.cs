@@ -167,12 +167,11 @@ namespace ETOOption
         /// <param name="ch"></param>
         public void BindChannel(int ch)
         {
-            IVParams localMeasure = measure;
-            if (!(localMeasure == null))
+            if (measure != null)
             {
                 // Set first, so the get_*(ch) calls and later SetWaveform calls refer to this
                 // channel.
-                localMeasure.ChannelSelect = ch;
+                measure.ChannelSelect = ch;
                 // Existing bindings must be removed first. Adding a second binding for the same
                 // control property throws. A channel other than 0 or 1 leaves these controls
                 // unbound.
@@ -212,13 +211,11 @@ namespace ETOOption
                 // which is "1.3 mV".
                 int base2 = measure.get_PreampConfig(ch) >= 3 ? 5 : 0;
                 int index = measure.get_ModuleGain(ch) + measure.get_PGAGain(ch) * 2 + base2;
-                int cur = index;
                 // The index must fall inside the list gainBox holds now. There are eleven entries
                 // for 4-wire and six for 2-wire, so the stored settings must match the loaded
                 // wiring list.
-                gainBox.SelectedIndex = cur;
-                object txtGain = gainBox.Items[index];
-                gainBox.Text = txtGain.ToString();
+                gainBox.SelectedIndex = index;
+                gainBox.Text = gainBox.Items[index].ToString();
                 // Codes 0–3 are the same values the waveform radio handlers pass to SetWaveform.
                 // Any other code leaves the current radio choice as it is.
                 switch (measure.get_Waveform(ch))
@@ -306,7 +303,6 @@ namespace ETOOption
 
         protected void AcceptCommand()
         {
-            int ch = measure.ChannelSelect;
             // The data-logging choices stay in qdlg until OK here copies them into measure.
             measure.MapFile = qdlg.MapFilePath;
             measure.DataMask = qdlg.DataMask;
@@ -409,21 +405,18 @@ namespace ETOOption
                         {
                             stringLength = frstr.Length;
                         }
-                        int num4 = cbFreq.Items.Add(frstr);
+                        cbFreq.Items.Add(frstr);
                         id2++;
                         num3++;
                     }
                 }
                 // The first permitted frequency is shown as the default.
                 float defFreq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id)[0];
-                string defstr = Convert.ToString((float)(Math.Truncate(defFreq * 10.0) / 10.0));
-
-                cbFreq.Text = defstr;
+                cbFreq.Text = Convert.ToString((float)(Math.Truncate(defFreq * 10.0) / 10.0));
                 // This allows about 10 px per character plus 4, and never less than the box width.
                 // For example, a longest entry of 6 characters gives 64 px against a box 48 px
                 // wide.
-                int dropWidth = System.Math.Max(stringLength * 10 + 4, cbFreq.Size.Width);
-                cbFreq.DropDownWidth = dropWidth;
+                cbFreq.DropDownWidth = System.Math.Max(stringLength * 10 + 4, cbFreq.Size.Width);
             }
         }
 
@@ -950,8 +943,7 @@ namespace ETOOption
 
         private void dataLoggingButton_Click(object sender, System.EventArgs e)
         {
-            DialogResult dr = qdlg.ShowDialog();
-            if (dr == DialogResult.OK)
+            if (qdlg.ShowDialog() == DialogResult.OK)
             {
                 SetMeasureMapfilePath(qdlg.MapFilePath, qdlg.DataMask);
             }

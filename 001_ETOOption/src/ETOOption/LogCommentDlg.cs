@@ -74,8 +74,7 @@ namespace ETOOption
 			{
 				sFile = this.openFileDialog1.FileName;
 				
-				char[] chrArray = new char[] { '\\' };
-                strArrays = sFile.Split(chrArray);
+                strArrays = sFile.Split('\\');
                 string str = "";
 				for (int i = 0; i < strArrays.Length - 1; i++)
 				{

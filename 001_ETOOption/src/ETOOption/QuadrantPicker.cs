@@ -209,15 +209,13 @@ namespace ETOOption
             // overlap.
             if ((y <= this.centerY + 8) && (y >= this.centerY - 8))
             {
-                int num = this.startSliderPosition;
-                if ((x <= num + 4) && (x >= num - 8))
+                if ((x <= this.startSliderPosition + 4) && (x >= this.startSliderPosition - 8))
                 {
                     result = 1;
                 }
                 else
                 {
-                    int num2 = this.endSliderPosition;
-                    if ((x >= num2 - 4) && (x <= num2 + 8))
+                    if ((x >= this.endSliderPosition - 4) && (x <= this.endSliderPosition + 8))
                     {
                         result = 2;
                     }
@@ -297,13 +295,8 @@ namespace ETOOption
                 // at x = 1 and x = width.
                 int l = this.height - 5;
                 g.DrawLine(blackEdge, 1, l, width, l);
-                {
-                    int l2 = this.height;
-                    g.DrawLine(blackEdge, 1, l2 - 3, 1, l2 - 7);
-                    int l1 = this.height;
-                    int l3 = this.width;
-                    g.DrawLine(blackEdge, l3, l1 - 3, l3, l1 - 7);
-                }
+                g.DrawLine(blackEdge, 1, this.height - 3, 1, this.height - 7);
+                g.DrawLine(blackEdge, this.width, this.height - 3, this.width, this.height - 7);
                 // The start grip is drawn to the left of its position and the end grip to the
                 // right, each with a grey line up to the top marking the exact position.
                 g.FillRectangle(Brushes.Aquamarine, startSliderPosition - 4, centerY - 4, 4, 8);
@@ -527,8 +520,7 @@ namespace ETOOption
         {
             Size size = this.ClientRectangle.Size;
             width = size.Width;
-            Size size1 = this.ClientRectangle.Size;
-            int height = size1.Height;
+            int height = size.Height;
             this.height = height;
             // Example: a client size of 205 by 107 gives segWidth 32, segHeight 44 and centerY
             // 102.

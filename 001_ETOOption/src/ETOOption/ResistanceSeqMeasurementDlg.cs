@@ -197,16 +197,12 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool BindMeasure(CommandParamsBase rMeasure)
         {
-            object[] itemArray;
             int num;
             System.Windows.Forms.ComboBox item;
-            object[] objArray;
             Label label;
-            CommandParamsBase commandParamsBase = rMeasure;
             bool flag = false;
-            ResistanceParams resistanceParam = commandParamsBase as ResistanceParams;
-            measure = resistanceParam;
-            if (resistanceParam != null)
+            measure = rMeasure as ResistanceParams;
+            if (measure != null)
             {
                 int num2 = 0;
                 do
@@ -227,16 +223,14 @@ namespace ETOOption
                     if (measure.get_WireSetup(num2) != 0)
                     {
                         item.Items.Clear();
-                        objArray = new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" };
-                        item.Items.AddRange(objArray);
+                        item.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
                         item.Text = "400 nA";
                         label.Text = "V";
                     }
                     else
                     {
                         item.Items.Clear();
-                        itemArray = new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" };
-                        item.Items.AddRange(itemArray);
+                        item.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
                         item.Text = "4 V";
                         label.Text = "mA";
                     }
@@ -274,8 +268,7 @@ namespace ETOOption
                 }
                 int num6 = num3 + num4 + num5;
                 gainBox1.SelectedIndex = num6;
-                string str = gainBox1.Items[num6].ToString();
-                gainBox1.Text = str;
+                gainBox1.Text = gainBox1.Items[num6].ToString();
                 int num7 = measure.get_ModuleGain(1);
                 int num8 = measure.get_PGAGain(1) * 2;
                 int num9 = 0;
@@ -285,8 +278,7 @@ namespace ETOOption
                 }
                 int num10 = num7 + num8 + num9;
                 gainBox2.SelectedIndex = num10;
-                string str1 = gainBox2.Items[num10].ToString();
-                gainBox2.Text = str1;
+                gainBox2.Text = gainBox2.Items[num10].ToString();
                 num = 0;
                 do
                 {
@@ -551,15 +543,13 @@ namespace ETOOption
             double num1 = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
             if (measure.get_AveragingTime(0) < num1)
             {
-                string str = string.Format("{0:F}", num1);
-                tbAvgTimeCh1.Text = str;
+                tbAvgTimeCh1.Text = string.Format("{0:F}", num1);
                 measure.set_AveragingTime(0, (float)num1);
             }
             double num2 = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
             if (measure.get_AveragingTime(1) < num2)
             {
-                string str1 = string.Format("{0:F}", num2);
-                tbAvgTimeCh2.Text = str1;
+                tbAvgTimeCh2.Text = string.Format("{0:F}", num2);
                 measure.set_AveragingTime(1, (float)num2);
             }
         }
@@ -633,10 +623,7 @@ namespace ETOOption
                 // The drop-down gets about 10 pixels per character of the longest label, plus 4,
                 // and is never narrower than the box itself. A 6-character label gives 64 px,
                 // wider than the 53 px box.
-                width = width * 10 + 4;
-                int width1 = size.Size.Width;
-                int num2 = (width >= width1 ? width : width1);
-                size.DropDownWidth = num2;
+                size.DropDownWidth = Math.Max(width * 10 + 4, size.Size.Width);
                 num++;
             }
             while (num < 2);
@@ -1397,15 +1384,13 @@ namespace ETOOption
                 return;
             }
             closingCanceled = false;
-            ResistanceParams resistanceParam = measure;
             // A channel counts as performing no measurement when its run mode is 0, or when it is
             // 3 with a measure count of 0. If both channels are like that, the close is blocked.
-            sbyte rValue = resistanceParam.runMode[0];
-            if ((rValue == 0 || rValue == 3 && resistanceParam.get_MeasureCount(0) == 0))
+            sbyte rValue = measure.runMode[0];
+            if ((rValue == 0 || rValue == 3 && measure.get_MeasureCount(0) == 0))
             {
-                ResistanceParams resistanceParam1 = measure;
-                sbyte num1 = resistanceParam1.runMode[1];
-                if (num1 == 0 || num1 == 3 && resistanceParam1.get_MeasureCount(1) == 0)
+                sbyte num1 = measure.runMode[1];
+                if (num1 == 0 || num1 == 3 && measure.get_MeasureCount(1) == 0)
                 {
                     // Ok carries DialogResult.OK and would close the form. This flag makes
                     // FormClosing cancel that one close.
@@ -1502,8 +1487,6 @@ namespace ETOOption
         {
             double num;
             double num1;
-            string str;
-            string str1;
             if (ch == 0)
             {
                 // The selected index addresses freqlist directly. freqlist[ch] must therefore hold
@@ -1515,8 +1498,7 @@ namespace ETOOption
                 num = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
                 if (measure.get_AveragingTime(0) < num)
                 {
-                    str = string.Format("{0:F}", num);
-                    tbAvgTimeCh1.Text = str;
+                    tbAvgTimeCh1.Text = string.Format("{0:F}", num);
                     measure.set_AveragingTime(0, (float)num);
                     return;
                 }
@@ -1527,8 +1509,7 @@ namespace ETOOption
                 num1 = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
                 if (measure.get_AveragingTime(1) < num1)
                 {
-                    str1 = string.Format("{0:F}", num1);
-                    tbAvgTimeCh2.Text = str1;
+                    tbAvgTimeCh2.Text = string.Format("{0:F}", num1);
                     measure.set_AveragingTime(1, (float)num1);
                     return;
                 }
@@ -1540,9 +1521,7 @@ namespace ETOOption
         {
             // Reusing the excitation from a Start Excitation command is offered only when a
             // channel performs N measurements.
-            int num = cbMainCh1.SelectedIndex;
-            int num1 = cbMainCh2.SelectedIndex;
-            return num == 3 || num1 == 3;
+            return cbMainCh1.SelectedIndex == 3 || cbMainCh2.SelectedIndex == 3;
         }
 
         private void cbCh1Wiring_SelectedIndexChanged(object sender, System.EventArgs e)
@@ -1557,16 +1536,14 @@ namespace ETOOption
                 // stopUpdates false this runs UpdateGain, so the preamp settings follow the new
                 // wiring.
                 gainBox1.Items.Clear();
-                object[] objArray = new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" };
-                gainBox1.Items.AddRange(objArray);
+                gainBox1.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
                 gainBox1.Text = "4 V";
                 gainBox1.SelectedIndex = 0;
                 ampUnits1.Text = "mA";
                 return;
             }
             gainBox1.Items.Clear();
-            object[] objArray1 = new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" };
-            gainBox1.Items.AddRange(objArray1);
+            gainBox1.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
             gainBox1.Text = "400 nA";
             gainBox1.SelectedIndex = 0;
             // A 2-wire amplitude is in volts with a 5 V limit, so a larger value carried over from
@@ -1588,16 +1565,14 @@ namespace ETOOption
             if (cbCh2Wiring.SelectedIndex == 0)
             {
                 gainBox2.Items.Clear();
-                object[] objArray = new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" };
-                gainBox2.Items.AddRange(objArray);
+                gainBox2.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
                 gainBox2.Text = "4 V";
                 gainBox2.SelectedIndex = 0;
                 ampUnits2.Text = "mA";
                 return;
             }
             gainBox2.Items.Clear();
-            object[] objArray1 = new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" };
-            gainBox2.Items.AddRange(objArray1);
+            gainBox2.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
             gainBox2.Text = "400 nA";
             gainBox2.SelectedIndex = 0;
             if (double.Parse(tbACPeak_Ch2.Text) > 5)
@@ -1737,8 +1712,7 @@ namespace ETOOption
             if (num1 < num)
             {
                 MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", num));
-                string str = string.Format("{0:F}", num);
-                ((System.Windows.Forms.TextBox)sender).Text = str;
+                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", num);
                 return;
             }
             if (num1 < 0.5)
@@ -1773,11 +1747,8 @@ namespace ETOOption
 
         private void cbAutoRangeCh1_CheckedChanged(object sender, System.EventArgs e)
         {
-            byte flag;
-            byte flag1 = (byte)(!cbAutoRangeCh1.Checked ? 1 : 0);
-            gainBox1.Enabled = flag1 != 0;
-            flag = (byte)(!cbAutoRangeCh1.Checked ? 1 : 0);
-            lblGainCh1.Visible = flag != 0;
+            gainBox1.Enabled = !cbAutoRangeCh1.Checked;
+            lblGainCh1.Visible = !cbAutoRangeCh1.Checked;
             if (gainBox1.Enabled)
             {
                 // Clearing here matters because adding a second binding for SelectedIndex on the
@@ -1793,11 +1764,8 @@ namespace ETOOption
 
         private void cbAutoRangeCh2_CheckedChanged(object sender, System.EventArgs e)
         {
-            byte flag;
-            byte flag1 = (byte)(!cbAutoRangeCh2.Checked ? 1 : 0);
-            gainBox2.Enabled = flag1 != 0;
-            flag = (byte)(!cbAutoRangeCh2.Checked ? 1 : 0);
-            lblGainCh2.Visible = flag != 0;
+            gainBox2.Enabled = !cbAutoRangeCh2.Checked;
+            lblGainCh2.Visible = !cbAutoRangeCh2.Checked;
             if (gainBox2.Enabled)
             {
                 // Same reason as for channel 1: a second SelectedIndex binding would throw.
@@ -1838,8 +1806,7 @@ namespace ETOOption
             if (num1 < num)
             {
                 MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", num));
-                string str = string.Format("{0:F}", num);
-                ((System.Windows.Forms.TextBox)sender).Text = str;
+                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", num);
                 return;
             }
             if (num1 < 0.5)

@@ -170,8 +170,7 @@ namespace ETOOption
         /// passed on from GetACTStatusCode unchanged.
         /// </summary>
         private unsafe bool RetrieveCurrentStatus(int* status) {
-            ACTApplication Tapp = ACTApplication.Instance();
-            return ( Tapp.ACTHW.GetACTStatusCode(status, true) );
+            return ACTApplication.Instance().ACTHW.GetACTStatusCode(status, true);
         }
 
         /// <summary>
