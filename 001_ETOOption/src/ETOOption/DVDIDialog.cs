@@ -23,10 +23,10 @@ namespace ETOOption
         private ProgressBar measureProgress;
         private DVDIParams measure;
         /// <summary>
-        /// cq and qo are the last quadrant and offset seen by the timer, used to count progress.
+        /// The last quadrant and offset seen by the timer, used to count progress.
         /// </summary>
-        private int cq;
-        private float qo;
+        private int lastQuadrant;
+        private float lastQuadrantOffset;
         private Label lblGain;
         /// <summary>
         /// This list runs parallel to cbFreq.Items and holds the exact frequencies behind the
@@ -125,83 +125,83 @@ namespace ETOOption
                 // Minimum averaging time is two periods, rounded up to 10 ms steps: 30 Hz gives
                 // ceil(3.33) = 4, so 0.04 × 2 = 0.08 s. The stored time is only raised, never
                 // lowered.
-                double num = Math.Ceiling(100.0 / this.measure.get_Frequency(0)) / 100.0 * 2.0;
-                if (this.measure.get_AveragingTime(0) < num)
+                double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(0)) / 100.0 * 2.0;
+                if (this.measure.get_AveragingTime(0) < minAvgTime)
                 {
-                    this.tbAvgTime.Text = string.Format("{0:F}", (object)num);
-                    this.measure.set_AveragingTime(0, (float)num);
+                    this.tbAvgTime.Text = string.Format("{0:F}", (object)minAvgTime);
+                    this.measure.set_AveragingTime(0, (float)minAvgTime);
                 }
             }
             else
             {
                 this.measure.set_Frequency(1, this.freqlist[this.cbFreq.SelectedIndex]);
-                double num = Math.Ceiling(100.0 / this.measure.get_Frequency(1)) / 100.0 * 2.0;
-                if (this.measure.get_AveragingTime(1) < num)
+                double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(1)) / 100.0 * 2.0;
+                if (this.measure.get_AveragingTime(1) < minAvgTime)
                 {
-                    this.tbAvgTime.Text = string.Format("{0:F}", (object)num);
-                    this.measure.set_AveragingTime(1, (float)num);
+                    this.tbAvgTime.Text = string.Format("{0:F}", (object)minAvgTime);
+                    this.measure.set_AveragingTime(1, (float)minAvgTime);
                 }
             }
         }
 
         protected void UpdateGain(int ch)
         {
-            int index = this.cbWiring.SelectedIndex;
-            int selectedIndex = this.gainBox.SelectedIndex;
+            int wiring = this.cbWiring.SelectedIndex;
+            int range = this.gainBox.SelectedIndex;
             // The gain label is taken from the unshifted index, before the 4-wire high ranges are
             // shifted down by five.
-            this.lblGain.Text = this.measure.RangeToGainStr(selectedIndex);
+            this.lblGain.Text = this.measure.RangeToGainStr(range);
             // Wiring index 0 is 4-wire. Ranges 0–4 use preamp config 1 and ranges 5–10 use config
             // 3, remapped to 0–5. 2-wire always uses config 2 with the index as is.
-            if (index == 0)
+            if (wiring == 0)
             {
-                if (selectedIndex >= 0 && selectedIndex <= 4)
+                if (range >= 0 && range <= 4)
                     this.measure.set_PreampConfig(ch, 1);
                 else
                 {
                     this.measure.set_PreampConfig(ch, 3);
-                    selectedIndex = selectedIndex - 5;
+                    range = range - 5;
                 }
             }
             else
                 this.measure.set_PreampConfig(ch, 2);
             // Each pair of range steps shares one PGA setting, and the low bit picks the module
             // gain. For example, 4-wire range 7 becomes 2, so PGA gain is 1 and module gain is 0.
-            this.measure.set_PGAGain(ch, selectedIndex / 2);
-            this.measure.set_ModuleGain(ch, selectedIndex % 2);
+            this.measure.set_PGAGain(ch, range / 2);
+            this.measure.set_ModuleGain(ch, range % 2);
         }
 
         protected void GetFreqRange()
         {
             // Channel index is 1 only when Channel 2 is checked, otherwise 0.
-            int index = !this.rbSample2Select.Checked ? 0 : 1;
-            ACTApplication instance = ACTApplication.Instance();
+            int ch = !this.rbSample2Select.Checked ? 0 : 1;
+            ACTApplication app = ACTApplication.Instance();
             this.cbFreq.Items.Clear();
             this.freqlist.Clear();
-            int num2 = 0;
-            if (0 < instance.ACTHW.get_PermittedDVDIFrequencies(index).Length)
+            int maxLength = 0;
+            if (0 < app.ACTHW.get_PermittedDVDIFrequencies(ch).Length)
             {
-                int num3 = 0;
+                int i = 0;
                 do
                 {
-                    float permittedDviFrequency = instance.ACTHW.get_PermittedDVDIFrequencies(index)[num3];
+                    float permittedDviFrequency = app.ACTHW.get_PermittedDVDIFrequencies(ch)[i];
                     this.freqlist.Add(permittedDviFrequency);
                     // Labels are truncated to one decimal, e.g. 12.37 shows as "12.3". freqlist
                     // keeps the exact values, and SelectedIndex maps into it, so it must stay in
                     // step with the items.
                     string str = ((float)(Math.Truncate(permittedDviFrequency * 10.0) / 10.0)).ToString();
-                    if (str.Length > num2)
-                        num2 = str.Length;
+                    if (str.Length > maxLength)
+                        maxLength = str.Length;
                     this.cbFreq.Items.Add(str);
-                    ++num3;
+                    ++i;
                 }
-                while (num3 < instance.ACTHW.get_PermittedDVDIFrequencies(index).Length);
+                while (i < app.ACTHW.get_PermittedDVDIFrequencies(ch).Length);
             }
-            double num4 = instance.ACTHW.get_PermittedDVDIFrequencies(index)[0];
-            this.cbFreq.Text = ((float)(Math.Truncate(num4 * 10.0) / 10.0)).ToString();
+            double firstFrequency = app.ACTHW.get_PermittedDVDIFrequencies(ch)[0];
+            this.cbFreq.Text = ((float)(Math.Truncate(firstFrequency * 10.0) / 10.0)).ToString();
             // The drop-down is about 10 px per character of the longest label plus 4, e.g. 5 chars
             // give 54 px. It is never narrower than the box itself.
-            this.cbFreq.DropDownWidth = Math.Max(num2 * 10 + 4, this.cbFreq.Size.Width);
+            this.cbFreq.DropDownWidth = Math.Max(maxLength * 10 + 4, this.cbFreq.Size.Width);
         }
 
         /// <summary>
@@ -818,11 +818,11 @@ namespace ETOOption
             }
             if (this.cbWiring.SelectedIndex != 1)
                 return;
-            double num1 = Convert.ToDouble(((Control)sender).Text);
-            if (num1 >= 0.01 && num1 <= 10.0)
+            double offset = Convert.ToDouble(((Control)sender).Text);
+            if (offset >= 0.01 && offset <= 10.0)
                 return;
             MessageBox.Show("Max DC Offset must be between 10 mV and 10 V.");
-            ((Control)sender).Text = num1 >= 0.01 ? "10" : "0.01";
+            ((Control)sender).Text = offset >= 0.01 ? "10" : "0.01";
             e.Cancel = true;
         }
 
@@ -836,29 +836,29 @@ namespace ETOOption
 
         private void tbDCPeak_Validated(object sender, EventArgs e)
         {
-            double num1 = Convert.ToSingle(this.tbDCPeak.Text);
-            int int32 = Convert.ToInt32(this.tbSteps.Text);
+            double peak = Convert.ToSingle(this.tbDCPeak.Text);
+            int steps = Convert.ToInt32(this.tbSteps.Text);
             // Step size = peak / steps, e.g. 100 / 10 = 10.
-            double num2 = num1 / int32;
-            this.tbStepSize.Text = ((float)num2).ToString();
+            double stepSize = peak / steps;
+            this.tbStepSize.Text = ((float)stepSize).ToString();
         }
 
         private void tbStepSize_Validated(object sender, EventArgs e)
         {
-            double num1 = Convert.ToSingle(this.tbDCPeak.Text);
-            double num2 = Convert.ToSingle(this.tbStepSize.Text);
+            double peak = Convert.ToSingle(this.tbDCPeak.Text);
+            double stepSize = Convert.ToSingle(this.tbStepSize.Text);
             // The step count is rounded, to at least 1, then the size is recomputed so that steps
             // × size equals the peak. For example, peak 100 with size 7 gives 14 steps of 7.142857.
-            int num3 = Math.Max(1, (int)Math.Round(num1 / num2));
-            double num4 = num1 / num3;
-            this.tbStepSize.Text = ((float)num4).ToString();
-            this.tbSteps.Text = string.Format("{0:D}", (object)num3);
+            int steps = Math.Max(1, (int)Math.Round(peak / stepSize));
+            double evenStepSize = peak / steps;
+            this.tbStepSize.Text = ((float)evenStepSize).ToString();
+            this.tbSteps.Text = string.Format("{0:D}", (object)steps);
         }
 
         private void tbSteps_Validated(object sender, EventArgs e)
         {
-            double num = Convert.ToSingle(this.tbDCPeak.Text) / (double)Convert.ToInt32(this.tbSteps.Text);
-            this.tbStepSize.Text = ((float)num).ToString();
+            double stepSize = Convert.ToSingle(this.tbDCPeak.Text) / (double)Convert.ToInt32(this.tbSteps.Text);
+            this.tbStepSize.Text = ((float)stepSize).ToString();
         }
 
         private void gainBox_SelectedIndexChanged(object sender, EventArgs e)
@@ -915,13 +915,13 @@ namespace ETOOption
                 this.okButton.Text = !(this.okButton.Text == "Measure") ? "Measure" : "Stop";
                 this.okButton.Enabled = true;
             }
-            // The bar advances one step each time the quadrant or the offset within it changes. cq
-            // and qo hold the last values seen.
-            if (this.cq != this.measure.CurrentQuadrant || this.qo != this.measure.QuadrantOffset)
+            // The bar advances one step each time the quadrant or the offset within it changes.
+            // lastQuadrant and lastQuadrantOffset hold the last values seen.
+            if (this.lastQuadrant != this.measure.CurrentQuadrant || this.lastQuadrantOffset != this.measure.QuadrantOffset)
             {
                 this.measureProgress.Increment(1);
-                this.cq = this.measure.CurrentQuadrant;
-                this.qo = this.measure.QuadrantOffset;
+                this.lastQuadrant = this.measure.CurrentQuadrant;
+                this.lastQuadrantOffset = this.measure.QuadrantOffset;
             }
             this.measure.IsSeqMeasureRunning();
             // Once this returns without continuing, the dialog goes back to the idle state and the
@@ -934,8 +934,8 @@ namespace ETOOption
             this.quadPicker.HideSelect = false;
             this.measureProgress.Value = 0;
             // Reset so the next run's first quadrant change is counted from a clean start.
-            this.cq = 0;
-            this.qo = 0.0f;
+            this.lastQuadrant = 0;
+            this.lastQuadrantOffset = 0.0f;
             this.stopCheckTimer.Enabled = false;
         }
 
@@ -952,11 +952,11 @@ namespace ETOOption
                 // box.
                 if (this.cbWiring.SelectedIndex == 0)
                 {
-                    double num1 = Convert.ToDouble(((Control)sender).Text);
-                    if (num1 < 1E-05 || num1 > 33.3)
+                    double amplitude = Convert.ToDouble(((Control)sender).Text);
+                    if (amplitude < 1E-05 || amplitude > 33.3)
                     {
                         MessageBox.Show("AC Amplitude must be between 10 nA and 33.3 mA");
-                        ((Control)sender).Text = num1 >= 1E-05 ? "33.3" : "0.00001";
+                        ((Control)sender).Text = amplitude >= 1E-05 ? "33.3" : "0.00001";
                     }
                     // The AC plus the stored DC amplitude of the active channel may not exceed 100
                     // mA. On overflow both are set to 33.3 + 66.7 = 100. With DC 40 and AC 30 the
@@ -969,18 +969,18 @@ namespace ETOOption
                     }
                     else if (Convert.ToDouble(((Control)sender).Text) > this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5)
                     {
-                        double num3 = this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5;
-                        ((Control)sender).Text = num3.ToString();
+                        double maxAmplitude = this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5;
+                        ((Control)sender).Text = maxAmplitude.ToString();
                         MessageBox.Show("AC Amplitude must be set to no more than 0.5x DC Amplitude.");
                     }
                 }
                 else
                 {
-                    double num = Convert.ToDouble(((Control)sender).Text);
-                    if (num >= 0.01 && num <= 10.0)
+                    double amplitude = Convert.ToDouble(((Control)sender).Text);
+                    if (amplitude >= 0.01 && amplitude <= 10.0)
                         return;
                     MessageBox.Show("AC Amplitude must be between 10 mV and 10 V.");
-                    ((Control)sender).Text = num >= 0.01 ? "10" : "0.01";
+                    ((Control)sender).Text = amplitude >= 0.01 ? "10" : "0.01";
                     e.Cancel = true;
                 }
             }
@@ -988,35 +988,35 @@ namespace ETOOption
 
         private void tbAvgTime_Validating(object sender, CancelEventArgs e)
         {
-            int index = !this.rbSample2Select.Checked ? 0 : 1;
+            int ch = !this.rbSample2Select.Checked ? 0 : 1;
             // Same two-period minimum as UpdateFrequency, for the active channel.
-            double num1 = Math.Ceiling(100.0 / this.measure.get_Frequency(index)) / 100.0 * 2.0;
-            double result;
-            if (!double.TryParse(((Control)sender).Text, out result))
+            double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(ch)) / 100.0 * 2.0;
+            double avgTime;
+            if (!double.TryParse(((Control)sender).Text, out avgTime))
             {
                 ((Control)sender).Text = "1";
                 MessageBox.Show("Averaging time must be a numeric value.");
                 e.Cancel = true;
             }
-            else if (result < 0.5)
+            else if (avgTime < 0.5)
             {
                 ((Control)sender).Text = "0.5";
                 MessageBox.Show("Averaging time must at least 0.5 s.");
             }
             else
             {
-                if (result >= num1)
+                if (avgTime >= minAvgTime)
                     return;
-                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", (object)num1));
-                ((Control)sender).Text = string.Format("{0:F}", (object)num1);
+                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", (object)minAvgTime));
+                ((Control)sender).Text = string.Format("{0:F}", (object)minAvgTime);
                 e.Cancel = true;
             }
         }
 
         private void tbSettlingCycles_Validating(object sender, CancelEventArgs e)
         {
-            double num;
-            double.TryParse(((Control)sender).Text, out num);
+            double settlingTime;
+            double.TryParse(((Control)sender).Text, out settlingTime);
             if (!Validation.IsGTZero(((Control)sender).Text))
             {
                 MessageBox.Show("Settling time must be greater than zero.");
@@ -1026,7 +1026,7 @@ namespace ETOOption
             {
                 // The settling time is in ms. It must be above zero and at most 1000, and a bad
                 // value is replaced rather than cancelled.
-                if (num <= 1000.0)
+                if (settlingTime <= 1000.0)
                     return;
                 MessageBox.Show("Settling time must be less than or equal to 1000ms.");
                 ((Control)sender).Text = "1000";

@@ -128,7 +128,7 @@ namespace ETOOption
 
 		public DVDISeqDlg()
 		{
-			bool flag = false;
+			bool constructed = false;
 			try
 			{
 				this.InitializeComponent();
@@ -146,13 +146,13 @@ namespace ETOOption
 				this.closingCanceled = false;
 				this.qdlg = new QmapDlg();
 				this.qdlg.MapFilePath = ACTApplication.Instance().DefaultMapfilePath;
-				flag = true;
+				constructed = true;
 			}
 			finally
 			{
 				// If construction throws part way, the partly built form is disposed before the
 				// exception leaves the constructor.
-				if (!flag)
+				if (!constructed)
 				{
 					base.Dispose(true);
 				}
@@ -261,20 +261,20 @@ namespace ETOOption
 
 		protected void UpdateFrequency()
 		{
-			int num = 0;
+			int ch = 0;
 			if (this.rbSample2Select.Checked)
 			{
-				num = 1;
+				ch = 1;
 			}
-			this.measure.set_Frequency(num, this.freqlist[this.cbFreq.SelectedIndex]);
+			this.measure.set_Frequency(ch, this.freqlist[this.cbFreq.SelectedIndex]);
 			// Minimum averaging time is two periods, with the period rounded up to whole
 			// hundredths of a second. For example, 30 Hz gives ceil(3.33) = 4, so 0.04 s × 2 =
 			// 0.08 s. The stored and shown time is only raised, never lowered.
-			double num2 = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(num)) / 100.0 * 2.0;
-			if ((double)((double)this.measure.get_AveragingTime(num)) < num2)
+			double minAvgTime = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(ch)) / 100.0 * 2.0;
+			if ((double)((double)this.measure.get_AveragingTime(ch)) < minAvgTime)
 			{
-				this.tbAvgTime.Text = string.Format("{0:F}", num2);
-				this.measure.set_AveragingTime(num, (float)num2);
+				this.tbAvgTime.Text = string.Format("{0:F}", minAvgTime);
+				this.measure.set_AveragingTime(ch, (float)minAvgTime);
 			}
 		}
 
@@ -311,41 +311,41 @@ namespace ETOOption
 
 		protected void GetFreqRange()
 		{
-			int num = 0;
+			int ch = 0;
 			if (this.rbSample2Select.Checked)
 			{
-				num = 1;
+				ch = 1;
 			}
 			this.cbFreq.Items.Clear();
 			this.freqlist.Clear();
-			int num2 = 0;
-			ACTApplication aCTApplication = ACTApplication.Instance();
-			int num3 = 0;
+			int maxLength = 0;
+			ACTApplication app = ACTApplication.Instance();
+			int i = 0;
 			// freqlist and cbFreq.Items are filled in the same order, so UpdateFrequency can index
 			// freqlist with cbFreq.SelectedIndex. Shown text is truncated to one decimal, for
 			// example 12.37 becomes "12.3".
-			if (num3 < aCTApplication.ACTHW.get_PermittedDVDIFrequencies(num).Length)
+			if (i < app.ACTHW.get_PermittedDVDIFrequencies(ch).Length)
 			{
 				do
 				{
-					float num4 = aCTApplication.ACTHW.get_PermittedDVDIFrequencies(num)[num3];
-					this.freqlist.Add(num4);
-					string text = ((float)(Math.Truncate((double)num4 * 10.0) / 10.0)).ToString();
-					if (text.Length > num2)
+					float frequency = app.ACTHW.get_PermittedDVDIFrequencies(ch)[i];
+					this.freqlist.Add(frequency);
+					string text = ((float)(Math.Truncate((double)frequency * 10.0) / 10.0)).ToString();
+					if (text.Length > maxLength)
 					{
-						num2 = text.Length;
+						maxLength = text.Length;
 					}
 					this.cbFreq.Items.Add(text);
-					num3++;
+					i++;
 				}
-				while (num3 < aCTApplication.ACTHW.get_PermittedDVDIFrequencies(num).Length);
+				while (i < app.ACTHW.get_PermittedDVDIFrequencies(ch).Length);
 			}
 			// Reads element 0, so the permitted frequency list for the channel must not be empty.
-			float num5 = aCTApplication.ACTHW.get_PermittedDVDIFrequencies(num)[0];
-			this.cbFreq.Text = ((float)(Math.Truncate((double)num5 * 10.0) / 10.0)).ToString();
+			float firstFrequency = app.ACTHW.get_PermittedDVDIFrequencies(ch)[0];
+			this.cbFreq.Text = ((float)(Math.Truncate((double)firstFrequency * 10.0) / 10.0)).ToString();
 			// Allows about 10 px per character plus 4 px, but never narrower than the box. For
 			// example, a longest text of 6 characters gives 64 px against a 46 px box.
-			this.cbFreq.DropDownWidth = Math.Max(num2 * 10 + 4, this.cbFreq.Size.Width);
+			this.cbFreq.DropDownWidth = Math.Max(maxLength * 10 + 4, this.cbFreq.Size.Width);
 		}
 
 		private void InitializeComponent()
@@ -1044,11 +1044,11 @@ namespace ETOOption
 			{
 				// In 2-wire mode the offset must lie between 0.01 and 10, in the V units the
 				// labels show.
-				double num = double.Parse(((TextBox)sender).Text);
-				if (num < 0.01 || num > 10.0)
+				double offset = double.Parse(((TextBox)sender).Text);
+				if (offset < 0.01 || offset > 10.0)
 				{
 					MessageBox.Show("AC Amplitude must be between 10 mV and 10 V.");
-					if (num < 0.01)
+					if (offset < 0.01)
 					{
 						((TextBox)sender).Text = "0.01";
 					}
@@ -1073,30 +1073,30 @@ namespace ETOOption
 
 		private void tbDCPeak_Validated(object sender, EventArgs e)
 		{
-			float num = Convert.ToSingle(this.tbDCPeak.Text);
+			float peak = Convert.ToSingle(this.tbDCPeak.Text);
 			// Step size follows from peak and step count, for example 100 / 10 = 10.
-			float num2 = (float)((double)num / (double)((float)Convert.ToInt32(this.tbSteps.Text)));
-			this.tbStepSize.Text = num2.ToString();
+			float stepSize = (float)((double)peak / (double)((float)Convert.ToInt32(this.tbSteps.Text)));
+			this.tbStepSize.Text = stepSize.ToString();
 		}
 
 		private void tbStepSize_Validated(object sender, EventArgs e)
 		{
-			float num = Convert.ToSingle(this.tbDCPeak.Text);
-			float num2 = Convert.ToSingle(this.tbStepSize.Text);
+			float peak = Convert.ToSingle(this.tbDCPeak.Text);
+			float stepSize = Convert.ToSingle(this.tbStepSize.Text);
 			// Step count is rounded to the nearest integer, at least 1, then step size is
 			// recomputed so count × size equals the DC peak again. For example, peak 100 with size
 			// 30 gives 3.33, rounded to 3 steps, so size becomes 33.333.
-			int num3 = Math.Max(1, (int)Math.Round((double)((double)num / (double)num2)));
-			float num4 = (float)((double)num / (double)((float)num3));
-			this.tbStepSize.Text = num4.ToString();
-			this.tbSteps.Text = string.Format("{0:D}", num3);
+			int steps = Math.Max(1, (int)Math.Round((double)((double)peak / (double)stepSize)));
+			float evenStepSize = (float)((double)peak / (double)((float)steps));
+			this.tbStepSize.Text = evenStepSize.ToString();
+			this.tbSteps.Text = string.Format("{0:D}", steps);
 		}
 
 		private void tbSteps_Validated(object sender, EventArgs e)
 		{
-			float num = Convert.ToSingle(this.tbDCPeak.Text);
-			float num2 = (float)((double)num / (double)((float)Convert.ToInt32(this.tbSteps.Text)));
-			this.tbStepSize.Text = num2.ToString();
+			float peak = Convert.ToSingle(this.tbDCPeak.Text);
+			float stepSize = (float)((double)peak / (double)((float)Convert.ToInt32(this.tbSteps.Text)));
+			this.tbStepSize.Text = stepSize.ToString();
 		}
 
 		private void gainBox_SelectedIndexChanged(object sender, EventArgs e)
@@ -1132,11 +1132,11 @@ namespace ETOOption
 				// In 4-wire mode an out-of-range AC entry is replaced by bound text without
 				// cancelling. The sum and half-DC checks below then run against the stored DC
 				// amplitude.
-				double num = double.Parse(((TextBox)sender).Text);
-				if (num < 1E-05 || num > 33.0)
+				double amplitude = double.Parse(((TextBox)sender).Text);
+				if (amplitude < 1E-05 || amplitude > 33.0)
 				{
 					MessageBox.Show("AC Amplitude must be between 10 nA and 33.3 mA");
-					if (num < 1E-05)
+					if (amplitude < 1E-05)
 					{
 						((TextBox)sender).Text = "0.00001";
 					}
@@ -1145,8 +1145,8 @@ namespace ETOOption
 						((TextBox)sender).Text = "33.3";
 					}
 				}
-				float dCAmplitude = this.measure.get_DCAmplitude(this.measure.ChannelSelect);
-				if (double.Parse(((TextBox)sender).Text) + (double)dCAmplitude > 100.0)
+				float dcAmplitude = this.measure.get_DCAmplitude(this.measure.ChannelSelect);
+				if (double.Parse(((TextBox)sender).Text) + (double)dcAmplitude > 100.0)
 				{
 					((TextBox)sender).Text = "33.3";
 					this.tbDCPeak.Text = "66.7";
@@ -1154,20 +1154,20 @@ namespace ETOOption
 				}
 				else if (double.Parse(((TextBox)sender).Text) > (double)this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5)
 				{
-					double num2 = (double)this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5;
-					((TextBox)sender).Text = num2.ToString();
+					double maxAmplitude = (double)this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5;
+					((TextBox)sender).Text = maxAmplitude.ToString();
 					MessageBox.Show("AC Amplitude must be set to no more than 0.5x DC Amplitude.");
 				}
 			}
 			else
 			{
-				double num3 = double.Parse(((TextBox)sender).Text);
+				double amplitude = double.Parse(((TextBox)sender).Text);
 				// In 2-wire mode the AC range is 0.01 to 10, and an out-of-range entry keeps focus
 				// in the box.
-				if (num3 < 0.01 || num3 > 10.0)
+				if (amplitude < 0.01 || amplitude > 10.0)
 				{
 					MessageBox.Show("AC Amplitude must be between 10 mV and 10 V.");
-					if (num3 < 0.01)
+					if (amplitude < 0.01)
 					{
 						((TextBox)sender).Text = "0.01";
 					}
@@ -1182,31 +1182,31 @@ namespace ETOOption
 
 		private void tbAvgTime_Validating(object sender, CancelEventArgs e)
 		{
-			int num = 0;
+			int ch = 0;
 			if (this.rbSample2Select.Checked)
 			{
-				num = 1;
+				ch = 1;
 			}
 			// Same two-period floor as UpdateFrequency, for example 7 Hz gives ceil(14.29) = 15,
 			// so 0.30 s. The fixed 0.5 s floor is checked first.
-			double num2 = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(num)) / 100.0 * 2.0;
-			double num3 = 0.0;
-			if (!double.TryParse(((TextBox)sender).Text, out num3))
+			double minAvgTime = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(ch)) / 100.0 * 2.0;
+			double avgTime = 0.0;
+			if (!double.TryParse(((TextBox)sender).Text, out avgTime))
 			{
 				((TextBox)sender).Text = "1";
 				MessageBox.Show("Averaging time must be a numeric value.");
 				e.Cancel = true;
 			}
-			else if (num3 < 0.5)
+			else if (avgTime < 0.5)
 			{
 				((TextBox)sender).Text = "0.5";
 				// The 0.5 s floor is applied by rewriting the text only, so focus may still leave.
 				MessageBox.Show("Averaging time must at least 0.5 s.");
 			}
-			else if (num3 < num2)
+			else if (avgTime < minAvgTime)
 			{
-				MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", num2));
-				((TextBox)sender).Text = string.Format("{0:F}", num2);
+				MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", minAvgTime));
+				((TextBox)sender).Text = string.Format("{0:F}", minAvgTime);
 				e.Cancel = true;
 			}
 		}

@@ -108,10 +108,10 @@ namespace ETOOption
                 int index = measure.get_ModuleGain(ch) + measure.get_PGAGain(ch) * 2 + (measure.get_PreampConfig(ch) >= 3 ? 5 : 0);
                 gainBox.SelectedIndex = index;
                 gainBox.Text = gainBox.Items[index].ToString();
-                int freq = freqlist.FindIndex(f => Math.Abs(f - measure.get_Frequency(ch)) < 1E-05);
-                if (freq >= 0)
+                int freqIndex = freqlist.FindIndex(f => Math.Abs(f - measure.get_Frequency(ch)) < 1E-05);
+                if (freqIndex >= 0)
                 {
-                    cbFreq.SelectedIndex = freq;
+                    cbFreq.SelectedIndex = freqIndex;
                 }
                 cbFreq.Text = String.Format("{0:F}", Math.Truncate(measure.get_Frequency(ch) * 10.0) / 10.0);
             }
