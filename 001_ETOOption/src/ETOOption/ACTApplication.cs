@@ -598,15 +598,15 @@ namespace ETOOption
         /// </summary>
         private void KillForms()
         {
-            foreach (NativeWindow newWindow in windows)
+            foreach (NativeWindow window in windows)
             {
-                newWindow.ReleaseHandle();
+                window.ReleaseHandle();
             }
             windows.Clear();
 
-            foreach (ETOBaseForm newForm in forms)
+            foreach (ETOBaseForm form in forms)
             {
-                newForm.Close();
+                form.Close();
             }
             forms.Clear();
             windows.Clear();
@@ -619,26 +619,26 @@ namespace ETOOption
         /// </summary>
         private void VerifyFileStructure()
         {
-            string datafile_dir0 = ETOOptionInterface.baseDirectory + "\\Electrical Transport";
-            if (!Directory.Exists(datafile_dir0)) 
-                Directory.CreateDirectory(datafile_dir0);
+            string optionFolder = ETOOptionInterface.baseDirectory + "\\Electrical Transport";
+            if (!Directory.Exists(optionFolder)) 
+                Directory.CreateDirectory(optionFolder);
 
-            string datafile_dir1 = datafile_dir0 + "\\" + "System";
-            if (!Directory.Exists(datafile_dir1)) 
-                Directory.CreateDirectory(datafile_dir1);
+            string systemFolder = optionFolder + "\\" + "System";
+            if (!Directory.Exists(systemFolder)) 
+                Directory.CreateDirectory(systemFolder);
 
-            string datafile_dir4 = datafile_dir0 + "\\" + "Log Files";
-            if (!Directory.Exists(datafile_dir4)) 
-                Directory.CreateDirectory(datafile_dir4);
+            string logFolder = optionFolder + "\\" + "Log Files";
+            if (!Directory.Exists(logFolder)) 
+                Directory.CreateDirectory(logFolder);
 
 
-            string datafile_dir5 = ETOOptionInterface.baseDirectory + "\\Data";
-            if (!Directory.Exists(datafile_dir5))
-                Directory.CreateDirectory(datafile_dir5);
+            string dataFolder = ETOOptionInterface.baseDirectory + "\\Data";
+            if (!Directory.Exists(dataFolder))
+                Directory.CreateDirectory(dataFolder);
 
-            string datafile_dir6 = datafile_dir5 + "\\" + "ETO";
-            if (!Directory.Exists(datafile_dir6))
-                Directory.CreateDirectory(datafile_dir6);
+            string etoDataFolder = dataFolder + "\\" + "ETO";
+            if (!Directory.Exists(etoDataFolder))
+                Directory.CreateDirectory(etoDataFolder);
             
 
         }

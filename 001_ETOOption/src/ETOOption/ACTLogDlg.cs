@@ -34,15 +34,15 @@ namespace ETOOption
 		protected delegate void ShowMessageDelegate(string message);
 		public ACTLogDlg()
 		{
-			bool flag = false;
+			bool constructed = false;
 			try
 			{
 				this.InitializeComponent();
-				flag = true;
+				constructed = true;
 			}
 			finally
 			{
-				if (!flag)
+				if (!constructed)
 				{
 					base.Dispose(true);
 				}

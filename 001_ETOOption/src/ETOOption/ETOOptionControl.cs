@@ -14,15 +14,15 @@ namespace ETOOption
         {
             // If InitializeComponent throws, the control is disposed before the exception leaves
             // the constructor.
-            bool flag = false;
+            bool constructed = false;
             try
             {
                 this.InitializeComponent();
-                flag = true;
+                constructed = true;
             }
             finally
             {
-                if (!flag)
+                if (!constructed)
                 {
                     base.Dispose(true);
                 }

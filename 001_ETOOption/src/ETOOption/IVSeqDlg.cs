@@ -240,24 +240,23 @@ namespace ETOOption
                 string freq = String.Format("{0:F}",Math.Truncate(measure.get_Frequency(ch) * 10.0) / 10.0);
                 if (cbFreq.Items.Count != 0)
                 {
-                    int id = 0;
                     // freqlist[i] corresponds to cbFreq item i because GetFreqRange adds both in
                     // the same order. A match within 1E-05 selects that item.
-                    int count = checked(cbFreq.Items.Count - 1);
-                    int num3 = id;
+                    int last = checked(cbFreq.Items.Count - 1);
+                    int i = 0;
                     while (true)
                     {
-                        if (num3 > count)
+                        if (i > last)
                         {
                             break;
                         }
-                        double item = freqlist[num3];
-                        if (Math.Abs(item - measure.get_Frequency(ch)) < 1E-05)
+                        double frequency = freqlist[i];
+                        if (Math.Abs(frequency - measure.get_Frequency(ch)) < 1E-05)
                         {
-                            cbFreq.SelectedIndex = num3;
+                            cbFreq.SelectedIndex = i;
                             break;
                         }
-                        checked { num3++; }
+                        checked { i++; }
                     }
                 }
                 cbFreq.Text = freq;
@@ -291,10 +290,10 @@ namespace ETOOption
 
         private void ReleaseComponents()
         {
-            System.ComponentModel.Container containerCopy1 = components;
-            if (containerCopy1 != null)
+            System.ComponentModel.Container container = components;
+            if (container != null)
             {
-                containerCopy1.Dispose();
+                container.Dispose();
             }
         }
         #endregion
@@ -379,24 +378,22 @@ namespace ETOOption
         protected void GetFreqRange() 
         {
             // Frequencies are read for whichever sample radio button is checked.
-            int id = rbSample2Select.Checked ? 1 : 0;
+            int ch = rbSample2Select.Checked ? 1 : 0;
             checked
             {
                 cbFreq.Items.Clear();
                 int stringLength = 0;
-                int id2 = 0;
-                if (ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id).Length > 0)
+                if (ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch).Length > 0)
                 {
-                    int id3 = 0;
-                    int num2 = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id).Length - 1;
-                    int num3 = id3;
+                    int last = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch).Length - 1;
+                    int i = 0;
                     while (true)
                     {
-                        if (num3 > num2)
+                        if (i > last)
                         {
                             break;
                         }
-                        float freq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id)[id2];
+                        float freq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch)[i];
                         freqlist.Add(freq);
                         // The display text is cut to one decimal. For example, 12.37 is shown as
                         // "12.3", while freqlist keeps the full value.
@@ -406,12 +403,11 @@ namespace ETOOption
                             stringLength = frstr.Length;
                         }
                         cbFreq.Items.Add(frstr);
-                        id2++;
-                        num3++;
+                        i++;
                     }
                 }
                 // The first permitted frequency is shown as the default.
-                float defFreq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id)[0];
+                float defFreq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch)[0];
                 cbFreq.Text = Convert.ToString((float)(Math.Truncate(defFreq * 10.0) / 10.0));
                 // This allows about 10 px per character plus 4, and never less than the box width.
                 // For example, a longest entry of 6 characters gives 64 px against a box 48 px

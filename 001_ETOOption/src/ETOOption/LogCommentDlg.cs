@@ -25,16 +25,16 @@ namespace ETOOption
 		/// </summary>
 		public LogCommentDlg()
 		{
-            bool flag = false;
+            bool constructed = false;
             try
             {
                 this.InitializeComponent();
                 this.SecondaryInitialization();
-                flag = true;
+                constructed = true;
             }
             finally
             {
-                if (!flag)
+                if (!constructed)
                 {
                     base.Dispose(true);
                 }
@@ -50,35 +50,35 @@ namespace ETOOption
 		public bool BindMeasure(CommandParamsBase rMeasure)
 		{
 			LogCommentParams measure;
-			bool flag = false;
+			bool bound = false;
 			measure = rMeasure as LogCommentParams ;
 			this.command = measure;
 			if (measure != null)
 			{
-				flag = true;
+				bound = true;
 				// A second call on the same dialog adds a second binding to Text, which Windows
 				// Forms rejects with an exception.
 				this.commentBox.DataBindings.Add(
 					"Text", measure, "LogComment", false,
 					System.Windows.Forms.DataSourceUpdateMode.OnPropertyChanged);
 			}
-			return flag;
+			return bound;
 		}
 
 		public void BrowseFile()
 		{
-            string[] strArrays; 
+            string[] parts; 
 
-			string sFile;
+			string fileName;
 			if (this.openFileDialog1.ShowDialog() == System.Windows.Forms.DialogResult.OK)
 			{
-				sFile = this.openFileDialog1.FileName;
+				fileName = this.openFileDialog1.FileName;
 				
-                strArrays = sFile.Split('\\');
-                string str = "";
-				for (int i = 0; i < strArrays.Length - 1; i++)
+                parts = fileName.Split('\\');
+                string path = "";
+				for (int i = 0; i < parts.Length - 1; i++)
 				{
-					str = string.Concat(str, string.Concat(strArrays[i], "\\"));
+					path = string.Concat(path, string.Concat(parts[i], "\\"));
 				}
 			}
 		}

@@ -98,13 +98,13 @@ namespace ETOOption
             startquad = start;
             endquad = end;
             Size size = this.ClientRectangle.Size;
-            // wid1 uses the same formula as segWidth. With a width of 205, wid1 = (205 - 9) / 6 =
+            // segmentWidth uses the formula of segWidth. With a width of 205, it is (205 - 9) / 6 =
             // 32, so quadrants 0 and 4 put the sliders at 4 and 130. The start slider lands on the
             // vertex x (segWidth * i + 4), the end slider 2 px left of it, the same offsets the
             // mouse-up snap uses.
-            int wid1 = (size.Width - 9) / 6;
-            startSliderPosition = wid1 * start + 4;
-            endSliderPosition = wid1 * end + 2;
+            int segmentWidth = (size.Width - 9) / 6;
+            startSliderPosition = segmentWidth * start + 4;
+            endSliderPosition = segmentWidth * end + 2;
             Invalidate();
         }
 
@@ -309,8 +309,8 @@ namespace ETOOption
                 pno[2].X = startSliderPosition;
                 pno[2].Y = centerY - 4;
                 g.FillPolygon(Brushes.Black, pno);
-                int lUnnamed1 = startSliderPosition - 2;
-                g.DrawLine(greyEdge, lUnnamed1, centerY - 6, lUnnamed1, 0);
+                int startMarkX = startSliderPosition - 2;
+                g.DrawLine(greyEdge, startMarkX, centerY - 6, startMarkX, 0);
 
                 g.FillRectangle(Brushes.Aquamarine, endSliderPosition, centerY - 4, 4, 8);
                 g.DrawRectangle(blackEdge, endSliderPosition, centerY - 4, 4, 8);
@@ -318,8 +318,8 @@ namespace ETOOption
                 pno[1].X = endSliderPosition + 2;
                 pno[2].X = endSliderPosition;
                 g.FillPolygon(Brushes.Black, pno);
-                int lUnnamed2 = endSliderPosition + 2;
-                g.DrawLine(greyEdge, lUnnamed2, centerY - 6, lUnnamed2, 0);
+                int endMarkX = endSliderPosition + 2;
+                g.DrawLine(greyEdge, endMarkX, centerY - 6, endMarkX, 0);
             }
             // If measurement progress in progress, draw that
             if (progressDisplayed == true)
@@ -456,17 +456,17 @@ namespace ETOOption
                         // Are we over the max limit?
                         if (((this.endSliderPosition - this.startSliderPosition) > (this.segWidth * 4)))
                         {
-                            int num1 = this.endSliderPosition - (this.segWidth * 4);
-                            this.startSliderPosition = num1;
-                            this.startquad = this.GetQuadrant(num1);
+                            int newStart = this.endSliderPosition - (this.segWidth * 4);
+                            this.startSliderPosition = newStart;
+                            this.startquad = this.GetQuadrant(newStart);
                             this.endquad = this.GetQuadrant(this.endSliderPosition - 1);
                         }
                         // Are we under the min limit?
                         else if ((this.endSliderPosition - this.startSliderPosition) < this.segWidth)
                         {
-                            int num1 = this.endSliderPosition - this.segWidth;
-                            this.startSliderPosition = num1;
-                            this.startquad = this.GetQuadrant(num1);
+                            int newStart = this.endSliderPosition - this.segWidth;
+                            this.startSliderPosition = newStart;
+                            this.startquad = this.GetQuadrant(newStart);
                             this.endquad = this.GetQuadrant(this.endSliderPosition - 1);
 
                         }
@@ -529,9 +529,9 @@ namespace ETOOption
             this.centerY = height - 5;
         }
         [HandleProcessCorruptedStateExceptions]
-        protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+        protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 // The timers belong to components, so they are released here; the finally makes
                 // base.Dispose run even if disposing the components throws.

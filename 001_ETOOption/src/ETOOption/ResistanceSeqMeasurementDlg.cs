@@ -157,7 +157,7 @@ namespace ETOOption
         {
             // If construction throws, the form is disposed before the exception leaves the
             // constructor.
-            bool flag = false;
+            bool constructed = false;
             try
             {
                 InitializeComponent();
@@ -178,11 +178,11 @@ namespace ETOOption
                 // Default logging path. BindMeasure replaces it with the map file of the bound
                 // parameters.
                 qdlg.MapFilePath = ACTApplication.Instance().DefaultMapfilePath;
-                flag = true;
+                constructed = true;
             }
             finally
             {
-                if (!flag)
+                if (!constructed)
                 {
                     base.Dispose(true);
                 }
@@ -197,47 +197,47 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool BindMeasure(CommandParamsBase rMeasure)
         {
-            int num;
-            System.Windows.Forms.ComboBox item;
+            int freqCh;
+            System.Windows.Forms.ComboBox box;
             Label label;
-            bool flag = false;
+            bool bound = false;
             measure = rMeasure as ResistanceParams;
             if (measure != null)
             {
-                int num2 = 0;
+                int gainCh = 0;
                 do
                 {
-                    if (num2 == 0)
+                    if (gainCh == 0)
                     {
-                        item = gainBox1;
+                        box = gainBox1;
                         label = ampUnits1;
                     }
                     else
                     {
-                        item = gainBox2;
+                        box = gainBox2;
                         label = ampUnits2;
                     }
                     // Wiring 0 is 4-wire: eleven voltage ranges, with amplitude in mA. Any other
                     // wiring (2-wire) gets six current ranges, with amplitude in V. These lists
                     // must be in place before the range index is selected below.
-                    if (measure.get_WireSetup(num2) != 0)
+                    if (measure.get_WireSetup(gainCh) != 0)
                     {
-                        item.Items.Clear();
-                        item.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
-                        item.Text = "400 nA";
+                        box.Items.Clear();
+                        box.Items.AddRange(new object[] { "400 nA", "130 nA", "40 nA", "13 nA", "4 nA", "1.3 nA" });
+                        box.Text = "400 nA";
                         label.Text = "V";
                     }
                     else
                     {
-                        item.Items.Clear();
-                        item.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
-                        item.Text = "4 V";
+                        box.Items.Clear();
+                        box.Items.AddRange(new object[] { "4 V", "1.3 V", "0.4 V", "130 mV", "40 mV", "13 mV", "4.4 mV", "1.3 mV", "440 uV", "130 uV", "44 uV" });
+                        box.Text = "4 V";
                         label.Text = "mA";
                     }
-                    num2++;
+                    gainCh++;
                 }
-                while (num2 < 2);
-                flag = true;
+                while (gainCh < 2);
+                bound = true;
                 // Text boxes and autorange check boxes write back to measure only on validation.
                 // Their Validating handlers, attached earlier, run first and can correct the text.
                 // Combo boxes and the hold check box write on every change.
@@ -259,67 +259,67 @@ namespace ETOOption
                 // more. For example, ModuleGain 0, PGAGain 1 and PreampConfig 3 give 0 + 2 + 5 =
                 // 7, the "1.3 mV" entry. The index must fall inside the list just built for this
                 // channel's wiring, or setting SelectedIndex throws.
-                int num3 = measure.get_ModuleGain(0);
-                int num4 = measure.get_PGAGain(0) * 2;
-                int num5 = 0;
+                int moduleGain1 = measure.get_ModuleGain(0);
+                int pgaOffset1 = measure.get_PGAGain(0) * 2;
+                int configOffset1 = 0;
                 if (measure.get_PreampConfig(0) >= 3)
                 {
-                    num5 = 5;
+                    configOffset1 = 5;
                 }
-                int num6 = num3 + num4 + num5;
-                gainBox1.SelectedIndex = num6;
-                gainBox1.Text = gainBox1.Items[num6].ToString();
-                int num7 = measure.get_ModuleGain(1);
-                int num8 = measure.get_PGAGain(1) * 2;
-                int num9 = 0;
+                int range1 = moduleGain1 + pgaOffset1 + configOffset1;
+                gainBox1.SelectedIndex = range1;
+                gainBox1.Text = gainBox1.Items[range1].ToString();
+                int moduleGain2 = measure.get_ModuleGain(1);
+                int pgaOffset2 = measure.get_PGAGain(1) * 2;
+                int configOffset2 = 0;
                 if (measure.get_PreampConfig(1) >= 3)
                 {
-                    num9 = 5;
+                    configOffset2 = 5;
                 }
-                int num10 = num7 + num8 + num9;
-                gainBox2.SelectedIndex = num10;
-                gainBox2.Text = gainBox2.Items[num10].ToString();
-                num = 0;
+                int range2 = moduleGain2 + pgaOffset2 + configOffset2;
+                gainBox2.SelectedIndex = range2;
+                gainBox2.Text = gainBox2.Items[range2].ToString();
+                freqCh = 0;
                 do
                 {
-                    string str2 = string.Format("{0:F}", Math.Truncate(measure.get_Frequency(num) * 10d) / 10d);
-                    if (num == 0)
+                    string text = string.Format("{0:F}", Math.Truncate(measure.get_Frequency(freqCh) * 10d) / 10d);
+                    if (freqCh == 0)
                     {
-                        item = cbFreqCh1;
+                        box = cbFreqCh1;
                     }
                     else
                     {
-                        item = cbFreqCh2;
+                        box = cbFreqCh2;
                     }
-                    int num11 = 0;
+                    int i = 0;
                     // Finds the stored frequency by comparing exact values within 0.00001, not the
                     // truncated display text. When nothing matches, the selection is not changed
                     // by this loop.
-                    if (0 < item.Items.Count)
+                    if (0 < box.Items.Count)
                     {
                         do
                         {
-                            double num12 = freqlist[num][num11];
-                            if (Math.Abs((float)(num12 - measure.get_Frequency(num))) < 0.00001)
+                            double frequency = freqlist[freqCh][i];
+                            if (Math.Abs((float)(frequency - measure.get_Frequency(freqCh))) < 0.00001)
                             {
-                                item.SelectedIndex = num11;
+                                box.SelectedIndex = i;
                                 break;
                             }
                             else
                             {
-                                num11++;
+                                i++;
                             }
                         }
-                        while (num11 < item.Items.Count);
+                        while (i < box.Items.Count);
                     }
-                    item.Text = str2;
-                    num++;
+                    box.Text = text;
+                    freqCh++;
                 }
-                while (num < 2);
+                while (freqCh < 2);
                 qdlg.MapFilePath = measure.MapFile;
                 qdlg.DataMask = measure.DataMask;
             }
-            return flag;
+            return bound;
         }
 
         /// <summary>
@@ -330,28 +330,28 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool ValidateACAmp(int ch, float amp)
         {
-            ae aCAmplitudeRange = ACTApplication.Instance().ACTHW.get_ACAmplitudeRange(ch);
-            bool flag = true;
-            if (aCAmplitudeRange != null)
+            ae range = ACTApplication.Instance().ACTHW.get_ACAmplitudeRange(ch);
+            bool valid = true;
+            if (range != null)
             {
-                float single = aCAmplitudeRange.min;
-                if (amp >= single && amp <= aCAmplitudeRange.max)
+                float min = range.min;
+                if (amp >= min && amp <= range.max)
                 {
-                    flag = true;
+                    valid = true;
                 }
                 else
                 {
-                    float single1 = aCAmplitudeRange.max;
-                    float single2 = (float)(single * 1000d);
-                    MessageBox.Show(string.Format("AC Amplitude value must be between {0:G}mV and {1:G}V.", single2.ToString(), single1.ToString()), "Error");
-                    flag = false;
+                    float max = range.max;
+                    float minMilli = (float)(min * 1000d);
+                    MessageBox.Show(string.Format("AC Amplitude value must be between {0:G}mV and {1:G}V.", minMilli.ToString(), max.ToString()), "Error");
+                    valid = false;
                 }
             }
             else
             {
-                flag = false;
+                valid = false;
             }
-            return flag;
+            return valid;
         }
 
         /// <summary>
@@ -361,28 +361,28 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool ValidateAvgTime(int ch, float amp)
         {
-            ae aCAmplitudeRange = ACTApplication.Instance().ACTHW.get_AvgTimeRange(ch);
-            bool flag = true;
-            if (aCAmplitudeRange != null)
+            ae range = ACTApplication.Instance().ACTHW.get_AvgTimeRange(ch);
+            bool valid = true;
+            if (range != null)
             {
-                float single = aCAmplitudeRange.min;
-                if (amp >= single && amp <= aCAmplitudeRange.max)
+                float min = range.min;
+                if (amp >= min && amp <= range.max)
                 {
-                    flag = true;
+                    valid = true;
                 }
                 else
                 {
-                    float single1 = aCAmplitudeRange.max;
-                    float single2 = (float)(single * 1000d);
-                    MessageBox.Show(string.Format("Averaging time must be between {0:G}mV and {1:G}V.", single2.ToString(), single1.ToString()), "Error");
-                    flag = false;
+                    float max = range.max;
+                    float minMilli = (float)(min * 1000d);
+                    MessageBox.Show(string.Format("Averaging time must be between {0:G}mV and {1:G}V.", minMilli.ToString(), max.ToString()), "Error");
+                    valid = false;
                 }
             }
             else
             {
-                flag = false;
+                valid = false;
             }
-            return flag;
+            return valid;
         }
 
         private void DisposeComponents()
@@ -424,17 +424,17 @@ namespace ETOOption
             Ok_button.Enabled = true;
             if (channel == 1)
             {
-                int selectedIndex = cbMainCh1.SelectedIndex;
+                int action = cbMainCh1.SelectedIndex;
                 // Count controls are enabled for every action except 2, then disabled again for 1
                 // and 2. Their group is disabled for 0, 4 and 5, so in effect the count is
                 // editable only for action 3.
-                if (selectedIndex != 2)
+                if (action != 2)
                 {
                     lbSettings5Ch1.Enabled = true;
                     lbSettings6Ch1.Enabled = true;
                     measureCountCh1.Enabled = true;
                 }
-                switch (selectedIndex)
+                switch (action)
                 {
                     // Action indices follow the list: 0 Do Nothing, 1 Start Excitation, 2 Start
                     // Continuous Measure, 3 Perform N-Measurements, 4 Stop Measurement, 5 Stop
@@ -483,14 +483,14 @@ namespace ETOOption
             }
             else if (channel == 2)
             {
-                int selectedIndex1 = cbMainCh2.SelectedIndex;
-                if (selectedIndex1 != 2)
+                int action = cbMainCh2.SelectedIndex;
+                if (action != 2)
                 {
                     lbSettings5Ch2.Enabled = true;
                     lbSettings6Ch2.Enabled = true;
                     measureCountCh2.Enabled = true;
                 }
-                switch (selectedIndex1)
+                switch (action)
                 {
                     case 0:
                         {
@@ -540,17 +540,17 @@ namespace ETOOption
             // Hz, ceil(33.3) = 34, giving 0.68 s. A shorter stored time is raised to this value in
             // both the text box and the parameters. This is done for both channels on every action
             // change.
-            double num1 = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
-            if (measure.get_AveragingTime(0) < num1)
+            double minAvgTime1 = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
+            if (measure.get_AveragingTime(0) < minAvgTime1)
             {
-                tbAvgTimeCh1.Text = string.Format("{0:F}", num1);
-                measure.set_AveragingTime(0, (float)num1);
+                tbAvgTimeCh1.Text = string.Format("{0:F}", minAvgTime1);
+                measure.set_AveragingTime(0, (float)minAvgTime1);
             }
-            double num2 = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
-            if (measure.get_AveragingTime(1) < num2)
+            double minAvgTime2 = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
+            if (measure.get_AveragingTime(1) < minAvgTime2)
             {
-                tbAvgTimeCh2.Text = string.Format("{0:F}", num2);
-                measure.set_AveragingTime(1, (float)num2);
+                tbAvgTimeCh2.Text = string.Format("{0:F}", minAvgTime2);
+                measure.set_AveragingTime(1, (float)minAvgTime2);
             }
         }
 
@@ -581,52 +581,52 @@ namespace ETOOption
         /// </summary>
         protected void GetFreqRange()
         {
-            int num;
-            System.Windows.Forms.ComboBox size;
-            int num1;
-            string str;
-            int width;
-            ACTApplication aCTApplication = ACTApplication.Instance();
-            num = 0;
+            int ch;
+            System.Windows.Forms.ComboBox box;
+            int i;
+            string text;
+            int maxLength;
+            ACTApplication app = ACTApplication.Instance();
+            ch = 0;
             do
             {
-                if (num == 0)
+                if (ch == 0)
                 {
-                    size = cbFreqCh1;
+                    box = cbFreqCh1;
                 }
                 else
                 {
-                    size = cbFreqCh2;
+                    box = cbFreqCh2;
                 }
-                size.Items.Clear();
-                width = 0;
-                num1 = 0;
-                if (0 < aCTApplication.ACTHW.get_PermittedResistanceFrequencies(num).Length)
+                box.Items.Clear();
+                maxLength = 0;
+                i = 0;
+                if (0 < app.ACTHW.get_PermittedResistanceFrequencies(ch).Length)
                 {
                     do
                     {
-                        float pACTHW = aCTApplication.ACTHW.get_PermittedResistanceFrequencies(num)[num1];
+                        float frequency = app.ACTHW.get_PermittedResistanceFrequencies(ch)[i];
                         // Keeps the exact frequency next to the display text, which is truncated
                         // to one decimal: 12.345 shows as "12.3". The exact value is the one
                         // stored and matched.
-                        freqlist[num].Add(pACTHW);
-                        str = ((float)(Math.Truncate(pACTHW * 10d) / 10d)).ToString();
-                        if (str.Length > width)
+                        freqlist[ch].Add(frequency);
+                        text = ((float)(Math.Truncate(frequency * 10d) / 10d)).ToString();
+                        if (text.Length > maxLength)
                         {
-                            width = str.Length;
+                            maxLength = text.Length;
                         }
-                        size.Items.Add(str);
-                        num1++;
+                        box.Items.Add(text);
+                        i++;
                     }
-                    while (num1 < aCTApplication.ACTHW.get_PermittedResistanceFrequencies(num).Length);
+                    while (i < app.ACTHW.get_PermittedResistanceFrequencies(ch).Length);
                 }
                 // The drop-down gets about 10 pixels per character of the longest label, plus 4,
                 // and is never narrower than the box itself. A 6-character label gives 64 px,
                 // wider than the 53 px box.
-                size.DropDownWidth = Math.Max(width * 10 + 4, size.Size.Width);
-                num++;
+                box.DropDownWidth = Math.Max(maxLength * 10 + 4, box.Size.Width);
+                ch++;
             }
-            while (num < 2);
+            while (ch < 2);
         }
 
         protected void SetMeasureMapfilePath(string path, int mask)
@@ -1375,8 +1375,8 @@ namespace ETOOption
         {
             // Parse throws on text that is not a number. A 2-wire amplitude is in volts and capped
             // at 5.
-            double num = double.Parse(tbACPeak_Ch1.Text);
-            if (cbCh1Wiring.SelectedIndex == 1 && num > 5)
+            double amplitude = double.Parse(tbACPeak_Ch1.Text);
+            if (cbCh1Wiring.SelectedIndex == 1 && amplitude > 5)
             {
                 MessageBox.Show("Amplitude maximum is 5V for Samle Wiring 2-wire.");
                 tbACPeak_Ch1.Focus();
@@ -1386,11 +1386,11 @@ namespace ETOOption
             closingCanceled = false;
             // A channel counts as performing no measurement when its run mode is 0, or when it is
             // 3 with a measure count of 0. If both channels are like that, the close is blocked.
-            sbyte rValue = measure.runMode[0];
-            if ((rValue == 0 || rValue == 3 && measure.get_MeasureCount(0) == 0))
+            sbyte runMode1 = measure.runMode[0];
+            if ((runMode1 == 0 || runMode1 == 3 && measure.get_MeasureCount(0) == 0))
             {
-                sbyte num1 = measure.runMode[1];
-                if (num1 == 0 || num1 == 3 && measure.get_MeasureCount(1) == 0)
+                sbyte runMode2 = measure.runMode[1];
+                if (runMode2 == 0 || runMode2 == 3 && measure.get_MeasureCount(1) == 0)
                 {
                     // Ok carries DialogResult.OK and would close the form. This flag makes
                     // FormClosing cancel that one close.
@@ -1433,29 +1433,29 @@ namespace ETOOption
         /// </summary>
         private void UpdateGain(int ch)
         {
-            int num1;
-            int num2;
+            int range;
+            int wiring;
             if (ch == 0)
             {
-                num2 = cbCh1Wiring.SelectedIndex;
-                num1 = gainBox1.SelectedIndex;
+                wiring = cbCh1Wiring.SelectedIndex;
+                range = gainBox1.SelectedIndex;
             }
             else
             {
-                num2 = cbCh2Wiring.SelectedIndex;
-                num1 = gainBox2.SelectedIndex;
+                wiring = cbCh2Wiring.SelectedIndex;
+                range = gainBox2.SelectedIndex;
             }
             if (ch == 0)
             {
-                lblGainCh1.Text = measure.RangeToGainStr(num1);
+                lblGainCh1.Text = measure.RangeToGainStr(range);
             }
             else
             {
-                lblGainCh2.Text = measure.RangeToGainStr(num1);
+                lblGainCh2.Text = measure.RangeToGainStr(range);
             }
             // Any wiring other than 4-wire (index 0) uses preamp config 2 with no offset. For
             // example, 2-wire index 5 gives PGAGain 2 and ModuleGain 1.
-            if (num2 != 0)
+            if (wiring != 0)
             {
                 measure.set_PreampConfig(ch, 2);
             }
@@ -1465,18 +1465,18 @@ namespace ETOOption
                 // to 4 use config 1 as they are. Indices 5 to 10 use config 3 and are shifted down
                 // by 5. What remains is split as PGAGain = n / 2 and ModuleGain = n % 2, so index
                 // 7 becomes config 3, n = 2, PGAGain 1, ModuleGain 0.
-                if (num1 < 0 || num1 > 4)
+                if (range < 0 || range > 4)
                 {
                     measure.set_PreampConfig(ch, 3);
-                    num1 -= 5;
+                    range -= 5;
                 }
                 else
                 {
                     measure.set_PreampConfig(ch, 1);
                 }
             }
-            measure.set_PGAGain(ch, num1 / 2);
-            measure.set_ModuleGain(ch, num1 % 2);
+            measure.set_PGAGain(ch, range / 2);
+            measure.set_ModuleGain(ch, range % 2);
         }
 
         /// <summary>
@@ -1485,8 +1485,8 @@ namespace ETOOption
         /// </summary>
         private void UpdateFrequency(int ch)
         {
-            double num;
-            double num1;
+            double minAvgTime1;
+            double minAvgTime2;
             if (ch == 0)
             {
                 // The selected index addresses freqlist directly. freqlist[ch] must therefore hold
@@ -1495,22 +1495,22 @@ namespace ETOOption
                 measure.set_Frequency(0, freqlist[0][cbFreqCh1.SelectedIndex]);
                 // Same two-period minimum as in SetActionMode. Changing the frequency may raise
                 // the averaging time but never lowers it.
-                num = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
-                if (measure.get_AveragingTime(0) < num)
+                minAvgTime1 = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
+                if (measure.get_AveragingTime(0) < minAvgTime1)
                 {
-                    tbAvgTimeCh1.Text = string.Format("{0:F}", num);
-                    measure.set_AveragingTime(0, (float)num);
+                    tbAvgTimeCh1.Text = string.Format("{0:F}", minAvgTime1);
+                    measure.set_AveragingTime(0, (float)minAvgTime1);
                     return;
                 }
             }
             else
             {
                 measure.set_Frequency(1, freqlist[1][cbFreqCh2.SelectedIndex]);
-                num1 = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
-                if (measure.get_AveragingTime(1) < num1)
+                minAvgTime2 = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
+                if (measure.get_AveragingTime(1) < minAvgTime2)
                 {
-                    tbAvgTimeCh2.Text = string.Format("{0:F}", num1);
-                    measure.set_AveragingTime(1, (float)num1);
+                    tbAvgTimeCh2.Text = string.Format("{0:F}", minAvgTime2);
+                    measure.set_AveragingTime(1, (float)minAvgTime2);
                     return;
                 }
             }
@@ -1615,11 +1615,11 @@ namespace ETOOption
             // in the box.
             if (cbCh1Wiring.SelectedIndex == 0)
             {
-                double num = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
-                if ((num < 0.00001 || num > 100))
+                double amplitude = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
+                if ((amplitude < 0.00001 || amplitude > 100))
                 {
                     MessageBox.Show("AC Amplitude must be between 10 nA and 100 mA");
-                    if (num < 0.00001)
+                    if (amplitude < 0.00001)
                     {
                         ((System.Windows.Forms.TextBox)sender).Text = "0.00001";
                     }
@@ -1633,11 +1633,11 @@ namespace ETOOption
             }
             else
             {
-                double num1 = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
-                if ((num1 < 0.01 || num1 > 5))
+                double amplitude = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
+                if ((amplitude < 0.01 || amplitude > 5))
                 {
                     MessageBox.Show("AC Amplitude must be between 10 mV and 5 V.");
-                    if (num1 < 0.01)
+                    if (amplitude < 0.01)
                     {
                         ((System.Windows.Forms.TextBox)sender).Text = "0.01";
                     }
@@ -1661,11 +1661,11 @@ namespace ETOOption
             }
             if (cbCh2Wiring.SelectedIndex == 0)
             {
-                double num = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
-                if ((num < 0.00001 || num > 100))
+                double amplitude = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
+                if ((amplitude < 0.00001 || amplitude > 100))
                 {
                     MessageBox.Show("AC Amplitude must be between 10 nA and 100 mA");
-                    if (num < 0.00001)
+                    if (amplitude < 0.00001)
                     {
                         ((System.Windows.Forms.TextBox)sender).Text = "0.00001";
                     }
@@ -1677,11 +1677,11 @@ namespace ETOOption
             }
             else
             {
-                double num1 = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
-                if ((num1 < 0.01 || num1 > 5))
+                double amplitude = double.Parse(((System.Windows.Forms.TextBox)sender).Text);
+                if ((amplitude < 0.01 || amplitude > 5))
                 {
                     MessageBox.Show("AC Amplitude must be between 10 mV and 5 V.");
-                    if (num1 < 0.01)
+                    if (amplitude < 0.01)
                     {
                         ((System.Windows.Forms.TextBox)sender).Text = "0.01";
                     }
@@ -1697,25 +1697,25 @@ namespace ETOOption
 
         private void tbAvgTimeCh1_Validating(object sender, System.ComponentModel.CancelEventArgs e)
         {
-            double num = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
-            double num1;
-            if (!double.TryParse(((System.Windows.Forms.TextBox)sender).Text, out num1))
+            double minAvgTime = Math.Ceiling(100d / measure.get_Frequency(0)) / 100 * 2;
+            double avgTime;
+            if (!double.TryParse(((System.Windows.Forms.TextBox)sender).Text, out avgTime))
             {
                 MessageBox.Show("Averaging time must be a numeric value.");
-                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", num);
+                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", minAvgTime);
                 e.Cancel = true;
                 return;
             }
             // The two-period minimum is checked first. Only a value that passes it is then held to
             // the 0.5 s floor. When the value is below the minimum, the text is reset and focus is
             // released.
-            if (num1 < num)
+            if (avgTime < minAvgTime)
             {
-                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", num));
-                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", num);
+                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", minAvgTime));
+                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", minAvgTime);
                 return;
             }
-            if (num1 < 0.5)
+            if (avgTime < 0.5)
             {
                 ((System.Windows.Forms.TextBox)sender).Text = "0.5";
                 MessageBox.Show("Averaging time must at least 0.5 s.");
@@ -1794,22 +1794,22 @@ namespace ETOOption
 
         private void tbAvgTimeCh2_Validating(object sender, CancelEventArgs e)
         {
-            double num = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
-            double num1;
-            if (!double.TryParse(((System.Windows.Forms.TextBox)sender).Text, out num1))
+            double minAvgTime = Math.Ceiling(100d / measure.get_Frequency(1)) / 100 * 2;
+            double avgTime;
+            if (!double.TryParse(((System.Windows.Forms.TextBox)sender).Text, out avgTime))
             {
                 MessageBox.Show("Averaging time must be a numeric value.");
-                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", num);
+                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", minAvgTime);
                 e.Cancel = true;
                 return;
             }
-            if (num1 < num)
+            if (avgTime < minAvgTime)
             {
-                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", num));
-                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", num);
+                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", minAvgTime));
+                ((System.Windows.Forms.TextBox)sender).Text = string.Format("{0:F}", minAvgTime);
                 return;
             }
-            if (num1 < 0.5)
+            if (avgTime < 0.5)
             {
                 ((System.Windows.Forms.TextBox)sender).Text = "0.5";
                 MessageBox.Show("Averaging time must at least 0.5 s.");
