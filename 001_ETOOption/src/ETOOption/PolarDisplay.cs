@@ -177,7 +177,7 @@ namespace ETOOption
 			Pen templatePen = new Pen(templateColor, 1);
 			Pen semiTemplatePen = new Pen(semiTemplateColor, 2);
 			Pen thetaPen = new Pen(thetaColor, 2);
-			SolidBrush solidBlackBrush = new SolidBrush(Color.Gray);
+			SolidBrush greyBrush = new SolidBrush(Color.Gray);
 			Pen greyPen = new Pen(Color.Gray, 1);
 
 			int width = this.Size.Width;
@@ -231,7 +231,7 @@ namespace ETOOption
 						double yMid = (double)r.Height * 0.5;
 						float ny = (float)((double)r.Y + yMid - 15.0);
 						Font drawFont = new Font("Arial", 8);
-						g.DrawString(String.Format("{0:D}", i), drawFont, solidBlackBrush, nx, ny);
+						g.DrawString(String.Format("{0:D}", i), drawFont, greyBrush, nx, ny);
 						drawFont.Dispose();
 					}
 					i = i + 1;
@@ -243,48 +243,47 @@ namespace ETOOption
 			int midY = height/2;
 			float y_mid = midY;
 			float r_outer;
-			float y0;
 			float x0;
-			float y1;
+			float y0;
 			float x1;
+			float y1;
 			// Always about half the shorter side minus the 16-pixel margin, because yOffset
 			// already holds that margin and any width surplus.
 			r_outer = midX + yOffset;
 
-			// The names are swapped: y0 and y1 are horizontal coordinates and x0 and x1 are
-			// vertical. Each spoke runs from angle a to a + π through the centre, at 30, 60, 120
-			// and 150 degrees.
-			y0 = (float)(Math.Cos((float)(Math.PI/6))*r_outer + x_mid);
-			x0 = (float)(Math.Sin((float)(Math.PI/6))*r_outer + y_mid);
-			y1 = (float)(Math.Cos((float)(Math.PI+Math.PI/6))*r_outer + x_mid);
-			x1 = (float)(Math.Sin((float)(Math.PI+Math.PI/6))*r_outer + y_mid);
-			g.DrawLine(semiTemplatePen, y0, x0, y1, x1);
+			// Each spoke runs from angle a to a + π through the centre, at 30, 60, 120 and 150
+			// degrees.
+			x0 = (float)(Math.Cos((float)(Math.PI/6))*r_outer + x_mid);
+			y0 = (float)(Math.Sin((float)(Math.PI/6))*r_outer + y_mid);
+			x1 = (float)(Math.Cos((float)(Math.PI+Math.PI/6))*r_outer + x_mid);
+			y1 = (float)(Math.Sin((float)(Math.PI+Math.PI/6))*r_outer + y_mid);
+			g.DrawLine(semiTemplatePen, x0, y0, x1, y1);
 
-			y0 = (float)(Math.Cos((float)(Math.PI/3))*r_outer + x_mid);
-			x0 = (float)(Math.Sin((float)(Math.PI/3))*r_outer + y_mid);
-			y1 = (float)(Math.Cos((float)(Math.PI+Math.PI/3))*r_outer + x_mid);
-			x1 = (float)(Math.Sin((float)(Math.PI+Math.PI/3))*r_outer + y_mid);
-			g.DrawLine(semiTemplatePen, y0, x0, y1, x1);
+			x0 = (float)(Math.Cos((float)(Math.PI/3))*r_outer + x_mid);
+			y0 = (float)(Math.Sin((float)(Math.PI/3))*r_outer + y_mid);
+			x1 = (float)(Math.Cos((float)(Math.PI+Math.PI/3))*r_outer + x_mid);
+			y1 = (float)(Math.Sin((float)(Math.PI+Math.PI/3))*r_outer + y_mid);
+			g.DrawLine(semiTemplatePen, x0, y0, x1, y1);
 
-			y0 = (float)(Math.Cos((float)(2*Math.PI/3))*r_outer + x_mid);
-			x0 = (float)(Math.Sin((float)(2*Math.PI/3))*r_outer + y_mid);
-			y1 = (float)(Math.Cos((float)(Math.PI+2*Math.PI/3))*r_outer + x_mid);
-			x1 = (float)(Math.Sin((float)(Math.PI+2*Math.PI/3))*r_outer + y_mid);
-			g.DrawLine(semiTemplatePen, y0, x0, y1, x1);
+			x0 = (float)(Math.Cos((float)(2*Math.PI/3))*r_outer + x_mid);
+			y0 = (float)(Math.Sin((float)(2*Math.PI/3))*r_outer + y_mid);
+			x1 = (float)(Math.Cos((float)(Math.PI+2*Math.PI/3))*r_outer + x_mid);
+			y1 = (float)(Math.Sin((float)(Math.PI+2*Math.PI/3))*r_outer + y_mid);
+			g.DrawLine(semiTemplatePen, x0, y0, x1, y1);
 
-			y0 = (float)(Math.Cos((float)(5*Math.PI/6))*r_outer + x_mid);
-			x0 = (float)(Math.Sin((float)(5*Math.PI/6))*r_outer + y_mid);
-			y1 = (float)(Math.Cos((float)(Math.PI+5*Math.PI/6))*r_outer + x_mid);
-			x1 = (float)(Math.Sin((float)(Math.PI+5*Math.PI/6))*r_outer + y_mid);
-			g.DrawLine(semiTemplatePen, y0, x0, y1, x1);
+			x0 = (float)(Math.Cos((float)(5*Math.PI/6))*r_outer + x_mid);
+			y0 = (float)(Math.Sin((float)(5*Math.PI/6))*r_outer + y_mid);
+			x1 = (float)(Math.Cos((float)(Math.PI+5*Math.PI/6))*r_outer + x_mid);
+			y1 = (float)(Math.Sin((float)(Math.PI+5*Math.PI/6))*r_outer + y_mid);
+			g.DrawLine(semiTemplatePen, x0, y0, x1, y1);
 			
 			// The horizontal axis is inset by the same margin as the spokes, with "1" at its right
 			// end and "180" at its left.
 			g.DrawLine(templatePen, -yOffset, midY, width+yOffset, midY);
 			Font f = new Font("ariel", 8);
 			float middle = midY-4;
-			g.DrawString("1", f, solidBlackBrush, (float)(width+yOffset), middle);
-			g.DrawString("180", f, solidBlackBrush, 0, middle);
+			g.DrawString("1", f, greyBrush, (float)(width+yOffset), middle);
+			g.DrawString("180", f, greyBrush, 0, middle);
 
 			g.DrawLine(templatePen, midX, -xOffset, midX, xOffset+height);
 
@@ -294,17 +293,17 @@ namespace ETOOption
 				// clockwise.
 				float r = indicators[i].Radius * (float)innerRadius;
 				float theta = (float)(indicators[i].Theta);
-				float indicatorY = (float)(r * Math.Cos(theta) + x_mid);
-				float indicatorX = (float)(r * Math.Sin(theta) + y_mid);
+				float indicatorX = (float)(r * Math.Cos(theta) + x_mid);
+				float indicatorY = (float)(r * Math.Sin(theta) + y_mid);
 				Color indicatorColor = indicators[i].IndicatorColor;
 				using (Pen indicatorPen = new Pen(indicatorColor, 2))
-					g.DrawLine(indicatorPen, x_mid, y_mid, indicatorY, indicatorX);
+					g.DrawLine(indicatorPen, x_mid, y_mid, indicatorX, indicatorY);
 			}
 			f.Dispose();
 			templatePen.Dispose();
 			semiTemplatePen.Dispose();
 			thetaPen.Dispose();
-			solidBlackBrush.Dispose();
+			greyBrush.Dispose();
 			greyPen.Dispose();
 		}
 		/// <summary>
