@@ -128,7 +128,7 @@ namespace ETOOption
                 double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(0)) / 100.0 * 2.0;
                 if (this.measure.get_AveragingTime(0) < minAvgTime)
                 {
-                    this.tbAvgTime.Text = string.Format("{0:F}", (object)minAvgTime);
+                    this.tbAvgTime.Text = string.Format("{0:F}", minAvgTime);
                     this.measure.set_AveragingTime(0, (float)minAvgTime);
                 }
             }
@@ -138,7 +138,7 @@ namespace ETOOption
                 double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(1)) / 100.0 * 2.0;
                 if (this.measure.get_AveragingTime(1) < minAvgTime)
                 {
-                    this.tbAvgTime.Text = string.Format("{0:F}", (object)minAvgTime);
+                    this.tbAvgTime.Text = string.Format("{0:F}", minAvgTime);
                     this.measure.set_AveragingTime(1, (float)minAvgTime);
                 }
             }
@@ -852,7 +852,7 @@ namespace ETOOption
             int steps = Math.Max(1, (int)Math.Round(peak / stepSize));
             double evenStepSize = peak / steps;
             this.tbStepSize.Text = ((float)evenStepSize).ToString();
-            this.tbSteps.Text = string.Format("{0:D}", (object)steps);
+            this.tbSteps.Text = string.Format("{0:D}", steps);
         }
 
         private void tbSteps_Validated(object sender, EventArgs e)
@@ -1007,8 +1007,8 @@ namespace ETOOption
             {
                 if (avgTime >= minAvgTime)
                     return;
-                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", (object)minAvgTime));
-                ((Control)sender).Text = string.Format("{0:F}", (object)minAvgTime);
+                MessageBox.Show(string.Format("Averaging time must be at least {0:F} s.", minAvgTime));
+                ((Control)sender).Text = string.Format("{0:F}", minAvgTime);
                 e.Cancel = true;
             }
         }
@@ -1046,7 +1046,7 @@ namespace ETOOption
                 // In autorange the range box follows the instrument's present range for the
                 // channel selected at this moment. In manual mode the binding is dropped.
                 string dataMember = !(this.measure.ChannelSelect == 0) ? "PresentRangeSettingCh2" : "PresentRangeSettingCh1";
-                this.gainBox.DataBindings.Add(AsyncBindingHelper.GetBinding((Control)this.gainBox, "SelectedIndex", (INotifyPropertyChanged)this.measure, dataMember));
+                this.gainBox.DataBindings.Add(AsyncBindingHelper.GetBinding(this.gainBox, "SelectedIndex", this.measure, dataMember));
             }
         }
 

@@ -224,7 +224,7 @@ namespace ETOOption
 					this.dcAmpLabel2.Text = "V";
 					this.ampLabel.Text = "V";
 				}
-				this.BindChannel((int)this.measure.ChannelSelect);
+				this.BindChannel(this.measure.ChannelSelect);
 			}
 			return result;
 		}
@@ -270,8 +270,8 @@ namespace ETOOption
 			// Minimum averaging time is two periods, with the period rounded up to whole
 			// hundredths of a second. For example, 30 Hz gives ceil(3.33) = 4, so 0.04 s × 2 =
 			// 0.08 s. The stored and shown time is only raised, never lowered.
-			double minAvgTime = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(ch)) / 100.0 * 2.0;
-			if ((double)((double)this.measure.get_AveragingTime(ch)) < minAvgTime)
+			double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(ch)) / 100.0 * 2.0;
+			if (this.measure.get_AveragingTime(ch) < minAvgTime)
 			{
 				this.tbAvgTime.Text = string.Format("{0:F}", minAvgTime);
 				this.measure.set_AveragingTime(ch, (float)minAvgTime);
@@ -330,7 +330,7 @@ namespace ETOOption
 				{
 					float frequency = app.ACTHW.get_PermittedDVDIFrequencies(ch)[i];
 					this.freqlist.Add(frequency);
-					string text = ((float)(Math.Truncate((double)frequency * 10.0) / 10.0)).ToString();
+					string text = ((float)(Math.Truncate(frequency * 10.0) / 10.0)).ToString();
 					if (text.Length > maxLength)
 					{
 						maxLength = text.Length;
@@ -342,7 +342,7 @@ namespace ETOOption
 			}
 			// Reads element 0, so the permitted frequency list for the channel must not be empty.
 			float firstFrequency = app.ACTHW.get_PermittedDVDIFrequencies(ch)[0];
-			this.cbFreq.Text = ((float)(Math.Truncate((double)firstFrequency * 10.0) / 10.0)).ToString();
+			this.cbFreq.Text = ((float)(Math.Truncate(firstFrequency * 10.0) / 10.0)).ToString();
 			// Allows about 10 px per character plus 4 px, but never narrower than the box. For
 			// example, a longest text of 6 characters gives 64 px against a 46 px box.
 			this.cbFreq.DropDownWidth = Math.Max(maxLength * 10 + 4, this.cbFreq.Size.Width);
@@ -1025,7 +1025,7 @@ namespace ETOOption
 					float amplitude = this.measure.get_Amplitude(this.measure.ChannelSelect);
 					// In 4-wire mode AC amplitude plus DC offset must stay at or below 100 mA, and
 					// the DC offset must be at least twice the stored AC amplitude.
-					if (double.Parse(((TextBox)sender).Text) + (double)amplitude > 100.0)
+					if (double.Parse(((TextBox)sender).Text) + amplitude > 100.0)
 					{
 						MessageBox.Show("The sum of AC Amplitude and Max DC Offset may not exceed 100 mA.");
 						this.tbACPeak.Text = "33.3";
@@ -1086,7 +1086,7 @@ namespace ETOOption
 			// Step count is rounded to the nearest integer, at least 1, then step size is
 			// recomputed so count × size equals the DC peak again. For example, peak 100 with size
 			// 30 gives 3.33, rounded to 3 steps, so size becomes 33.333.
-			int steps = Math.Max(1, (int)Math.Round((double)((double)peak / (double)stepSize)));
+			int steps = Math.Max(1, (int)Math.Round((double)peak / (double)stepSize));
 			float evenStepSize = (float)((double)peak / (double)((float)steps));
 			this.tbStepSize.Text = evenStepSize.ToString();
 			this.tbSteps.Text = string.Format("{0:D}", steps);
@@ -1146,15 +1146,15 @@ namespace ETOOption
 					}
 				}
 				float dcAmplitude = this.measure.get_DCAmplitude(this.measure.ChannelSelect);
-				if (double.Parse(((TextBox)sender).Text) + (double)dcAmplitude > 100.0)
+				if (double.Parse(((TextBox)sender).Text) + dcAmplitude > 100.0)
 				{
 					((TextBox)sender).Text = "33.3";
 					this.tbDCPeak.Text = "66.7";
 					MessageBox.Show("The sum of AC Amplitude and Max DC Offset may not exceed 100 mA.");
 				}
-				else if (double.Parse(((TextBox)sender).Text) > (double)this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5)
+				else if (double.Parse(((TextBox)sender).Text) > this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5)
 				{
-					double maxAmplitude = (double)this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5;
+					double maxAmplitude = this.measure.get_DCAmplitude(this.measure.ChannelSelect) * 0.5;
 					((TextBox)sender).Text = maxAmplitude.ToString();
 					MessageBox.Show("AC Amplitude must be set to no more than 0.5x DC Amplitude.");
 				}
@@ -1189,7 +1189,7 @@ namespace ETOOption
 			}
 			// Same two-period floor as UpdateFrequency, for example 7 Hz gives ceil(14.29) = 15,
 			// so 0.30 s. The fixed 0.5 s floor is checked first.
-			double minAvgTime = Math.Ceiling(100.0 / (double)this.measure.get_Frequency(ch)) / 100.0 * 2.0;
+			double minAvgTime = Math.Ceiling(100.0 / this.measure.get_Frequency(ch)) / 100.0 * 2.0;
 			double avgTime = 0.0;
 			if (!double.TryParse(((TextBox)sender).Text, out avgTime))
 			{

@@ -157,7 +157,7 @@ namespace ETOOption
 			float est1 = measure[ch];
 			// Example: est1 = 100 at 10 Hz gives est4 = 30 and est = 10 + 70 + 30 = 110. The timer
 			// adds 1 every 500 ms and is capped at Maximum, which drops the fraction.
-			float est4 = (float)(est1 * 3 / measure.get_Frequency(ch));
+			float est4 = est1 * 3 / measure.get_Frequency(ch);
 			float est = (float)(est1 * .1 + 70 + est4); //node wait measurements
 			measureProgress.Maximum = (int)est;
 			stopCheckTimer.Enabled = true;

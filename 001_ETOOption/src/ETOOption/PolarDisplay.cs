@@ -291,8 +291,8 @@ namespace ETOOption
 			{
 				// Angle 0 points right. Screen y grows downward, so positive Theta turns
 				// clockwise.
-				float r = indicators[i].Radius * (float)innerRadius;
-				float theta = (float)(indicators[i].Theta);
+				float r = indicators[i].Radius * innerRadius;
+				float theta = indicators[i].Theta;
 				float indicatorX = (float)(r * Math.Cos(theta) + x_mid);
 				float indicatorY = (float)(r * Math.Sin(theta) + y_mid);
 				Color indicatorColor = indicators[i].IndicatorColor;

@@ -284,7 +284,7 @@ namespace ETOOption
             if (measuringDisplayed == true)
             {
                 Font drawFont = new Font("Arial", 16);
-                g.DrawString("MEASURING", drawFont, Brushes.Red, (float)0, (float)((float)this.height * 0.5 - 11));
+                g.DrawString("MEASURING", drawFont, Brushes.Red, 0, (float)(this.height * 0.5 - 11));
                 drawFont.Dispose();
             }
 
@@ -331,8 +331,8 @@ namespace ETOOption
                 int y = points[quadrantProgress].Y;
                 int x1 = points[quadrantProgress + 1].X;
                 int y1 = points[quadrantProgress + 1].Y;
-                int xMove = (int)Math.Round(quadrantFractionProgress * ((float)(x1 - x)) + ((float)x));
-                int yMove = (int)Math.Round(quadrantFractionProgress * ((float)(y1 - y)) + ((float)y));
+                int xMove = (int)Math.Round(quadrantFractionProgress * (x1 - x) + x);
+                int yMove = (int)Math.Round(quadrantFractionProgress * (y1 - y) + y);
                 int i;
                 // Earlier segments are drawn from startquad on, so when quadrantProgress is not
                 // above startquad no earlier segment is drawn.
