@@ -136,11 +136,10 @@ namespace ETOOption
                 VerifyFileStructure();
 
                 // Create child dialogs
-                ACTMainForm newActConsoleDlg = new ACTMainForm();
-                this.actConsoleDlg = newActConsoleDlg;
+                this.actConsoleDlg = new ACTMainForm();
                 // Parents the console to the host main window, so gHW must be assigned before this
                 // call.
-                this.StartForm(newActConsoleDlg);
+                this.StartForm(actConsoleDlg);
 
                 if (ETOOptionInterface.IsMpms3)
                 {
@@ -153,16 +152,15 @@ namespace ETOOption
                 IniFile initFile = new IniFile(ETOOptionInterface.baseDirectory + "\\Electrical Transport\\System\\" + "ETO.ini");
                 eventLogger.DebugMessagesOn = initFile.GetValue("Config", "DebugMessagesOn", false);
 
-                eventLogger.LogEvent(1u, "----------------------------------------");
-                eventLogger.LogEvent(1u, "Electrical Transport Option Startup");
+                eventLogger.LogEvent((uint)LoggingSeverity.Status, "----------------------------------------");
+                eventLogger.LogEvent((uint)LoggingSeverity.Status, "Electrical Transport Option Startup");
 
                 Version versionInfo = Assembly.GetExecutingAssembly().GetName().Version;
                 object[] args = new object[] { versionInfo.Major, versionInfo.Minor, versionInfo.Build, versionInfo.Revision };
-                eventLogger.LogEvent(1u, String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args));
+                eventLogger.LogEvent((uint)LoggingSeverity.Status, String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args));
 
-                ACT_HWBase hw = Module1.CreateACT_HW();
-                actHW = hw;
-                hw.StartSystemOperation();
+                actHW = Module1.CreateACT_HW();
+                actHW.StartSystemOperation();
 
                 this.actConsoleDlg.ConnectToDataSource();
 
@@ -239,9 +237,8 @@ namespace ETOOption
         {
             // Wraps the host main window in a NativeWindow so the form is shown as owned by the
             // host. Both objects are queued so KillForms can release and close them later.
-            IntPtr wndhandle = (IntPtr)(gHW);
             NativeWindow newWindow = new System.Windows.Forms.NativeWindow();
-            newWindow.AssignHandle(wndhandle);
+            newWindow.AssignHandle((IntPtr)gHW);
             form.Show(newWindow);
             windows.Enqueue(newWindow);
             forms.Enqueue(form);
@@ -257,7 +254,7 @@ namespace ETOOption
         /// </summary>
         public void GrabberCallback()
         {
-            eventLogger.LogEvent(4u, "Grabber Callback request");
+            eventLogger.LogEvent((uint)LoggingSeverity.Debug, "Grabber Callback request");
 
             if (!autoRanging)
             {
@@ -295,8 +292,7 @@ namespace ETOOption
             {
                 if (sampleDlg == null)
                 {
-                    SampleConfigurationDlg newDlg = new SampleConfigurationDlg();
-                    sampleDlg = newDlg;
+                    sampleDlg = new SampleConfigurationDlg();
                     StartForm(sampleDlg);
                 }
                 return sampleDlg;
@@ -309,8 +305,7 @@ namespace ETOOption
             {
                 if (installDlg == null)
                 {
-                    SampleInstallationWizard newDlg = new SampleInstallationWizard();
-                    installDlg = newDlg;
+                    installDlg = new SampleInstallationWizard();
                     StartForm(installDlg);
                 }
                 return installDlg;
@@ -370,8 +365,7 @@ namespace ETOOption
             {
                 if (simpleResDlg == null)
                 {
-                    SimpleResistanceDialog newDlg = new SimpleResistanceDialog();
-                    simpleResDlg = newDlg;
+                    simpleResDlg = new SimpleResistanceDialog();
                     simpleResDlg.Visible = false;
                     StartForm(simpleResDlg);
                 }
@@ -385,8 +379,7 @@ namespace ETOOption
             {
                 if (dvdiDlg == null)
                 {
-                    DVDIDialog newDlg = new DVDIDialog();
-                    dvdiDlg = newDlg;
+                    dvdiDlg = new DVDIDialog();
                     dvdiDlg.Visible = false;
                     StartForm(dvdiDlg);
                 }
@@ -400,8 +393,7 @@ namespace ETOOption
             {
                 if (ivDlg == null)
                 {
-                    IVDialog newDlg = new IVDialog();
-                    ivDlg = newDlg;
+                    ivDlg = new IVDialog();
                     ivDlg.Visible = false;
                     StartForm(ivDlg);
                 }
@@ -415,8 +407,7 @@ namespace ETOOption
             {
                 if (aboutDlg == null)
                 {
-                    AboutDialog newDlg = new AboutDialog();
-                    aboutDlg = newDlg;
+                    aboutDlg = new AboutDialog();
                     // Reads actHW, so this getter needs Startup to have created the hardware
                     // object.
                     aboutDlg.SetACTSerial(actHW.serialNo);
@@ -433,8 +424,7 @@ namespace ETOOption
             {
                 if (statCalcDlg == null)
                 {
-                    StatusCalculator newDlg = new StatusCalculator();
-                    statCalcDlg = newDlg;
+                    statCalcDlg = new StatusCalculator();
                     statCalcDlg.Visible = false;
                     StartForm(statCalcDlg);
                 }
@@ -608,15 +598,15 @@ namespace ETOOption
         /// </summary>
         private void KillForms()
         {
-            foreach (NativeWindow newWindow in windows)
+            foreach (NativeWindow window in windows)
             {
-                newWindow.ReleaseHandle();
+                window.ReleaseHandle();
             }
             windows.Clear();
 
-            foreach (ETOBaseForm newForm in forms)
+            foreach (ETOBaseForm form in forms)
             {
-                newForm.Close();
+                form.Close();
             }
             forms.Clear();
             windows.Clear();
@@ -629,26 +619,26 @@ namespace ETOOption
         /// </summary>
         private void VerifyFileStructure()
         {
-            string datafile_dir0 = ETOOptionInterface.baseDirectory + "\\Electrical Transport";
-            if (!Directory.Exists(datafile_dir0)) 
-                Directory.CreateDirectory(datafile_dir0);
+            string optionFolder = ETOOptionInterface.baseDirectory + "\\Electrical Transport";
+            if (!Directory.Exists(optionFolder)) 
+                Directory.CreateDirectory(optionFolder);
 
-            string datafile_dir1 = datafile_dir0 + "\\" + "System";
-            if (!Directory.Exists(datafile_dir1)) 
-                Directory.CreateDirectory(datafile_dir1);
+            string systemFolder = optionFolder + "\\" + "System";
+            if (!Directory.Exists(systemFolder)) 
+                Directory.CreateDirectory(systemFolder);
 
-            string datafile_dir4 = datafile_dir0 + "\\" + "Log Files";
-            if (!Directory.Exists(datafile_dir4)) 
-                Directory.CreateDirectory(datafile_dir4);
+            string logFolder = optionFolder + "\\" + "Log Files";
+            if (!Directory.Exists(logFolder)) 
+                Directory.CreateDirectory(logFolder);
 
 
-            string datafile_dir5 = ETOOptionInterface.baseDirectory + "\\Data";
-            if (!Directory.Exists(datafile_dir5))
-                Directory.CreateDirectory(datafile_dir5);
+            string dataFolder = ETOOptionInterface.baseDirectory + "\\Data";
+            if (!Directory.Exists(dataFolder))
+                Directory.CreateDirectory(dataFolder);
 
-            string datafile_dir6 = datafile_dir5 + "\\" + "ETO";
-            if (!Directory.Exists(datafile_dir6))
-                Directory.CreateDirectory(datafile_dir6);
+            string etoDataFolder = dataFolder + "\\" + "ETO";
+            if (!Directory.Exists(etoDataFolder))
+                Directory.CreateDirectory(etoDataFolder);
             
 
         }
@@ -657,8 +647,7 @@ namespace ETOOption
         {
             Version versionInfo = Assembly.GetExecutingAssembly().GetName().Version;
             object[] args = new object[] { versionInfo.Major, versionInfo.Minor, versionInfo.Build, versionInfo.Revision };
-            String version = String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args);
-            return version;
+            return String.Format("Release {0:D}.{1:D}.{2:D} Build {3:D}", args);
         }
 
 

@@ -167,12 +167,11 @@ namespace ETOOption
         /// <param name="ch"></param>
         public void BindChannel(int ch)
         {
-            IVParams localMeasure = measure;
-            if (!(localMeasure == null))
+            if (measure != null)
             {
                 // Set first, so the get_*(ch) calls and later SetWaveform calls refer to this
                 // channel.
-                localMeasure.ChannelSelect = ch;
+                measure.ChannelSelect = ch;
                 // Existing bindings must be removed first. Adding a second binding for the same
                 // control property throws. A channel other than 0 or 1 leaves these controls
                 // unbound.
@@ -212,27 +211,25 @@ namespace ETOOption
                 // which is "1.3 mV".
                 int base2 = measure.get_PreampConfig(ch) >= 3 ? 5 : 0;
                 int index = measure.get_ModuleGain(ch) + measure.get_PGAGain(ch) * 2 + base2;
-                int cur = index;
                 // The index must fall inside the list gainBox holds now. There are eleven entries
                 // for 4-wire and six for 2-wire, so the stored settings must match the loaded
                 // wiring list.
-                gainBox.SelectedIndex = cur;
-                object txtGain = gainBox.Items[index];
-                gainBox.Text = txtGain.ToString();
+                gainBox.SelectedIndex = index;
+                gainBox.Text = gainBox.Items[index].ToString();
                 // Codes 0–3 are the same values the waveform radio handlers pass to SetWaveform.
                 // Any other code leaves the current radio choice as it is.
                 switch (measure.get_Waveform(ch))
                 {
-                    case 0:
+                    case (int)IVWaveform.kTriangle:
                         rbTriangle.Checked = true;
                         break;
-                    case 1:
+                    case (int)IVWaveform.kInvertedTriangle:
                         rbInvertedTriangle.Checked = true;
                         break;
-                    case 2:
+                    case (int)IVWaveform.kCarrot:
                         rbCarrot.Checked = true;
                         break;
-                    case 3:
+                    case (int)IVWaveform.kInvertedCarrot:
                         rbInvertedCarrot.Checked = true;
                         break;
                     default:
@@ -243,24 +240,23 @@ namespace ETOOption
                 string freq = String.Format("{0:F}",Math.Truncate(measure.get_Frequency(ch) * 10.0) / 10.0);
                 if (cbFreq.Items.Count != 0)
                 {
-                    int id = 0;
                     // freqlist[i] corresponds to cbFreq item i because GetFreqRange adds both in
                     // the same order. A match within 1E-05 selects that item.
-                    int count = checked(cbFreq.Items.Count - 1);
-                    int num3 = id;
+                    int last = checked(cbFreq.Items.Count - 1);
+                    int i = 0;
                     while (true)
                     {
-                        if (num3 > count)
+                        if (i > last)
                         {
                             break;
                         }
-                        double item = freqlist[num3];
-                        if (Math.Abs(item - measure.get_Frequency(ch)) < 1E-05)
+                        double frequency = freqlist[i];
+                        if (Math.Abs(frequency - measure.get_Frequency(ch)) < 1E-05)
                         {
-                            cbFreq.SelectedIndex = num3;
+                            cbFreq.SelectedIndex = i;
                             break;
                         }
-                        checked { num3++; }
+                        checked { i++; }
                     }
                 }
                 cbFreq.Text = freq;
@@ -294,10 +290,10 @@ namespace ETOOption
 
         private void ReleaseComponents()
         {
-            System.ComponentModel.Container containerCopy1 = components;
-            if (containerCopy1 != null)
+            System.ComponentModel.Container container = components;
+            if (container != null)
             {
-                containerCopy1.Dispose();
+                container.Dispose();
             }
         }
         #endregion
@@ -306,7 +302,6 @@ namespace ETOOption
 
         protected void AcceptCommand()
         {
-            int ch = measure.ChannelSelect;
             // The data-logging choices stay in qdlg until OK here copies them into measure.
             measure.MapFile = qdlg.MapFilePath;
             measure.DataMask = qdlg.DataMask;
@@ -383,24 +378,22 @@ namespace ETOOption
         protected void GetFreqRange() 
         {
             // Frequencies are read for whichever sample radio button is checked.
-            int id = rbSample2Select.Checked ? 1 : 0;
+            int ch = rbSample2Select.Checked ? 1 : 0;
             checked
             {
                 cbFreq.Items.Clear();
                 int stringLength = 0;
-                int id2 = 0;
-                if (ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id).Length > 0)
+                if (ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch).Length > 0)
                 {
-                    int id3 = 0;
-                    int num2 = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id).Length - 1;
-                    int num3 = id3;
+                    int last = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch).Length - 1;
+                    int i = 0;
                     while (true)
                     {
-                        if (num3 > num2)
+                        if (i > last)
                         {
                             break;
                         }
-                        float freq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id)[id2];
+                        float freq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch)[i];
                         freqlist.Add(freq);
                         // The display text is cut to one decimal. For example, 12.37 is shown as
                         // "12.3", while freqlist keeps the full value.
@@ -409,21 +402,17 @@ namespace ETOOption
                         {
                             stringLength = frstr.Length;
                         }
-                        int num4 = cbFreq.Items.Add(frstr);
-                        id2++;
-                        num3++;
+                        cbFreq.Items.Add(frstr);
+                        i++;
                     }
                 }
                 // The first permitted frequency is shown as the default.
-                float defFreq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(id)[0];
-                string defstr = Convert.ToString((float)(Math.Truncate(defFreq * 10.0) / 10.0));
-
-                cbFreq.Text = defstr;
+                float defFreq = ACTApplication.Instance().ACTHW.get_PermittedIVFrequencies(ch)[0];
+                cbFreq.Text = Convert.ToString((float)(Math.Truncate(defFreq * 10.0) / 10.0));
                 // This allows about 10 px per character plus 4, and never less than the box width.
                 // For example, a longest entry of 6 characters gives 64 px against a box 48 px
                 // wide.
-                int dropWidth = System.Math.Max(stringLength * 10 + 4, cbFreq.Size.Width);
-                cbFreq.DropDownWidth = dropWidth;
+                cbFreq.DropDownWidth = System.Math.Max(stringLength * 10 + 4, cbFreq.Size.Width);
             }
         }
 
@@ -950,8 +939,7 @@ namespace ETOOption
 
         private void dataLoggingButton_Click(object sender, System.EventArgs e)
         {
-            DialogResult dr = qdlg.ShowDialog();
-            if (dr == DialogResult.OK)
+            if (qdlg.ShowDialog() == DialogResult.OK)
             {
                 SetMeasureMapfilePath(qdlg.MapFilePath, qdlg.DataMask);
             }
@@ -1032,7 +1020,7 @@ namespace ETOOption
         {
             if (!stopUpdates)
             {
-                SetWaveform(0);
+                SetWaveform((int)IVWaveform.kTriangle);
             }
         }
 
@@ -1043,7 +1031,7 @@ namespace ETOOption
         {
             if (!stopUpdates)
             {
-                SetWaveform(1);
+                SetWaveform((int)IVWaveform.kInvertedTriangle);
             }
         }
 
@@ -1054,7 +1042,7 @@ namespace ETOOption
         {
             if (!stopUpdates)
             {
-                SetWaveform(2);
+                SetWaveform((int)IVWaveform.kCarrot);
             }
         }
 
@@ -1065,7 +1053,7 @@ namespace ETOOption
         {
             if (!this.stopUpdates)
             {
-                SetWaveform(3);
+                SetWaveform((int)IVWaveform.kInvertedCarrot);
             }
         }
         // end Radio button handlers

@@ -98,13 +98,13 @@ namespace ETOOption
             startquad = start;
             endquad = end;
             Size size = this.ClientRectangle.Size;
-            // wid1 uses the same formula as segWidth. With a width of 205, wid1 = (205 - 9) / 6 =
+            // segmentWidth uses the formula of segWidth. With a width of 205, it is (205 - 9) / 6 =
             // 32, so quadrants 0 and 4 put the sliders at 4 and 130. The start slider lands on the
             // vertex x (segWidth * i + 4), the end slider 2 px left of it, the same offsets the
             // mouse-up snap uses.
-            int wid1 = (size.Width - 9) / 6;
-            startSliderPosition = wid1 * start + 4;
-            endSliderPosition = wid1 * end + 2;
+            int segmentWidth = (size.Width - 9) / 6;
+            startSliderPosition = segmentWidth * start + 4;
+            endSliderPosition = segmentWidth * end + 2;
             Invalidate();
         }
 
@@ -209,15 +209,13 @@ namespace ETOOption
             // overlap.
             if ((y <= this.centerY + 8) && (y >= this.centerY - 8))
             {
-                int num = this.startSliderPosition;
-                if ((x <= num + 4) && (x >= num - 8))
+                if ((x <= this.startSliderPosition + 4) && (x >= this.startSliderPosition - 8))
                 {
                     result = 1;
                 }
                 else
                 {
-                    int num2 = this.endSliderPosition;
-                    if ((x >= num2 - 4) && (x <= num2 + 8))
+                    if ((x >= this.endSliderPosition - 4) && (x <= this.endSliderPosition + 8))
                     {
                         result = 2;
                     }
@@ -286,7 +284,7 @@ namespace ETOOption
             if (measuringDisplayed == true)
             {
                 Font drawFont = new Font("Arial", 16);
-                g.DrawString("MEASURING", drawFont, Brushes.Red, (float)0, (float)((float)this.height * 0.5 - 11));
+                g.DrawString("MEASURING", drawFont, Brushes.Red, 0, (float)(this.height * 0.5 - 11));
                 drawFont.Dispose();
             }
 
@@ -297,13 +295,8 @@ namespace ETOOption
                 // at x = 1 and x = width.
                 int l = this.height - 5;
                 g.DrawLine(blackEdge, 1, l, width, l);
-                {
-                    int l2 = this.height;
-                    g.DrawLine(blackEdge, 1, l2 - 3, 1, l2 - 7);
-                    int l1 = this.height;
-                    int l3 = this.width;
-                    g.DrawLine(blackEdge, l3, l1 - 3, l3, l1 - 7);
-                }
+                g.DrawLine(blackEdge, 1, this.height - 3, 1, this.height - 7);
+                g.DrawLine(blackEdge, this.width, this.height - 3, this.width, this.height - 7);
                 // The start grip is drawn to the left of its position and the end grip to the
                 // right, each with a grey line up to the top marking the exact position.
                 g.FillRectangle(Brushes.Aquamarine, startSliderPosition - 4, centerY - 4, 4, 8);
@@ -316,8 +309,8 @@ namespace ETOOption
                 pno[2].X = startSliderPosition;
                 pno[2].Y = centerY - 4;
                 g.FillPolygon(Brushes.Black, pno);
-                int lUnnamed1 = startSliderPosition - 2;
-                g.DrawLine(greyEdge, lUnnamed1, centerY - 6, lUnnamed1, 0);
+                int startMarkX = startSliderPosition - 2;
+                g.DrawLine(greyEdge, startMarkX, centerY - 6, startMarkX, 0);
 
                 g.FillRectangle(Brushes.Aquamarine, endSliderPosition, centerY - 4, 4, 8);
                 g.DrawRectangle(blackEdge, endSliderPosition, centerY - 4, 4, 8);
@@ -325,8 +318,8 @@ namespace ETOOption
                 pno[1].X = endSliderPosition + 2;
                 pno[2].X = endSliderPosition;
                 g.FillPolygon(Brushes.Black, pno);
-                int lUnnamed2 = endSliderPosition + 2;
-                g.DrawLine(greyEdge, lUnnamed2, centerY - 6, lUnnamed2, 0);
+                int endMarkX = endSliderPosition + 2;
+                g.DrawLine(greyEdge, endMarkX, centerY - 6, endMarkX, 0);
             }
             // If measurement progress in progress, draw that
             if (progressDisplayed == true)
@@ -338,8 +331,8 @@ namespace ETOOption
                 int y = points[quadrantProgress].Y;
                 int x1 = points[quadrantProgress + 1].X;
                 int y1 = points[quadrantProgress + 1].Y;
-                int xMove = (int)Math.Round(quadrantFractionProgress * ((float)(x1 - x)) + ((float)x));
-                int yMove = (int)Math.Round(quadrantFractionProgress * ((float)(y1 - y)) + ((float)y));
+                int xMove = (int)Math.Round(quadrantFractionProgress * (x1 - x) + x);
+                int yMove = (int)Math.Round(quadrantFractionProgress * (y1 - y) + y);
                 int i;
                 // Earlier segments are drawn from startquad on, so when quadrantProgress is not
                 // above startquad no earlier segment is drawn.
@@ -463,17 +456,17 @@ namespace ETOOption
                         // Are we over the max limit?
                         if (((this.endSliderPosition - this.startSliderPosition) > (this.segWidth * 4)))
                         {
-                            int num1 = this.endSliderPosition - (this.segWidth * 4);
-                            this.startSliderPosition = num1;
-                            this.startquad = this.GetQuadrant(num1);
+                            int newStart = this.endSliderPosition - (this.segWidth * 4);
+                            this.startSliderPosition = newStart;
+                            this.startquad = this.GetQuadrant(newStart);
                             this.endquad = this.GetQuadrant(this.endSliderPosition - 1);
                         }
                         // Are we under the min limit?
                         else if ((this.endSliderPosition - this.startSliderPosition) < this.segWidth)
                         {
-                            int num1 = this.endSliderPosition - this.segWidth;
-                            this.startSliderPosition = num1;
-                            this.startquad = this.GetQuadrant(num1);
+                            int newStart = this.endSliderPosition - this.segWidth;
+                            this.startSliderPosition = newStart;
+                            this.startquad = this.GetQuadrant(newStart);
                             this.endquad = this.GetQuadrant(this.endSliderPosition - 1);
 
                         }
@@ -527,8 +520,7 @@ namespace ETOOption
         {
             Size size = this.ClientRectangle.Size;
             width = size.Width;
-            Size size1 = this.ClientRectangle.Size;
-            int height = size1.Height;
+            int height = size.Height;
             this.height = height;
             // Example: a client size of 205 by 107 gives segWidth 32, segHeight 44 and centerY
             // 102.
@@ -537,9 +529,9 @@ namespace ETOOption
             this.centerY = height - 5;
         }
         [HandleProcessCorruptedStateExceptions]
-        protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+        protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-            if (A_0)
+            if (disposing)
             {
                 // The timers belong to components, so they are released here; the finally makes
                 // base.Dispose run even if disposing the components throws.
