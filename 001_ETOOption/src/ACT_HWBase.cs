@@ -72,17 +72,17 @@ public abstract class ACT_HWBase : IDisposable
 			this.permittedIVFreqVals[0] = new float[] { 0f };
 			this.permittedIVFreqVals[1] = new float[] { 0f };
 			defaultFrequency = new float[2];
-			// Each ae is created here so that ReadIniFile can assign min and max on existing
+			// Each MinMaxRange is created here so that ReadIniFile can assign min and max on existing
 			// entries.
-			acAmpRange = new ae[2];
-			acAmpRange[0] = new ae();
-			acAmpRange[1] = new ae();
-			dcAmpRange = new ae[2];
-			dcAmpRange[0] = new ae();
-			dcAmpRange[1] = new ae();
-			avgTimeRange = new ae[2];
-			avgTimeRange[0] = new ae();
-			avgTimeRange[1] = new ae();
+			acAmpRange = new MinMaxRange[2];
+			acAmpRange[0] = new MinMaxRange();
+			acAmpRange[1] = new MinMaxRange();
+			dcAmpRange = new MinMaxRange[2];
+			dcAmpRange[0] = new MinMaxRange();
+			dcAmpRange[1] = new MinMaxRange();
+			avgTimeRange = new MinMaxRange[2];
+			avgTimeRange[0] = new MinMaxRange();
+			avgTimeRange[1] = new MinMaxRange();
 			// m_NodeID is static, so constructing any instance resets the node id shared by every
 			// instance to 16.
 			m_NodeID = 16;
@@ -508,15 +508,16 @@ public abstract class ACT_HWBase : IDisposable
 		}
 
 		/// <summary>
-		/// An out-of-range index returns a new, separate ae, so changes made to it are not stored.
+		/// An out-of-range index returns a new, separate MinMaxRange, so changes made to it are not
+		/// stored.
 		/// </summary>
-		public ae get_ACAmplitudeRange(int idx)
+		public MinMaxRange get_ACAmplitudeRange(int idx)
 		{
 			if ((uint)idx <= 1u)
 			{
 				return this.acAmpRange[idx];
 			}
-			return new ae();
+			return new MinMaxRange();
 		}
 
 		public float get_ACAmplitudeMin(int idx)
@@ -537,13 +538,13 @@ public abstract class ACT_HWBase : IDisposable
 			return 0f;
 		}
 
-		public ae get_DCAmplitudeRange(int idx)
+		public MinMaxRange get_DCAmplitudeRange(int idx)
 		{
 			if ((uint)idx <= 1u)
 			{
 				return this.dcAmpRange[idx];
 			}
-			return new ae();
+			return new MinMaxRange();
 		}
 
 		public float get_DCAmplitudeMin(int idx)
@@ -564,13 +565,13 @@ public abstract class ACT_HWBase : IDisposable
 			return 0f;
 		}
 
-		public ae get_AvgTimeRange(int idx)
+		public MinMaxRange get_AvgTimeRange(int idx)
 		{
 			if ((uint)idx <= 1u)
 			{
 				return this.avgTimeRange[idx];
 			}
-			return new ae();
+			return new MinMaxRange();
 		}
 
 		public float get_AvgTimeMin(int idx)
@@ -879,11 +880,11 @@ public abstract class ACT_HWBase : IDisposable
 
 		protected bool waveformDataReceived;
 
-		protected ae[] avgTimeRange;
+		protected MinMaxRange[] avgTimeRange;
 
-		protected ae[] acAmpRange;
+		protected MinMaxRange[] acAmpRange;
 
-		protected ae[] dcAmpRange;
+		protected MinMaxRange[] dcAmpRange;
 
 		protected float[] defaultFrequency;
 }

@@ -3,7 +3,7 @@ using ETOOption;
 /// <summary>
 /// Minimum and maximum of one permitted setting range; ACT_HWBase assigns the fields in place.
 /// </summary>
-public class ae
+public class MinMaxRange
 {
     public float min;
     public float max;

@@ -338,7 +338,7 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool ValidateACAmp(int ch, float amp)
         {
-            ae aCAmplitudeRange = ACTApplication.Instance().ACTHW.get_ACAmplitudeRange(ch);
+            MinMaxRange aCAmplitudeRange = ACTApplication.Instance().ACTHW.get_ACAmplitudeRange(ch);
             bool flag = true;
             if (aCAmplitudeRange != null)
             {
@@ -369,7 +369,7 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool ValidateAvgTime(int ch, float amp)
         {
-            ae aCAmplitudeRange = ACTApplication.Instance().ACTHW.get_AvgTimeRange(ch);
+            MinMaxRange aCAmplitudeRange = ACTApplication.Instance().ACTHW.get_AvgTimeRange(ch);
             bool flag = true;
             if (aCAmplitudeRange != null)
             {
