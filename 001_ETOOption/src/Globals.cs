@@ -180,7 +180,7 @@ namespace ElectricalTransport
     }
 }
 
-namespace c
+namespace vc.cppcli.runtime
 {
     /// <summary>
     /// Failure while loading or unloading the module.

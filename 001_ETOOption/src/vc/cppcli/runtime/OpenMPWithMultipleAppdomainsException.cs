@@ -6,7 +6,7 @@ using System.Runtime.Serialization;
 using System.IO.Compression;
 
 
-namespace c
+namespace vc.cppcli.runtime
 {
 	/// <summary>
 	/// It is serializable and has the protected constructor, so it can cross an app domain

@@ -6,7 +6,7 @@ using System.Runtime.Serialization;
 using System.IO.Compression;
 
 
-namespace c
+namespace vc.cppcli.runtime
 {
 	/// <summary>
 	/// Carries two failures: InnerException holds the primary exception, and NestedException holds

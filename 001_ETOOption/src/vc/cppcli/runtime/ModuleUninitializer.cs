@@ -7,7 +7,7 @@ using System.Security;
 using System.Threading;
 
 
-namespace c
+namespace vc.cppcli.runtime
 {
 	/// <summary>
 	/// A singleton stack of cleanup handlers that run when the app domain unloads or the process
