@@ -35,7 +35,7 @@ public abstract class ACT_HWBase : IDisposable
 		/// <summary>
 		/// Empty here; subclasses override it to release hardware resources.
 		/// </summary>
-		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
 		{
 		}
 

@@ -670,9 +670,9 @@ public partial class QdCan : IDisposable
     /// Both paths run the same cleanup.
     /// </summary>
     [HandleProcessCorruptedStateExceptions]
-    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
     {
-        if (A_0)
+        if (disposing)
         {
             ClearEmergenciesAndPdos();
         }

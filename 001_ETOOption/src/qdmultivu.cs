@@ -52,7 +52,7 @@ public partial class QdMultiVu : IDisposable
     /// Calls ReleaseComObject until the count reaches zero, so every reference this wrapper holds
     /// on the host object is dropped at once, then clears both fields.
     /// </summary>
-    void tr ()
+    void ReleaseManaged()
     {
       while (objVersaLab != null && Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
@@ -67,7 +67,7 @@ public partial class QdMultiVu : IDisposable
     {
       return (objVersaLab == null ? 0 : 1) != 0;
     }
-    void ts ()
+    void ReleaseUnmanaged()
     {
       while (objVersaLab != null && Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
@@ -471,15 +471,15 @@ public partial class QdMultiVu : IDisposable
     /// Both disposal paths release the COM object in the same way.
     /// </summary>
     [HandleProcessCorruptedStateExceptions]
-    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
 	    {
-	        if (A_0)
+	        if (disposing)
 	        {
-	            tr();
+	            ReleaseManaged();
 	        }
 	        else
 	        {
-	            ts();
+	            ReleaseUnmanaged();
 	        }
 	    }
 
