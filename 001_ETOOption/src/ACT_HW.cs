@@ -437,11 +437,10 @@ internal partial class ACT_HW : ACT_HWBase
         string messageString = string.Format("Setting ETO measure mode to {0:D}.", mode);
         raise_LogMessageItem((uint)LoggingSeverity.Debug, messageString);
 
-        int intMode = (int)mode;
         // This is mode modulo 3, and it is the value written to the module. For example, mode 4
         // sends 1 and mode 2 sends 2. Only the caller's original mode is kept in
         // m_currentMeasurementMode.
-        int cookedMode = intMode - ((intMode / 3) * 3);
+        int cookedMode = mode - ((mode / 3) * 3);
 
         retryCount = 1;
         do

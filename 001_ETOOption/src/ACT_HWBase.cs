@@ -123,13 +123,10 @@ public abstract class ACT_HWBase : IDisposable
 		/// </summary>
 		public void Ch1ReadyCallback(ref TxPDO_Type pdo_data)
 		{
-			bool flag = true;
-			bool flag2 = this.bypassPDO != flag;
-			if (flag2)
+			if (!this.bypassPDO)
 			{
 				this.raise_OnInternalTypedReady(0U);
-				bool flag4 = !this.bypassingDataRead;
-				if (flag4)
+				if (!this.bypassingDataRead)
 				{
 					this.raise_OnTypedReady(0U);
 				}
@@ -141,13 +138,10 @@ public abstract class ACT_HWBase : IDisposable
 		/// </summary>
 		public void Ch2ReadyCallback(ref TxPDO_Type pdo_data)
 		{
-			bool flag = true;
-			bool flag2 = this.bypassPDO != flag;
-			if (flag2)
+			if (!this.bypassPDO)
 			{
 				this.raise_OnInternalTypedReady(1U);
-				bool flag4 = !this.bypassingDataRead;
-				if (flag4)
+				if (!this.bypassingDataRead)
 				{
 					this.raise_OnTypedReady(1U);
 				}
@@ -170,8 +164,7 @@ public abstract class ACT_HWBase : IDisposable
 		public void GetCh1Data()
 		{
 			this.raise_OnInternalTypedReady(0U);
-			bool flag2 = !this.bypassingDataRead;
-			if (flag2)
+			if (!this.bypassingDataRead)
 			{
 				this.raise_OnTypedReady(0U);
 			}
@@ -180,8 +173,7 @@ public abstract class ACT_HWBase : IDisposable
 		public void GetCh2Data()
 		{
 			this.raise_OnInternalTypedReady(1U);
-			bool flag2 = !this.bypassingDataRead;
-			if (flag2)
+			if (!this.bypassingDataRead)
 			{
 				this.raise_OnTypedReady(1U);
 			}

@@ -76,8 +76,6 @@ partial class DVDIMeasure : MeasureBase
 
         int usedRange = 0;
 
-        byte y;
-
         // In wire setup 1 the AC amplitude is sent ×10 (0.5 becomes 5) and the range is forced to
         // 6 only while the base parameters are written. It is restored below.
         if (dvdiParams.get_WireSetup(ch) == 1)
@@ -138,18 +136,7 @@ partial class DVDIMeasure : MeasureBase
             if (success == true)
             {
                 // HiZ drive is off for wire setup 1 and on for every other setup.
-                if ((1 - dvdiParams.get_WireSetup(ch)) == 0)
-                {
-                    y = 0;
-                }
-                else
-                {
-                    y = 1;
-                }
-
-                byte HiZEnabled = y;
-
-                base.actHW.SetCurrentDriveHiZEnabled(ch, HiZEnabled == 0 ? false : true);
+                base.actHW.SetCurrentDriveHiZEnabled(ch, dvdiParams.get_WireSetup(ch) != 1);
             }
         }
 

@@ -58,7 +58,6 @@ internal partial class IVMeasure : MeasureBase
         float value = this.ivParams.get_Amplitude(ch);
 
 
-        byte num;
         int rangeBackup = 0;
         // With wire setup 1 the range is forced to 6 only while the base parameters are sent. The
         // saved range is put back at the end, even when a hardware step failed.
@@ -74,14 +73,7 @@ internal partial class IVMeasure : MeasureBase
             if (flag)
             {
                 // Hi-Z drive is enabled exactly when drive feedback is not disabled.
-                if (!this.ivParams.get_DisableDriveFeedback(ch))
-                {
-                    num = 1;
-                }
-                else {
-                    num = 0;
-                }
-                flag = this.actHW.SetCurrentDriveHiZEnabled(ch, (byte)num != 0);
+                flag = this.actHW.SetCurrentDriveHiZEnabled(ch, !this.ivParams.get_DisableDriveFeedback(ch));
                 if (flag)
                 {
                     // Low-Z correction is turned on only for disabled feedback with wire setup 0.
@@ -195,7 +187,6 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public void StartMeasure(int ch)
     {
-        bool blah = true;
         MeasurementHandler.Instance.MeasureRunning = true;
         if (this.isSequenceCommand)
         {
@@ -227,7 +218,7 @@ internal partial class IVMeasure : MeasureBase
             int num9 = (int)((this.ivParams[num] + 1500) * 60 + num7);
             // Non-PDO hardware instead polls once after 1000N/f + 500 ms, for example 10500 ms for
             // N = 10 and f = 1.
-            if (this.actHW.IsNonPDO() == blah)
+            if (this.actHW.IsNonPDO())
             {
                 double num2 = (double)this.ivParams[num];
                 num9 = (int)(num2 / (double)this.ivParams.get_Frequency(num) * 1000.0 + 500.0);
@@ -240,7 +231,7 @@ internal partial class IVMeasure : MeasureBase
             // On PDO hardware the wait is a pure timeout, which MeasureReadyCallback cancels by
             // setting the event. On non-PDO hardware the same wait triggers the data poll. In both
             // cases the wait fires at most once.
-            if (this.actHW.IsNonPDO() == blah)
+            if (this.actHW.IsNonPDO())
             {
                 state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.PollingProcNonPDO), state, num9, true);
             }
@@ -436,8 +427,6 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     private static void PollingProcNonPDO(object state, bool timedOut)
     {
-        bool blah = true;
-
         if (timedOut)
         {
             System.Threading.RegisteredWaitHandle registeredWaitHandle;
@@ -454,7 +443,7 @@ internal partial class IVMeasure : MeasureBase
             double t1 = (int)((IVTimeoutTaskInfo)state).parent.ivParams[((IVTimeoutTaskInfo)state).channel];
             int waitTime = (int)(t1 / ((IVTimeoutTaskInfo)state).parent.ivParams.get_Frequency(((IVTimeoutTaskInfo)state).channel));
             waitTime = Math.Max(waitTime, 10 );
-            if (((IVTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((IVTimeoutTaskInfo)state).channel, waitTime) == blah)
+            if (((IVTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((IVTimeoutTaskInfo)state).channel, waitTime))
             {
                 // Channel 0 reads channel 1 data and channel 1 reads channel 2 data; any other
                 // value fetches nothing.
@@ -471,7 +460,7 @@ internal partial class IVMeasure : MeasureBase
             {
                 // No abort happens once both channels are already marked idle, for example after a
                 // stop.
-                if (((IVTimeoutTaskInfo)state).parent.measuring[0] == blah || ((IVTimeoutTaskInfo)state).parent.measuring[1] == blah)
+                if (((IVTimeoutTaskInfo)state).parent.measuring[0] || ((IVTimeoutTaskInfo)state).parent.measuring[1])
                 {
                     ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "IV Measure timeout, aborting measurement.");
                     ((IVTimeoutTaskInfo)state).parent.CheckTimeout();
@@ -496,29 +485,14 @@ internal partial class IVMeasure : MeasureBase
     [return:MarshalAs(UnmanagedType.U1)]
     private bool CheckForMeasureCompletion()
     {
-        bool result;
-        bool continueCondition;
-        int flag;
-
-        if (this.actHW.DataReadBypassed == false && this.app.logger.LogItemsRemaining == false)
-        {
-            flag = 1;
-        }
-        else
-        {
-            flag = 0;
-        }
-
-        continueCondition = (byte)flag != 0;
-        if (continueCondition)            
+        bool complete = this.actHW.DataReadBypassed == false && this.app.logger.LogItemsRemaining == false;
+        if (complete)
         {
             isSequenceCommand = false;
             MeasureStatus = MeasureBase.MeasurementStatus.MS_Ready;
             MeasurementHandler.Instance.MeasureRunning = false;
         }
-        result = continueCondition;
-   
-        return result;
+        return complete;
     }
 
     [return: MarshalAs(UnmanagedType.U1)]

@@ -92,8 +92,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				if (flag)
 				{
 					// High-impedance drive is enabled for every wire setup except 1.
-					int num2 = ((resParams.get_WireSetup(ch) != 1) ? 1 : 0);
-					flag = actHW.SetCurrentDriveHiZEnabled(ch, num2 != 0);
+					flag = actHW.SetCurrentDriveHiZEnabled(ch, resParams.get_WireSetup(ch) != 1);
 					if (flag)
 					{
 						flag = actHW.SetLowZCorrectionEnabled(ch, enabled: false);
@@ -256,8 +255,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			string.Format(CultureInfo.InvariantCulture, "Starting resistance measure {0:D}.", resMeasureCount);
 			bool flag2 = true;
 			resMeasureCount++;
-			int num = ((resParams.excitationPersistant[0] || resParams.excitationPersistant[1]) ? 1 : 0);
-			bool flag3 = (byte)num != 0;
+			bool flag3 = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
 			int num2 = 0;
 			bool flag4 = default(bool);
 			do
@@ -468,7 +466,6 @@ internal partial class ResistanceMeasure : MeasureBase
 	{
 		checked
 		{
-			bool bw = true;
 			// Readings for a channel that is not measuring are ignored.
 			if (measuring[(int)channel])
 			{
@@ -495,15 +492,12 @@ internal partial class ResistanceMeasure : MeasureBase
 				{
 					measureNumber[(int)channel]++;
 				}
-				int num2 = ((resParams.excitationPersistant[0] || resParams.excitationPersistant[1]) ? 1 : 0);
-				bool flag = (byte)num2 != 0;
+				bool flag = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
 				// flag2 means both channels have asked to stop. flag3 means a sequence command
 				// while the macro state is 0. Either one takes the teardown branch.
-				int num3 = ((requestStopMeasureCh1 && requestStopMeasureCh2) ? 1 : 0);
-				bool flag2 = (byte)num3 != 0;
+				bool flag2 = requestStopMeasureCh1 && requestStopMeasureCh2;
 				int macroState = app.pMultiVu.GetMacroState();
-				int num4 = ((isSequenceCommand && macroState == 0) ? 1 : 0);
-				bool flag3 = (byte)num4 != 0;
+				bool flag3 = isSequenceCommand && macroState == 0;
 				if (!flag2 && !flag3)
 				{
 					if (measuring[(int)channel])
@@ -545,7 +539,7 @@ internal partial class ResistanceMeasure : MeasureBase
 								app.pMultiVu.SetHoldoffState(0);
 							}
 						}
-						else if (actHW.IsNonPDO() == bw)
+						else if (actHW.IsNonPDO())
 						{
 							// The timeout wait is re-armed after every reading only when
 							// IsNonPDO() returns true.
@@ -685,7 +679,6 @@ internal partial class ResistanceMeasure : MeasureBase
 
 	private static void PollingProcNonPDO(object state, [MarshalAs(UnmanagedType.U1)] bool timedOut)
 	{
-		bool flag = true;
 		if (timedOut)
 		{
 			string text = string.Format(CultureInfo.InvariantCulture, "PollingProcNonPDO() Checking channel {0:D} data...", ((ResistanceTimeoutTaskInfo)state).channel);
@@ -693,7 +686,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			checked
 			{
 				// If data is ready, the channel's data is fetched and no stop is requested.
-				if (((ResistanceTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((ResistanceTimeoutTaskInfo)state).channel, 60) == flag)
+				if (((ResistanceTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((ResistanceTimeoutTaskInfo)state).channel, 60))
 				{
 					if (((ResistanceTimeoutTaskInfo)state).channel == 0)
 					{

@@ -15,8 +15,7 @@ public class TxPDO_Type
   public UInt16 COB_Id;
   public double Timestamp;
   public TxPDO_Type(Byte length) {
-    int lengthInt = (int)length;
-    pdo_data = new byte[lengthInt];
+    pdo_data = new byte[length];
   }
 }
 

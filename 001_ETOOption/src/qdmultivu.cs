@@ -65,7 +65,7 @@ public partial class QdMultiVu : IDisposable
     [return: MarshalAs(UnmanagedType.U1)]
     public bool isValid()
     {
-      return (objVersaLab == null ? 0 : 1) != 0;
+      return objVersaLab != null;
     }
     void ReleaseUnmanaged()
     {
