@@ -296,7 +296,7 @@ public class DataGrabber : IDisposable
                     type = (int)NamedLogItem.ValTypes.s_Val;
                 };
 
-                retriever[(int)index] = item;
+                retriever[index] = item;
                 inBuff[index].type = (sbyte)type;
                 item.Index = index;
                 indexerMap[name] = index;
@@ -330,7 +330,7 @@ public class DataGrabber : IDisposable
         {
             lock (retriever)
             {
-                retriever[(int)idx].Operational = logging;
+                retriever[idx].Operational = logging;
             }
         }
     }
@@ -373,9 +373,9 @@ public class DataGrabber : IDisposable
     {
         bool bRet = false;
 
-        if (nameMap.ContainsKey((int)index))
+        if (nameMap.ContainsKey(index))
         {
-            name = nameMap[(int)index];
+            name = nameMap[index];
             bRet = true;
         }
         return bRet;
@@ -385,9 +385,9 @@ public class DataGrabber : IDisposable
     {
         bool bRet = false;
 
-        if (unitMap.ContainsKey((int)index))
+        if (unitMap.ContainsKey(index))
         {
-            units = unitMap[(int)index];
+            units = unitMap[index];
             bRet = true;
         }
         return bRet;
@@ -483,7 +483,7 @@ public class DataGrabber : IDisposable
             // The period is clamped to a minimum of 100 ms. For example, 50 becomes 100 and 250
             // stays 250.
             if (value > 100)
-                retrievalPeriod = (int)value;
+                retrievalPeriod = value;
             else
                 retrievalPeriod = 100;
         }
@@ -575,7 +575,7 @@ public class DataGrabber : IDisposable
             NamedLogItem[] outBuffLocal = outBuff;
             if (index < outBuffLocal.Length && outBuffLocal != null)
             {
-                NamedLogItem item = outBuffLocal[(int)index];
+                NamedLogItem item = outBuffLocal[index];
                 if (item.type == (sbyte)NamedLogItem.ValTypes.s_Val)
                 {
                     sVal = item.sVal;
@@ -596,11 +596,11 @@ public class DataGrabber : IDisposable
             NamedLogItem[] outBuffLocal = outBuff;
             if (index < outBuffLocal.Length && outBuffLocal != null)
             {
-                NamedLogItem item = outBuffLocal[(int)index];
+                NamedLogItem item = outBuffLocal[index];
                 if (item.type == (sbyte)NamedLogItem.ValTypes.d_Val)
                 {
                     *dVal = item.dVal;
-                    bRet = outBuff[(int)index].goodValue;
+                    bRet = outBuff[index].goodValue;
                 }
                 else bRet = false;
             }
@@ -617,11 +617,11 @@ public class DataGrabber : IDisposable
             NamedLogItem[] outBuffLocal = outBuff;
             if (index < outBuffLocal.Length && outBuffLocal != null)
             {
-                NamedLogItem item = outBuffLocal[(int)index];
+                NamedLogItem item = outBuffLocal[index];
                 if (item.type == (sbyte)NamedLogItem.ValTypes.f_Val)
                 {
                     *fVal = item.fVal;
-                    bRet = outBuff[(int)index].goodValue;
+                    bRet = outBuff[index].goodValue;
                 }
                 else bRet = false;
             }
@@ -638,11 +638,11 @@ public class DataGrabber : IDisposable
             NamedLogItem[] outBuffLocal = outBuff;
             if (index < outBuffLocal.Length && outBuffLocal != null)
             {
-                NamedLogItem item = outBuffLocal[(int)index];
+                NamedLogItem item = outBuffLocal[index];
                 if (item.type == (sbyte)NamedLogItem.ValTypes.l_Val)
                 {
                     *lVal = item.lVal;
-                    bRet = outBuff[(int)index].goodValue;
+                    bRet = outBuff[index].goodValue;
                 }
                 else bRet = false;
             }
@@ -941,8 +941,8 @@ public class DataGrabber : IDisposable
             inBuffLocal = inBuff;
             if (index < inBuffLocal.Length)
             {
-                inBuffLocal[(int)index].sVal = sVal;
-                inBuff[(int)index].goodValue = good;
+                inBuffLocal[index].sVal = sVal;
+                inBuff[index].goodValue = good;
             }
             else bRet = false;
         }
@@ -968,8 +968,8 @@ public class DataGrabber : IDisposable
             inBuffLocal = inBuff;
             if (index < inBuffLocal.Length)
             {
-                inBuffLocal[(int)index].dVal = dVal;
-                inBuff[(int)index].goodValue = good;
+                inBuffLocal[index].dVal = dVal;
+                inBuff[index].goodValue = good;
             }
             else bRet = false;
         }
@@ -995,8 +995,8 @@ public class DataGrabber : IDisposable
             inBuffLocal = inBuff;
             if (index < inBuffLocal.Length)
             {
-                inBuffLocal[(int)index].fVal = fVal;
-                inBuff[(int)index].goodValue = good;
+                inBuffLocal[index].fVal = fVal;
+                inBuff[index].goodValue = good;
             }
             else bRet = false;
         }
@@ -1022,8 +1022,8 @@ public class DataGrabber : IDisposable
             inBuffLocal = inBuff;
             if (index < inBuffLocal.Length)
             {
-                inBuffLocal[(int)index].lVal = lVal;
-                inBuff[(int)index].goodValue = good;
+                inBuffLocal[index].lVal = lVal;
+                inBuff[index].goodValue = good;
             }
             else bRet = false;
         }

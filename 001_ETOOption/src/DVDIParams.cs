@@ -95,7 +95,7 @@ partial class DVDIParams : MeasureParamsBase
                 // Get a valid frequency from hardware
                 float[] freqs = actHW.get_PermittedDVDIFrequencies(ch);
                 if (freqs.Length > 0)
-                    freq[ch] = (float)freqs[0];
+                    freq[ch] = freqs[0];
             }
             enteredOK = true;
         }

@@ -236,7 +236,7 @@ public class ResistanceParams : MeasureParamsBase
             // Not running, wait and stop excitation write only the mode number.
             if (isMeasuring || saveRunMode == RM_START_EXCITATION || saveRunMode == RM_MEASURE_CONT)
             {
-                cmd += $" {range[i]} {((float)amp[i])} {((float)freq[i])} {avgTime[i]:0.00######} {(autoRange[i] ? 1 : 0)} {preampConfig[i]} {pgaGain[i]} {moduleGain[i]} {m_wireSetup[i]}";
+                cmd += $" {range[i]} {amp[i]} {freq[i]} {avgTime[i]:0.00######} {(autoRange[i] ? 1 : 0)} {preampConfig[i]} {pgaGain[i]} {moduleGain[i]} {m_wireSetup[i]}";
             }
         }
 

@@ -284,14 +284,14 @@ internal abstract partial class MeasureBase : CommandBase
             if (qmapReader.GetItemParams((uint)jItem, ref item))
             {
                 // Check the item number
-                if (((int)item.itemNo >= 1) && ((int)item.itemNo <= 16))
+                if ((item.itemNo >= 1) && (item.itemNo <= 16))
                 {
                     retriever = null;
                     // Bit itemNo - 1 of DataMask marks the item as inverted; itemNo 3 tests bit 2,
                     // mask 0x4.
-                    inverted = (mParams.DataMask & (1L << ((int)(item.itemNo - 1)))) != 0;
+                    inverted = (mParams.DataMask & (1L << (item.itemNo - 1))) != 0;
 
-                    typeNumber = (int)item.type;
+                    typeNumber = item.type;
                     // Types 0 to 5 pass their number through to the long retriever and type 6
                     // reads a float. Any other type leaves retriever null, so the item is not
                     // added.
