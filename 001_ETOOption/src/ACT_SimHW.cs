@@ -674,7 +674,7 @@ internal class ACT_SimHW : ACT_HWBase
                 waveformCountdown = wfCount - 1;
                 // The typed-ready id is channel + 2, so channel 0 signals 2 and channel 1 signals
                 // 3.
-                raise_OnTypedReady((uint)channel + 2);
+                raise_OnTypedReady((uint)channel + (uint)ACTDataTypes.Circuit);
             }
             else
             {
@@ -701,7 +701,7 @@ internal class ACT_SimHW : ACT_HWBase
             {
                 //Next data point is available. Trigger typed read
                 waveformCountdown = wfCount - 1;
-                raise_OnTypedReady((uint)channel + 2);
+                raise_OnTypedReady((uint)channel + (uint)ACTDataTypes.Circuit);
             }
             else
             {

@@ -1,3 +1,4 @@
+using ElectricalTransport;
 using System.IO;
 
 /// <summary>
@@ -19,7 +20,7 @@ internal class DatafileCommand : CommandBase
         // DatafileParams.ParseCommandString always leaves one there.
         ETOOption.ACTApplication.Instance().logger.StartDatafileWrite(this.dfileParams.DatafilePath + this.dfileParams.DatafileName, this.dfileParams.DatafileTitle, this.dfileParams.AppendToExisting);
         MeasurementHandler.Instance.MeasureRunning = false;
-        ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState(0);
+        ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
         return 1;
     }
 

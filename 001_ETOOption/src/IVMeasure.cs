@@ -1,5 +1,6 @@
 using System;
 using System.Threading;
+using ElectricalTransport;
 using ETOOption;
 using System.Runtime.InteropServices;
 
@@ -176,7 +177,7 @@ internal partial class IVMeasure : MeasureBase
             if (this.isSequenceCommand)
             {
                 this.isSequenceCommand = false;
-                this.app.pMultiVu.SetHoldoffState(0);
+                this.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
             }
         }
     }
@@ -202,7 +203,7 @@ internal partial class IVMeasure : MeasureBase
             actApp.actConsoleDlg.CurrentMeasureParams = this.ivParams;
 
             ETOOption.ACTMainForm actMainForm = actApp.actConsoleDlg;
-            actMainForm.CurrentMeasurementType = 2;
+            actMainForm.CurrentMeasurementType = MeasurementType.IV;
 
             // The progress bar length is N*0.1 + 50 + 2N/f, where N is the indexer value and f the
             // frequency. With N = 10 and f = 1 this gives 71.
@@ -347,7 +348,7 @@ internal partial class IVMeasure : MeasureBase
         actMainForm.StopProgressBar();
         actApp.logger.LockFilenameChange = false;
         MeasurementHandler.Instance.MeasureRunning = false;
-        actApp.pMultiVu.SetHoldoffState(0);
+        actApp.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
     }
 
     /// <summary>
@@ -525,7 +526,7 @@ internal partial class IVMeasure : MeasureBase
         this.app.logger.LockFilenameChange = false;
         ACTApplication.Instance().pMultiVu.readCachedValues = false;
         MeasurementHandler.Instance.MeasureRunning = false;
-        this.app.pMultiVu.SetHoldoffState(0);
+        this.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
     }
 
     /// <summary>

@@ -1,3 +1,4 @@
+using ElectricalTransport;
 using System.Collections.Generic;
 
 /// <summary>
@@ -15,7 +16,7 @@ internal class LogCommentCommand : CommandBase
         list.Add(this.dfileParams.LogComment);
         ETOOption.ACTApplication.Instance().logger.AddDataList(list);
         MeasurementHandler.Instance.MeasureRunning = false;
-        ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState(0);
+        ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
         return 1;
     }
 

@@ -1,3 +1,4 @@
+using ElectricalTransport;
 using ETOOption;
 using System.Globalization;
 using System.Runtime.InteropServices;
@@ -392,7 +393,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			actHW.EnterSetupMode(0);
 			if (flag)
 			{
-				app.pMultiVu.SetHoldoffState(0);
+				app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 			}
 		}
 	}
@@ -456,7 +457,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			{
 				isSequenceCommand = false;
 				raise_LogMessageItem(4u, "Releasing holdoff for resistance measure.");
-				app.pMultiVu.SetHoldoffState(0);
+				app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 			}
 			return 1;
 		}
@@ -527,7 +528,7 @@ internal partial class ResistanceMeasure : MeasureBase
 								{
 									isSequenceCommand = false;
 									raise_LogMessageItem(4u, "Releasing holdoff.");
-									app.pMultiVu.SetHoldoffState(0);
+									app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 								}
 							}
 							else if ((resParams.get_ContinuousMeasure((int)num5) || resParams.runMode[(int)num5] == 0) && isSequenceCommand)
@@ -536,7 +537,7 @@ internal partial class ResistanceMeasure : MeasureBase
 								// continue while it runs.
 								isSequenceCommand = false;
 								raise_LogMessageItem(4u, "Releasing holdoff.");
-								app.pMultiVu.SetHoldoffState(0);
+								app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 							}
 						}
 						else if (actHW.IsNonPDO())
@@ -588,7 +589,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					{
 						isSequenceCommand = false;
 						raise_LogMessageItem(4u, "Releasing holdoff.");
-						app.pMultiVu.SetHoldoffState(0);
+						app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 				}
 				// Uses channel & 1 to pick which stop flag to set.
@@ -651,7 +652,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					parent.StopMeasure(((ResistanceTimeoutTaskInfo)state).channel);
 					if (isSequenceCommand)
 					{
-						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(0);
+						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 				}
 				else
@@ -719,7 +720,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					parent.StopMeasure(((ResistanceTimeoutTaskInfo)state).channel);
 					if (isSequenceCommand)
 					{
-						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(0);
+						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 					text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, measurement aborted.", ((ResistanceTimeoutTaskInfo)state).channel);
 					ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
