@@ -75,7 +75,7 @@ public class ACTLog : IDisposable
 	/// </summary>
 	public void LogEvent(uint severity, string message)
 	{
-		if (severity == 4)
+		if (severity == (uint)LoggingSeverity.Debug)
 		{
 			message = "Debug: " + message;
 			if (!debugMessagesOn)

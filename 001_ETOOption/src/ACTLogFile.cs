@@ -300,7 +300,7 @@ public class ACTLogFile : LogFile
 				if (VerifyFileFormat(datafilePath))
 				{
 					var logMessage = "Appending to datafile: " + datafilePath;
-					LogMessageItem?.Invoke(0, logMessage);
+					LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, logMessage);
 					if (!lockFilenameChange)
 					{
 						headerWritten = true;
@@ -335,7 +335,7 @@ public class ACTLogFile : LogFile
 				if (fileInformation.Exists)
 				{
 					var logMessage = "Logging to new datafile: " + datafilePath;
-					LogMessageItem?.Invoke(0, logMessage);
+					LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, logMessage);
 					// "C:\d\run.dat" becomes "C:\d\run_00001.dat", or the first higher number not
 					// yet on disk.
 					var newFileName = NewFileName(datafilePath, ".dat");

@@ -14,7 +14,7 @@ partial class DVDIMeasure
     /// </summary>
     public override int AbortMeasure(int queryAbort)
     {
-        raise_LogMessageItem(0, "--Requesting dV/dI Measure Abort--");
+        raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting dV/dI Measure Abort--");
         abortDVDIMeasure = true;
         if (!measuring[0] && !measuring[1] && isSequenceCommand)
         {

@@ -120,7 +120,7 @@ internal partial class IVMeasure : MeasureBase
         this.actHW.SetMeasureMode(0, 0);
         this.actHW.SetMeasureMode(1, 0);
         Thread.Sleep(1000);
-        this.raise_LogMessageItem(0, "--Starting IV Measure--");
+        this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Starting IV Measure--");
         this.actHW.SetCallbackMode(0);
         continueFlag = this.actHW.EnterSetupMode(1);
         if (continueFlag)
@@ -128,7 +128,7 @@ internal partial class IVMeasure : MeasureBase
             continueFlag = this.ResetMeasureParameters();
             if (continueFlag)
             {
-                this.raise_LogMessageItem(0, "--Setting IV Measure Parameters--");
+                this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Setting IV Measure Parameters--");
                 continueFlag = this.SetMeasureParameters(channel);
                 if (continueFlag)
                 {
@@ -158,7 +158,7 @@ internal partial class IVMeasure : MeasureBase
         this.actHW.EnterSetupMode(0);
         if (continueFlag)
         {
-            this.raise_LogMessageItem(0, "--IV Setup Complete Starting Measure--");
+            this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--IV Setup Complete Starting Measure--");
             if (ivParams.get_AutoRange(channel))
             {
                 this.StartAutorange(channel);
@@ -170,7 +170,7 @@ internal partial class IVMeasure : MeasureBase
         }
         else
         {
-            this.raise_LogMessageItem(0, "Not all parameter successfully, aborting IV measurement.");
+            this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameter successfully, aborting IV measurement.");
             this.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
             this.MeasureStatus = MeasureBase.MeasurementStatus.MS_Aborted;
@@ -259,7 +259,7 @@ internal partial class IVMeasure : MeasureBase
                 {
                     this.abortIVMeasure = false;
                 }
-                this.raise_LogMessageItem(4, "Adding IV retrieved handler.");
+                this.raise_LogMessageItem((uint)LoggingSeverity.Debug, "Adding IV retrieved handler.");
                 this.grabber.StoreData = true;
                 this.grabber.retrievedHandler += new DataRetrievedHandler(actApp.GrabberCallback);
                 this.grabber[ch] = true;
@@ -386,7 +386,7 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public override int AbortMeasure(int queryAbort)
     {
-        this.raise_LogMessageItem(0, "--Requesting IV Measure Abort--");
+        this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting IV Measure Abort--");
         abortIVMeasure = true;
         return 1;
     }
@@ -408,7 +408,7 @@ internal partial class IVMeasure : MeasureBase
             {
                 registeredWaitHandle.Unregister(null);
             }
-            ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "PDO Measure timeout, aborting measurement.");
+            ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "PDO Measure timeout, aborting measurement.");
             ((IVTimeoutTaskInfo)state).parent.CheckTimeout();
         }
         else
@@ -431,7 +431,7 @@ internal partial class IVMeasure : MeasureBase
         if (timedOut)
         {
             System.Threading.RegisteredWaitHandle registeredWaitHandle;
-            ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "IVMeasure::PollingProcNonPDO() checking data...");
+            ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "IVMeasure::PollingProcNonPDO() checking data...");
 
             registeredWaitHandle = ((IVTimeoutTaskInfo)state).handle;
             if (registeredWaitHandle != null)
@@ -463,7 +463,7 @@ internal partial class IVMeasure : MeasureBase
                 // stop.
                 if (((IVTimeoutTaskInfo)state).parent.measuring[0] || ((IVTimeoutTaskInfo)state).parent.measuring[1])
                 {
-                    ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "IV Measure timeout, aborting measurement.");
+                    ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "IV Measure timeout, aborting measurement.");
                     ((IVTimeoutTaskInfo)state).parent.CheckTimeout();
                 }
             }
@@ -516,7 +516,7 @@ internal partial class IVMeasure : MeasureBase
             num++;
         }
         while (num < 2);
-        this.raise_LogMessageItem(0, "--IV Measure Disabling Output--");
+        this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--IV Measure Disabling Output--");
         this.actHW.SetMeasureMode(0, 4);
         this.actHW.SetMeasureMode(1, 4);
         this.grabber.retrievedHandler -= new DataRetrievedHandler(this.app.GrabberCallback);

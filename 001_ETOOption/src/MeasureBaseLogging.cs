@@ -54,7 +54,7 @@ internal abstract partial class MeasureBase
         if (settled)
         {
             measureNumber[ch] = 0;
-            raise_LogMessageItem(0, string.Format("Ch. {0:D} autorange complete at range {1:D}.", ch + 1, gain));
+            raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, string.Format("Ch. {0:D} autorange complete at range {1:D}.", ch + 1, gain));
         }
         return settled;
     }

@@ -50,7 +50,7 @@ internal partial class ResistanceMeasure : MeasureBase
 	{
 		checked
 		{
-			raise_LogMessageItem(0u, "--Setting Resistance Measure Parameters--");
+			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Setting Resistance Measure Parameters--");
 			// The delays between hardware writes are part of the setup sequence. The 1500 pause
 			// follows the measurement mode change, before any current is set.
 			Thread.Sleep(200);
@@ -137,7 +137,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		}
 		if (flag)
 		{
-			raise_LogMessageItem(0u, "--Resistance Setup Complete Starting Measure--");
+			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Resistance Setup Complete Starting Measure--");
 			grabber[ch] = true;
 			MeasurementHandler.Instance.MeasureRunning = true;
 			checked
@@ -150,7 +150,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				// would invoke the callback twice per reading and double the count.
 				if (!(measuring[0] || measuring[1]))
 				{
-					raise_LogMessageItem(4u, "Adding HW typed ready callbackfor resistance measure.");
+					raise_LogMessageItem((uint)LoggingSeverity.Debug, "Adding HW typed ready callbackfor resistance measure.");
 					actHW.OnTypedReady += MeasureReadyCallback;
 					if (!resParams.AutoSave && !isSequenceCommand)
 					{
@@ -161,7 +161,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					}
 					else
 					{
-						raise_LogMessageItem(4u, "Adding grabber typed ready callback for resistance measure.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Adding grabber typed ready callback for resistance measure.");
 						grabber.StoreData = true;
 						grabber.retrievedHandler += app.GrabberCallback;
 						grabber[ch] = true;
@@ -179,7 +179,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		else
 		{
 			actHW.SetCallbackMode(0);
-			raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting Resistance measurement.");
 			measureStopped = true;
 			MeasurementHandler.Instance.ResetMeasureRequest();
 		}
@@ -191,7 +191,7 @@ internal partial class ResistanceMeasure : MeasureBase
 
 	public void StopMeasure(int ch)
 	{
-		raise_LogMessageItem(0u, "--Requesting Resistance Measure Stop--");
+		raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting Resistance Measure Stop--");
 		grabber[ch] = false;
 		measuring[ch] = false;
 		checked
@@ -266,7 +266,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				if (!flag3 && !measuring[num2])
 				{
 					text = string.Format(CultureInfo.InvariantCulture, "--Resetting  Ch. {0:D} Measure Parameters--", num2 + 1);
-					raise_LogMessageItem(0u, text);
+					raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, text);
 					if (flag2)
 					{
 						flag2 = ResetMeasureParameters(num2);
@@ -331,7 +331,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					if (!flag2)
 					{
 						actHW.SetCallbackMode(0);
-						raise_LogMessageItem(0u, "Not all parameters successfully written, Excitation not set.");
+						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, Excitation not set.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
@@ -350,7 +350,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					else
 					{
 						actHW.SetCallbackMode(0);
-						raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting Resistance measurement.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
@@ -374,7 +374,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					else
 					{
 						actHW.SetCallbackMode(0);
-						raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting Resistance measurement.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
@@ -421,16 +421,16 @@ internal partial class ResistanceMeasure : MeasureBase
 
 	public override int AbortMeasure(int queryAbort)
 	{
-		raise_LogMessageItem(4u, "Abort measure requested for resistance measure. requesting timeouts thread termination");
+		raise_LogMessageItem((uint)LoggingSeverity.Debug, "Abort measure requested for resistance measure. requesting timeouts thread termination");
 		timerModeCh1 = TIMER_MODE.SIGNALLED;
 		timerModeCh2 = TIMER_MODE.SIGNALLED;
 		signalTimeoutThreadEventCh1?.Set();
 		Thread.Sleep(500);
 		signalTimeoutThreadEventCh2?.Set();
 		Thread.Sleep(500);
-		raise_LogMessageItem(4u, "removing grabber retrieve handler for resistance measure.");
+		raise_LogMessageItem((uint)LoggingSeverity.Debug, "removing grabber retrieve handler for resistance measure.");
 		grabber.retrievedHandler -= app.GrabberCallback;
-		raise_LogMessageItem(4u, "Removing HW retrieve handler for resistance measure.");
+		raise_LogMessageItem((uint)LoggingSeverity.Debug, "Removing HW retrieve handler for resistance measure.");
 		actHW.OnTypedReady -= MeasureReadyCallback;
 		measureStopped = true;
 		MeasurementHandler.Instance.ResetMeasureRequest();
@@ -456,7 +456,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			if (isSequenceCommand)
 			{
 				isSequenceCommand = false;
-				raise_LogMessageItem(4u, "Releasing holdoff for resistance measure.");
+				raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff for resistance measure.");
 				app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 			}
 			return 1;
@@ -517,7 +517,7 @@ internal partial class ResistanceMeasure : MeasureBase
 							if (!measuring[(int)num5])
 							{
 								actHW.SetCallbackMode(0);
-								raise_LogMessageItem(4u, "Releasing grabber callback.");
+								raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing grabber callback.");
 								grabber.retrievedHandler -= app.GrabberCallback;
 								measureStopped = true;
 								actHW.OnTypedReady -= MeasureReadyCallback;
@@ -527,7 +527,7 @@ internal partial class ResistanceMeasure : MeasureBase
 								if (isSequenceCommand)
 								{
 									isSequenceCommand = false;
-									raise_LogMessageItem(4u, "Releasing holdoff.");
+									raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff.");
 									app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 								}
 							}
@@ -536,7 +536,7 @@ internal partial class ResistanceMeasure : MeasureBase
 								// The other channel never stops by count, so the sequence may
 								// continue while it runs.
 								isSequenceCommand = false;
-								raise_LogMessageItem(4u, "Releasing holdoff.");
+								raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff.");
 								app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 							}
 						}
@@ -559,13 +559,13 @@ internal partial class ResistanceMeasure : MeasureBase
 					timerModeCh1 = TIMER_MODE.SIGNALLED;
 					if (signalTimeoutThreadEventCh1 != null)
 					{
-						raise_LogMessageItem(4u, "Requesting ch1 timeout thread termination.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Requesting ch1 timeout thread termination.");
 						signalTimeoutThreadEventCh1.Set();
 					}
 					timerModeCh2 = TIMER_MODE.SIGNALLED;
 					if (signalTimeoutThreadEventCh2 != null)
 					{
-						raise_LogMessageItem(4u, "Requesting ch2 timeout thread termination.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Requesting ch2 timeout thread termination.");
 						signalTimeoutThreadEventCh2.Set();
 					}
 					Thread.Sleep(200);
@@ -588,7 +588,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					if (isSequenceCommand)
 					{
 						isSequenceCommand = false;
-						raise_LogMessageItem(4u, "Releasing holdoff.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff.");
 						app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 				}
@@ -627,7 +627,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			if (timedOut)
 			{
 				string text = string.Format(CultureInfo.InvariantCulture, "Channel {0:D} timeout in resistance measure.", ((ResistanceTimeoutTaskInfo)state).channel);
-				ACTApplication.Instance().eventLogger.LogEvent(4u, text);
+				ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text);
 				((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
 				int channel = ((ResistanceTimeoutTaskInfo)state).channel;
 				if (channel == 0)
@@ -643,7 +643,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				// once.
 				if (requestStopMeasureCh1 && requestStopMeasureCh2)
 				{
-					ACTApplication.Instance().eventLogger.LogEvent(3u, "Measure PDO timeout, aborting measurement.");
+					ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, "Measure PDO timeout, aborting measurement.");
 					((ResistanceTimeoutTaskInfo)state).parent.MeasureStatus = MeasureStatusType.Error;
 					((ResistanceTimeoutTaskInfo)state).parent.measuring[1 - ((ResistanceTimeoutTaskInfo)state).channel] = false;
 					ResistanceMeasure parent = ((ResistanceTimeoutTaskInfo)state).parent;
@@ -657,13 +657,13 @@ internal partial class ResistanceMeasure : MeasureBase
 				}
 				else
 				{
-					ACTApplication.Instance().eventLogger.LogEvent(4u, "Waiting on resistance timeout from other channel.");
+					ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "Waiting on resistance timeout from other channel.");
 				}
 			}
 			else
 			{
 				string text2 = string.Format(CultureInfo.InvariantCulture, "Killing channel {0:D} resistance timeout thread.", ((ResistanceTimeoutTaskInfo)state).channel);
-				ACTApplication.Instance().eventLogger.LogEvent(4u, text2);
+				ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text2);
 				resistanceMeasure = ((ResistanceTimeoutTaskInfo)state).parent;
 				// The wait is only unregistered when this channel's timer mode is SIGNALLED.
 				if (resistanceMeasure.timerModeCh1 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 0)
@@ -683,7 +683,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		if (timedOut)
 		{
 			string text = string.Format(CultureInfo.InvariantCulture, "PollingProcNonPDO() Checking channel {0:D} data...", ((ResistanceTimeoutTaskInfo)state).channel);
-			ACTApplication.Instance().eventLogger.LogEvent(4u, text);
+			ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text);
 			checked
 			{
 				// If data is ready, the channel's data is fetched and no stop is requested.
@@ -700,7 +700,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					return;
 				}
 				string text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, aborting...", ((ResistanceTimeoutTaskInfo)state).channel);
-				ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
+				ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, text2);
 				int channel = ((ResistanceTimeoutTaskInfo)state).channel;
 				if (channel == 0)
 				{
@@ -723,7 +723,7 @@ internal partial class ResistanceMeasure : MeasureBase
 						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 					text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, measurement aborted.", ((ResistanceTimeoutTaskInfo)state).channel);
-					ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
+					ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, text2);
 				}
 				return;
 			}
@@ -731,7 +731,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		checked
 		{
 			string text3 = string.Format(CultureInfo.InvariantCulture, "Killing channel {0:D} resistance timeout thread.", ((ResistanceTimeoutTaskInfo)state).channel);
-			ACTApplication.Instance().eventLogger.LogEvent(4u, text3);
+			ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text3);
 			ResistanceMeasure resistanceMeasure = ((ResistanceTimeoutTaskInfo)state).parent;
 			if (resistanceMeasure.timerModeCh1 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 0)
 			{

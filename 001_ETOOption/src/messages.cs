@@ -122,7 +122,7 @@ internal abstract partial class MeasureBase : CommandBase
 
             // ch is zero-based, so messages show it as 1 or 2.
             s = string.Format("Ch. {0:D} wiring = 4-wire.", ch + 1);
-            LogMessageItem?.Invoke(0, s);
+            LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, s);
 
             // Determine the appropriate current measurement range
             amplitude = mParams.get_Amplitude(ch);
@@ -162,7 +162,7 @@ internal abstract partial class MeasureBase : CommandBase
         else
         {
             string s = string.Format("Ch. {0:D} wiring = 2-wire.", ch + 1);
-            LogMessageItem?.Invoke(0, s);
+            LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, s);
         }
         // Each step runs only if the previous one succeeded; the first failure ends the chain and
         // becomes the result.
@@ -178,7 +178,7 @@ internal abstract partial class MeasureBase : CommandBase
                                 if (mParams.get_AutoRange(ch))
                                 {
                                     string s = string.Format("Channel {0:D} autoranging enabled", ch + 1);
-                                    LogMessageItem?.Invoke(0, s);
+                                    LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, s);
                                 }
                                 if (ok)
                                 {
