@@ -21,15 +21,15 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public IVMeasure()
     {
-        bool flag = false;
+        bool constructed = false;
         try
         {
             this.autorangeComplete = new bool[2];
-            flag = true;
+            constructed = true;
         }
         finally
         {
-            if (!flag)
+            if (!constructed)
             {
                 base.Dispose(true);
             }
@@ -43,16 +43,16 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public override bool SetMeasureParameters(int ch)
     {
-        bool flag = this.actHW.SelectIVChannel(ch);
-        if (flag)
+        bool ok = this.actHW.SelectIVChannel(ch);
+        if (ok)
         {
             // The per-channel indexer value is sent as the sweep count here. The same value drives
             // the progress and timeout timing in StartMeasure.
-            flag = this.actHW.SelectIVSweepCount(this.ivParams[ch]);
-            if (flag)
+            ok = this.actHW.SelectIVSweepCount(this.ivParams[ch]);
+            if (ok)
             {
                 Thread.Sleep(200);
-                flag = this.actHW.SelectIVWaveform(this.ivParams.get_Waveform(ch));
+                ok = this.actHW.SelectIVWaveform(this.ivParams.get_Waveform(ch));
                 Thread.Sleep(200);
             }
         }
@@ -68,24 +68,24 @@ internal partial class IVMeasure : MeasureBase
             value = this.ivParams.get_Amplitude(ch);
             this.ivParams.set_Range(ch, 6);
         }
-        if (flag)
+        if (ok)
         {
-            flag = base.SetMeasureParameters(ch);
-            if (flag)
+            ok = base.SetMeasureParameters(ch);
+            if (ok)
             {
                 // Hi-Z drive is enabled exactly when drive feedback is not disabled.
-                flag = this.actHW.SetCurrentDriveHiZEnabled(ch, !this.ivParams.get_DisableDriveFeedback(ch));
-                if (flag)
+                ok = this.actHW.SetCurrentDriveHiZEnabled(ch, !this.ivParams.get_DisableDriveFeedback(ch));
+                if (ok)
                 {
                     // Low-Z correction is turned on only for disabled feedback with wire setup 0.
                     // Every other combination turns it off, so an earlier setting is cleared.
                     if (this.ivParams.get_DisableDriveFeedback(ch) && this.ivParams.get_WireSetup(ch) == 0)
                     {
-                        flag = this.actHW.SetLowZCorrectionEnabled(ch, true);
+                        ok = this.actHW.SetLowZCorrectionEnabled(ch, true);
                     }
                     else
                     {
-                        flag = this.actHW.SetLowZCorrectionEnabled(ch, false);
+                        ok = this.actHW.SetLowZCorrectionEnabled(ch, false);
                     }
                 }
             }
@@ -96,15 +96,15 @@ internal partial class IVMeasure : MeasureBase
         {
             value *= 10.0f;
         }
-        if (flag)
+        if (ok)
         {
-            flag = this.actHW.SetACCurrentSetpoint(ch, value);
+            ok = this.actHW.SetACCurrentSetpoint(ch, value);
         }
         if (this.ivParams.get_WireSetup(ch) == 1)
         {
             this.ivParams.set_Range(ch, rangeBackup);
         }
-        return flag;
+        return ok;
     }
 
     /// <summary>
@@ -194,7 +194,7 @@ internal partial class IVMeasure : MeasureBase
             MeasurementHandler.Instance.SequenceMeasureRunning = true;
         }
         this.app.logger.LockFilenameChange = true; 
-        int num = this.ivParams.ChannelSelect;
+        int selected = this.ivParams.ChannelSelect;
         if ((!this.measuring[0]) && (!this.measuring[1]))
         {
 
@@ -207,22 +207,19 @@ internal partial class IVMeasure : MeasureBase
 
             // The progress bar length is N*0.1 + 50 + 2N/f, where N is the indexer value and f the
             // frequency. With N = 10 and f = 1 this gives 71.
-            double num1 = (double)(this.ivParams[num] << 1);
-            double num3 = num1 / (double)this.ivParams.get_Frequency(num);
-            actMainForm.StartProgressBar((float)(this.ivParams[num] * 0.1 + 50.0 + num3));
+            double twiceSweepTime = (double)(this.ivParams[selected] << 1) / (double)this.ivParams.get_Frequency(selected);
+            actMainForm.StartProgressBar((float)(this.ivParams[selected] * 0.1 + 50.0 + twiceSweepTime));
             actMainForm.AddGrabberCallback();
 
             // The timeout in ms is (N + 1500)*60 + 1000N/f. With N = 10 and f = 1 this gives 90600
             // + 10000 = 100600 ms.
-            double num5 = (double)(this.ivParams[num] * 1000);
-            double num7 = num5 / (double)this.ivParams.get_Frequency(num);
-            int num9 = (int)((this.ivParams[num] + 1500) * 60 + num7);
+            double sweepTimeMs = (double)(this.ivParams[selected] * 1000) / (double)this.ivParams.get_Frequency(selected);
+            int timeout = (int)((this.ivParams[selected] + 1500) * 60 + sweepTimeMs);
             // Non-PDO hardware instead polls once after 1000N/f + 500 ms, for example 10500 ms for
             // N = 10 and f = 1.
             if (this.actHW.IsNonPDO())
             {
-                double num2 = (double)this.ivParams[num];
-                num9 = (int)(num2 / (double)this.ivParams.get_Frequency(num) * 1000.0 + 500.0);
+                timeout = (int)((double)this.ivParams[selected] / (double)this.ivParams.get_Frequency(selected) * 1000.0 + 500.0);
             }
             this.signalTimeoutThreadEvent = new AutoResetEvent(false);
             IVTimeoutTaskInfo state = new IVTimeoutTaskInfo();
@@ -234,11 +231,11 @@ internal partial class IVMeasure : MeasureBase
             // cases the wait fires at most once.
             if (this.actHW.IsNonPDO())
             {
-                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.PollingProcNonPDO), state, num9, true);
+                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.PollingProcNonPDO), state, timeout, true);
             }
             else
             {
-                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.TimeoutProc), state, num9, true);
+                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.TimeoutProc), state, timeout, true);
             }
             this.autorangeComplete[ch] = false;
             // The handler is removed again by MeasureReadyCallback and by StopMeasureRequest.
@@ -281,13 +278,12 @@ internal partial class IVMeasure : MeasureBase
             MeasurementHandler.Instance.SequenceMeasureRunning = true;
         }
         this.app.logger.LockFilenameChange = true; 
-        int num = this.ivParams.ChannelSelect;
+        int selected = this.ivParams.ChannelSelect;
         if ((!this.measuring[0]) && (!this.measuring[1]))
         {
-            double num1 = (double)(this.ivParams[num] * 1000);
-            double num3 = num1 / (double)this.ivParams.get_Frequency(num);
-            int num5 = (int)((this.ivParams[num] + 1500) * 60 + num3);
-            int maxValue = num5 * 10;
+            double sweepTimeMs = (double)(this.ivParams[selected] * 1000) / (double)this.ivParams.get_Frequency(selected);
+            int measureTimeout = (int)((this.ivParams[selected] + 1500) * 60 + sweepTimeMs);
+            int maxValue = measureTimeout * 10;
             this.signalTimeoutThreadEvent = new AutoResetEvent(false);
             IVTimeoutTaskInfo state = new IVTimeoutTaskInfo();
             state.parent = this;
@@ -310,14 +306,14 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public void StopMeasureRequest()
     {
-        int num = 0;
+        int ch = 0;
         do
         {
-            this.measuring[num] = false;
-            this.grabber[num] = false;
-            num++;
+            this.measuring[ch] = false;
+            this.grabber[ch] = false;
+            ch++;
         }
-        while (num < 2);
+        while (ch < 2);
         // Setting the event makes a pending TimeoutProc or PollingProcNonPDO run with timedOut
         // false, so it only unregisters instead of aborting.
         AutoResetEvent signalTimeoutThreadEvent = this.signalTimeoutThreadEvent;
@@ -508,14 +504,14 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     private void MeasureCleanup()
     {
-        int num = 0;
+        int ch = 0;
         do
         {
-            this.measuring[num] = false;
-            this.grabber[num] = false;
-            num++;
+            this.measuring[ch] = false;
+            this.grabber[ch] = false;
+            ch++;
         }
-        while (num < 2);
+        while (ch < 2);
         this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--IV Measure Disabling Output--");
         this.actHW.SetMeasureMode(0, 4);
         this.actHW.SetMeasureMode(1, 4);

@@ -6,14 +6,14 @@ using System.Collections.Generic;
 /// </summary>
 internal class LogCommentCommand : CommandBase
 {
-    private LogCommentParams dfileParams;
+    private LogCommentParams commentParams;
 
     public override int RunSeqCommand()
     {
         MeasurementHandler.Instance.MeasureRunning = true;
         // The logger takes a list of entries, so the single comment is wrapped in a one-item list.
         List<string> list = new List<string>();
-        list.Add(this.dfileParams.LogComment);
+        list.Add(this.commentParams.LogComment);
         ETOOption.ACTApplication.Instance().logger.AddDataList(list);
         MeasurementHandler.Instance.MeasureRunning = false;
         ETOOption.ACTApplication.Instance().pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
@@ -36,7 +36,7 @@ internal class LogCommentCommand : CommandBase
 
     public override void LoadParams(CommandParamsBase commandParams)
     {
-        this.dfileParams = (commandParams as LogCommentParams);
+        this.commentParams = (commandParams as LogCommentParams);
         base.LoadParams(commandParams);
     }
 }

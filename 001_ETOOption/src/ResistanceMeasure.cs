@@ -29,16 +29,16 @@ internal partial class ResistanceMeasure : MeasureBase
 	/// </summary>
 	public ResistanceMeasure()
 	{
-		bool flag = false;
+		bool constructed = false;
 		try
 		{
 			requestStopMeasureCh1 = true;
 			requestStopMeasureCh2 = true;
-			flag = true;
+			constructed = true;
 		}
 		finally
 		{
-			if (!flag)
+			if (!constructed)
 			{
 				Dispose(true);
 			}
@@ -54,14 +54,14 @@ internal partial class ResistanceMeasure : MeasureBase
 			// The delays between hardware writes are part of the setup sequence. The 1500 pause
 			// follows the measurement mode change, before any current is set.
 			Thread.Sleep(200);
-			bool flag = actHW.SelectIVWaveform(4);
+			bool ok = actHW.SelectIVWaveform(4);
 			Thread.Sleep(200);
-			if (flag)
+			if (ok)
 			{
-				flag = actHW.SetACTMeasurementMode(0);
+				ok = actHW.SetACTMeasurementMode(0);
 			}
 			Thread.Sleep(1500);
-			float num = resParams.get_Amplitude(ch);
+			float setpoint = resParams.get_Amplitude(ch);
 			int range = 0;
 			// When WireSetup is 1, the AC setpoint is ten times the amplitude, and range 6 is
 			// forced only while base.SetMeasureParameters runs. For example, amplitude 0.5 gives a
@@ -69,15 +69,15 @@ internal partial class ResistanceMeasure : MeasureBase
 			if (resParams.get_WireSetup(ch) == 1)
 			{
 				range = resParams.get_Range(ch);
-				num = resParams.get_Amplitude(ch) * 10f;
+				setpoint = resParams.get_Amplitude(ch) * 10f;
 				resParams.set_Range(ch, 6);
 			}
-			if (flag)
+			if (ok)
 			{
-				flag = base.SetMeasureParameters(ch);
-				if (flag)
+				ok = base.SetMeasureParameters(ch);
+				if (ok)
 				{
-					flag = actHW.SetACCurrentSetpoint(ch, num);
+					ok = actHW.SetACCurrentSetpoint(ch, setpoint);
 				}
 			}
 			// The saved range is restored even when an earlier write failed, so the stored
@@ -87,24 +87,24 @@ internal partial class ResistanceMeasure : MeasureBase
 				resParams.set_Range(ch, range);
 			}
 			measureNumber[ch] = 0;
-			if (flag)
+			if (ok)
 			{
-				flag = actHW.SetDCCurrentSetpoint(ch, 0f);
-				if (flag)
+				ok = actHW.SetDCCurrentSetpoint(ch, 0f);
+				if (ok)
 				{
 					// High-impedance drive is enabled for every wire setup except 1.
-					flag = actHW.SetCurrentDriveHiZEnabled(ch, resParams.get_WireSetup(ch) != 1);
-					if (flag)
+					ok = actHW.SetCurrentDriveHiZEnabled(ch, resParams.get_WireSetup(ch) != 1);
+					if (ok)
 					{
-						flag = actHW.SetLowZCorrectionEnabled(ch, enabled: false);
-						if (flag)
+						ok = actHW.SetLowZCorrectionEnabled(ch, enabled: false);
+						if (ok)
 						{
-							flag = actHW.SetCurrentDriveEnabled(ch, enabled: true);
+							ok = actHW.SetCurrentDriveEnabled(ch, enabled: true);
 						}
 					}
 				}
 			}
-			return flag;
+			return ok;
 		}
 	}
 
@@ -120,7 +120,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		{
 			requestStopMeasureCh2 = false;
 		}
-		bool flag = true;
+		bool ok = true;
 		// Persistent excitation on either channel counts for both.
 		bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
 		// Hardware modes are only rewritten if parameters are not held or no excitation persists.
@@ -128,14 +128,14 @@ internal partial class ResistanceMeasure : MeasureBase
 		if (!resParams.holdParams || !excitationPersistant)
 		{
 			Thread.Sleep(200);
-			flag = actHW.SetMeasureMode(ch, 0);
+			ok = actHW.SetMeasureMode(ch, 0);
 			Thread.Sleep(500);
-			if (flag)
+			if (ok)
 			{
-				flag = actHW.SetACTMeasurementMode(0);
+				ok = actHW.SetACTMeasurementMode(0);
 			}
 		}
-		if (flag)
+		if (ok)
 		{
 			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Resistance Setup Complete Starting Measure--");
 			grabber[ch] = true;
@@ -248,103 +248,103 @@ internal partial class ResistanceMeasure : MeasureBase
 			{
 				MeasurementHandler.Instance.RequestStopMeasure();
 			}
-			bool flag = true;
+			bool releaseHoldoff = true;
 			if (resMeasureCount == 0)
 			{
 				resMeasureCount = 1;
 			}
 			string.Format(CultureInfo.InvariantCulture, "Starting resistance measure {0:D}.", resMeasureCount);
-			bool flag2 = true;
+			bool ok = true;
 			resMeasureCount++;
-			bool flag3 = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
-			int num2 = 0;
-			bool flag4 = default(bool);
+			bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
+			int channel = 0;
+			bool enterAfterPass = default(bool);
 			do
 			{
 				// Resetting is skipped when any excitation persists or the channel is still
 				// measuring. After the first failed reset, the remaining channel is not reset.
-				if (!flag3 && !measuring[num2])
+				if (!excitationPersistant && !measuring[channel])
 				{
-					text = string.Format(CultureInfo.InvariantCulture, "--Resetting  Ch. {0:D} Measure Parameters--", num2 + 1);
+					text = string.Format(CultureInfo.InvariantCulture, "--Resetting  Ch. {0:D} Measure Parameters--", channel + 1);
 					raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, text);
-					if (flag2)
+					if (ok)
 					{
-						flag2 = ResetMeasureParameters(num2);
+						ok = ResetMeasureParameters(channel);
 					}
 				}
-				num2++;
+				channel++;
 			}
-			while (num2 < 2);
-			bool flag5 = true;
+			while (channel < 2);
+			bool enterSetupMode = true;
 			bool holdParams = resParams.holdParams;
-			int num3 = 2;
-			// Each pass gives the same value, so flag5 ends false only when parameters are held
-			// and excitation persists. In that case setup mode is not entered.
+			int passes = 2;
+			// Each pass gives the same value, so enterSetupMode ends false only when parameters are
+			// held and excitation persists. In that case setup mode is not entered.
 			do
 			{
 				if (holdParams)
 				{
-					if (!flag3)
+					if (!excitationPersistant)
 					{
-						flag4 = flag5;
+						enterAfterPass = enterSetupMode;
 					}
 					else
 					{
-						flag4 = false;
+						enterAfterPass = false;
 					}
-					flag5 = flag4;
+					enterSetupMode = enterAfterPass;
 				}
-				num3--;
+				passes--;
 			}
-			while (num3 > 0);
-			if (flag5)
+			while (passes > 0);
+			if (enterSetupMode)
 			{
 				actHW.EnterSetupMode(1);
 			}
-			int num4 = 0;
+			int ch = 0;
 			do
 			{
 				// runMode 1 only applies excitation and, once it is set, marks it persistent. Mode 2
 				// runs continuously. Mode 3 runs a counted measurement. Modes 4 and 5 stop and clear
 				// persistence. Any other value leaves the channel alone. A measurement starts only
 				// after its settings were written.
-				bool continuousMeasure = resParams.runMode[num4] == 2;
-				resParams.set_ContinuousMeasure(num4, continuousMeasure);
-				switch (resParams.runMode[num4])
+				bool continuousMeasure = resParams.runMode[ch] == 2;
+				resParams.set_ContinuousMeasure(ch, continuousMeasure);
+				switch (resParams.runMode[ch])
 				{
 				case 1:
-					if (flag2)
+					if (ok)
 					{
-						flag2 = SetMeasureParameters(num4);
+						ok = SetMeasureParameters(ch);
 						Thread.Sleep(200);
-						if (flag2)
+						if (ok)
 						{
-							flag2 = actHW.SetMeasureMode(num4, 0);
+							ok = actHW.SetMeasureMode(ch, 0);
 						}
 						Thread.Sleep(500);
-						if (flag2)
+						if (ok)
 						{
-							flag2 = actHW.SetACTMeasurementMode(0);
+							ok = actHW.SetACTMeasurementMode(0);
 						}
 						app.actConsoleDlg.StartSeqCheck();
 					}
-					if (!flag2)
+					if (!ok)
 					{
 						actHW.SetCallbackMode(0);
 						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, Excitation not set.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
-					resParams.excitationPersistant[num4] = flag2;
+					resParams.excitationPersistant[ch] = ok;
 					break;
 				case 2:
-					if (flag2)
+					if (ok)
 					{
-						flag2 = SetMeasureParameters(num4);
+						ok = SetMeasureParameters(ch);
 					}
-					if (flag2)
+					if (ok)
 					{
-						StartMeasure(num4);
+						StartMeasure(ch);
 						actHW.SetCallbackMode(1);
 					}
 					else
@@ -356,20 +356,20 @@ internal partial class ResistanceMeasure : MeasureBase
 					}
 					break;
 				case 3:
-					if (flag2)
+					if (ok)
 					{
-						if (!resParams.holdParams || !flag3)
+						if (!resParams.holdParams || !excitationPersistant)
 						{
-							flag2 = SetMeasureParameters(num4);
+							ok = SetMeasureParameters(ch);
 						}
 					}
-					if (flag2)
+					if (ok)
 					{
-						StartMeasure(num4);
+						StartMeasure(ch);
 						actHW.SetCallbackMode(1);
 						// A counted measurement keeps the sequence holdoff. It is released later,
 						// when the count is reached or on timeout.
-						flag = false;
+						releaseHoldoff = false;
 					}
 					else
 					{
@@ -381,17 +381,17 @@ internal partial class ResistanceMeasure : MeasureBase
 					break;
 				case 4:
 				case 5:
-					resParams.excitationPersistant[num4] = false;
+					resParams.excitationPersistant[ch] = false;
 					app.actConsoleDlg.StopSeqCheck();
-					StopMeasure(num4);
+					StopMeasure(ch);
 					break;
 				}
-				num4++;
+				ch++;
 			}
-			while (num4 < 2);
+			while (ch < 2);
 			// Setup mode is left even when it was not entered above.
 			actHW.EnterSetupMode(0);
-			if (flag)
+			if (releaseHoldoff)
 			{
 				app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 			}
@@ -439,20 +439,20 @@ internal partial class ResistanceMeasure : MeasureBase
 		app.actConsoleDlg.AddGrabberCallback();
 		checked
 		{
-			int num = 0;
+			int ch = 0;
 			do
 			{
 				// Both channels are cleared regardless of which one was measuring.
-				measuring[num] = false;
-				grabber[num] = false;
-				if (!resParams.excitationPersistant[num])
+				measuring[ch] = false;
+				grabber[ch] = false;
+				if (!resParams.excitationPersistant[ch])
 				{
-					ResetMeasureParameters(num);
+					ResetMeasureParameters(ch);
 				}
-				actHW.SetMeasureMode(num, 4);
-				num++;
+				actHW.SetMeasureMode(ch, 4);
+				ch++;
 			}
-			while (num < 2);
+			while (ch < 2);
 			if (isSequenceCommand)
 			{
 				isSequenceCommand = false;
@@ -470,8 +470,8 @@ internal partial class ResistanceMeasure : MeasureBase
 			// Readings for a channel that is not measuring are ignored.
 			if (measuring[(int)channel])
 			{
-				uint num = channel & 1u;
-				if (num == 0)
+				uint channelIndex = channel & 1u;
+				if (channelIndex == 0)
 				{
 					timerModeCh1 = TIMER_MODE.SIGNALLED;
 				}
@@ -493,13 +493,13 @@ internal partial class ResistanceMeasure : MeasureBase
 				{
 					measureNumber[(int)channel]++;
 				}
-				bool flag = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
-				// flag2 means both channels have asked to stop. flag3 means a sequence command
-				// while the macro state is 0. Either one takes the teardown branch.
-				bool flag2 = requestStopMeasureCh1 && requestStopMeasureCh2;
+				bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
+				// bothStopRequested means both channels have asked to stop. sequenceStopped means a
+				// sequence command while the macro state is 0. Either one takes the teardown branch.
+				bool bothStopRequested = requestStopMeasureCh1 && requestStopMeasureCh2;
 				int macroState = app.pMultiVu.GetMacroState();
-				bool flag3 = isSequenceCommand && macroState == 0;
-				if (!flag2 && !flag3)
+				bool sequenceStopped = isSequenceCommand && macroState == 0;
+				if (!bothStopRequested && !sequenceStopped)
 				{
 					if (measuring[(int)channel])
 					{
@@ -511,10 +511,10 @@ internal partial class ResistanceMeasure : MeasureBase
 							measuring[(int)channel] = false;
 							grabber[(int)channel] = false;
 							// Assumes the channel is 0 or 1, so 1 - channel is the other one.
-							uint num5 = 1 - channel;
+							uint otherChannel = 1 - channel;
 							// The last channel to finish tears down the shared handlers and
 							// releases the holdoff.
-							if (!measuring[(int)num5])
+							if (!measuring[(int)otherChannel])
 							{
 								actHW.SetCallbackMode(0);
 								raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing grabber callback.");
@@ -531,7 +531,7 @@ internal partial class ResistanceMeasure : MeasureBase
 									app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 								}
 							}
-							else if ((resParams.get_ContinuousMeasure((int)num5) || resParams.runMode[(int)num5] == 0) && isSequenceCommand)
+							else if ((resParams.get_ContinuousMeasure((int)otherChannel) || resParams.runMode[(int)otherChannel] == 0) && isSequenceCommand)
 							{
 								// The other channel never stops by count, so the sequence may
 								// continue while it runs.
@@ -569,17 +569,17 @@ internal partial class ResistanceMeasure : MeasureBase
 						signalTimeoutThreadEventCh2.Set();
 					}
 					Thread.Sleep(200);
-					int num6 = 0;
+					int ch = 0;
 					do
 					{
-						measuring[num6] = false;
-						grabber[num6] = false;
-						num6++;
+						measuring[ch] = false;
+						grabber[ch] = false;
+						ch++;
 					}
-					while (num6 < 2);
+					while (ch < 2);
 					// Persistent excitation survives the teardown unless the sequence macro state
 					// is 0.
-					if (!flag || flag3)
+					if (!excitationPersistant || sequenceStopped)
 					{
 						ResetMeasureParameters(0);
 						ResetMeasureParameters(1);
@@ -595,7 +595,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				// Uses channel & 1 to pick which stop flag to set.
 				if (!resParams.get_ContinuousMeasure((int)channel) && measureNumber[(int)channel] >= resParams.get_MeasureCount((int)channel))
 				{
-					if (num == 0)
+					if (channelIndex == 0)
 					{
 						requestStopMeasureCh1 = true;
 					}
@@ -606,7 +606,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				}
 				if (requestStopMeasureCh1 && requestStopMeasureCh2)
 				{
-					if (!flag)
+					if (!excitationPersistant)
 					{
 						ResetMeasureParameters(0);
 						ResetMeasureParameters(1);
