@@ -702,11 +702,11 @@ public abstract class ACT_HWBase : IDisposable
 			{
 				','
 			};
-			int num = 0;
+			int ch = 0;
 			do
 			{
 				string section;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section = "ResistanceFreqsCh1";
 				}
@@ -718,17 +718,17 @@ public abstract class ACT_HWBase : IDisposable
 				// comma-separated item must parse as a float under the current culture, so a
 				// trailing comma leaves an empty item that fails to parse.
 				string value = iniFile.GetValue("Config", section, "10,20,30,40,50,60");
-				string[] array = value.Split(separator);
-				int num2 = array.GetLength(0);
+				string[] resistanceFreqs = value.Split(separator);
+				int resistanceCount = resistanceFreqs.GetLength(0);
 				// The array is replaced, not resized, so a caller still holding the old array from
 				// get_PermittedResistanceFrequencies keeps the old values.
-				this.permittedResistanceFreqVals[num] = new float[num2];
-				for (int num3 = 0; num3 < num2; num3++)
+				this.permittedResistanceFreqVals[ch] = new float[resistanceCount];
+				for (int i = 0; i < resistanceCount; i++)
 				{
-					this.permittedResistanceFreqVals[num][num3] = Convert.ToSingle(array[num3].Trim());
+					this.permittedResistanceFreqVals[ch][i] = Convert.ToSingle(resistanceFreqs[i].Trim());
 				}
 				string section2;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section2 = "DVDIFreqsCh1";
 				}
@@ -736,15 +736,15 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section2 = "DVDIFreqsCh2";
 				}
-				string[] array2 = iniFile.GetValue("Config", section2, "10,20,30,40,50,60").Split(separator);
-				int num4 = array2.GetLength(0);
-				this.permittedDVDIFreqVals[num] = new float[num4];
-				for (int num5 = 0; num5 < num4; num5++)
+				string[] dvdiFreqs = iniFile.GetValue("Config", section2, "10,20,30,40,50,60").Split(separator);
+				int dvdiCount = dvdiFreqs.GetLength(0);
+				this.permittedDVDIFreqVals[ch] = new float[dvdiCount];
+				for (int i = 0; i < dvdiCount; i++)
 				{
-					this.permittedDVDIFreqVals[num][num5] = Convert.ToSingle(array2[num5].Trim());
+					this.permittedDVDIFreqVals[ch][i] = Convert.ToSingle(dvdiFreqs[i].Trim());
 				}
 				string section3;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section3 = "IVFreqsCh1";
 				}
@@ -752,15 +752,15 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section3 = "IVFreqsCh2";
 				}
-				string[] array3 = iniFile.GetValue("Config", section3, "10,20,30,40,50,60").Split(separator);
-				int num6 = array3.GetLength(0);
-				this.permittedIVFreqVals[num] = new float[num6];
-				for (int num7 = 0; num7 < num6; num7++)
+				string[] ivFreqs = iniFile.GetValue("Config", section3, "10,20,30,40,50,60").Split(separator);
+				int ivCount = ivFreqs.GetLength(0);
+				this.permittedIVFreqVals[ch] = new float[ivCount];
+				for (int i = 0; i < ivCount; i++)
 				{
-					this.permittedIVFreqVals[num][num7] = Convert.ToSingle(array3[num7].Trim());
+					this.permittedIVFreqVals[ch][i] = Convert.ToSingle(ivFreqs[i].Trim());
 				}
 				string section4;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section4 = "defaultFreqCh1";
 				}
@@ -770,9 +770,9 @@ public abstract class ACT_HWBase : IDisposable
 				}
 				// This overwrites the placeholder 0 set in the constructor. Before ReadIniFile
 				// runs, a valid channel reports 0, while an out-of-range channel reports 100.
-				this.defaultFrequency[num] = Convert.ToSingle(iniFile.GetValue("Config", section4, "100"));
+				this.defaultFrequency[ch] = Convert.ToSingle(iniFile.GetValue("Config", section4, "100"));
 				string section5;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section5 = "acMinCh1";
 				}
@@ -780,9 +780,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section5 = "acMinCh2";
 				}
-				this.acAmpRange[num].min = Convert.ToSingle(iniFile.GetValue("Config", section5, "0.00001"));
+				this.acAmpRange[ch].min = Convert.ToSingle(iniFile.GetValue("Config", section5, "0.00001"));
 				string section6;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section6 = "acMaxCh1";
 				}
@@ -790,9 +790,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section6 = "acMaxCh2";
 				}
-				this.acAmpRange[num].max = Convert.ToSingle(iniFile.GetValue("Config", section6, "100"));
+				this.acAmpRange[ch].max = Convert.ToSingle(iniFile.GetValue("Config", section6, "100"));
 				string section7;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section7 = "dcMinCh1";
 				}
@@ -800,9 +800,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section7 = "dcMinCh2";
 				}
-				this.dcAmpRange[num].min = Convert.ToSingle(iniFile.GetValue("Config", section7, "0.00001"));
+				this.dcAmpRange[ch].min = Convert.ToSingle(iniFile.GetValue("Config", section7, "0.00001"));
 				string section8;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section8 = "dcMaxCh1";
 				}
@@ -810,9 +810,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section8 = "dcMaxCh2";
 				}
-				this.dcAmpRange[num].max = Convert.ToSingle(iniFile.GetValue("Config", section8, "100"));
+				this.dcAmpRange[ch].max = Convert.ToSingle(iniFile.GetValue("Config", section8, "100"));
 				string section9;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section9 = "avgTimeMinCh1";
 				}
@@ -820,9 +820,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section9 = "avgTimeMinCh2";
 				}
-				this.avgTimeRange[num].min = Convert.ToSingle(iniFile.GetValue("Config", section9, "0.1"));
+				this.avgTimeRange[ch].min = Convert.ToSingle(iniFile.GetValue("Config", section9, "0.1"));
 				string section10;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section10 = "avgTimeMaxCh1";
 				}
@@ -830,10 +830,10 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section10 = "avgTimeMaxCh2";
 				}
-				this.avgTimeRange[num].max = Convert.ToSingle(iniFile.GetValue("Config", section10, "10000"));
-				num = num + 1;
+				this.avgTimeRange[ch].max = Convert.ToSingle(iniFile.GetValue("Config", section10, "10000"));
+				ch = ch + 1;
 			}
-			while (num < 2);
+			while (ch < 2);
 			return true;
 		}
 

@@ -140,13 +140,13 @@ internal class DatafileParams : CommandParamsBase
     public override int RunSeqCommand(string @params)
     {
         // A line that fails to parse returns 0, and the command is not run.
-        int num = ParseCommandString(@params);
-        if (num != 0)
+        int result = ParseCommandString(@params);
+        if (result != 0)
         {
             LoadParams();
-            num = command.RunSeqCommand();
+            result = command.RunSeqCommand();
         }
-        return num;
+        return result;
     }
 
     public override int RunMeasure()
@@ -206,41 +206,41 @@ internal class DatafileParams : CommandParamsBase
     public override int ParseCommandString(string cmd)
     {
         int result = 0;
-        string[] array;
+        string[] parts;
         if (cmd.Contains("'"))
         {
             char[] separator = new char[1] { '\'' };
-            array = cmd.Split(separator);
+            parts = cmd.Split(separator);
         }
         else
         {
             char[] separator2 = new char[1] { '"' };
-            array = cmd.Split(separator2);
+            parts = cmd.Split(separator2);
         }
-        if (array.Length == 3)
+        if (parts.Length == 3)
         {
             char[] separator3 = new char[1] { ' ' };
-            string[] array3 = array[2].Trim().Split(separator3);
+            string[] fields = parts[2].Trim().Split(separator3);
             // A title with a space in it yields more than two fields, so the line is rejected with
             // 0.
-            if (array3.Length == 2)
+            if (fields.Length == 2)
             {
                 char[] separator4 = new char[1] { '\\' };
-                string[] array4 = array[1].Split(separator4);
+                string[] pathParts = parts[1].Split(separator4);
                 // A path with no backslash returns 0 and leaves path, title and append flag as they
                 // were.
-                if (array4.Length > 1)
+                if (pathParts.Length > 1)
                 {
-                    datafileTitle = array3[1];
-                    appendToExisting = Convert.ToInt32(array3[0]) != 0;
+                    datafileTitle = fields[1];
+                    appendToExisting = Convert.ToInt32(fields[0]) != 0;
                     // The folder is rebuilt with a trailing backslash, which DatafileCommand
                     // relies on when it appends the file name.
                     datafilePath = "";
-                    for (int i = 0; i < array4.Length - 1; i++)
+                    for (int i = 0; i < pathParts.Length - 1; i++)
                     {
-                        datafilePath = datafilePath + array4[i] + "\\";
+                        datafilePath = datafilePath + pathParts[i] + "\\";
                     }
-                    datafileName = array4[array4.Length - 1];
+                    datafileName = pathParts[pathParts.Length - 1];
                     result = 1;
                 }
             }

@@ -117,10 +117,10 @@ internal class IVParams : MeasureParamsBase
                 // Each channel defaults to one sweep and to the first permitted frequency. A
                 // channel with no permitted frequencies keeps its existing freq value.
                 sweepCount[i] = 1;
-                float[] array = actHW.get_PermittedIVFrequencies(i);
-                if (array.Length > 0)
+                float[] freqs = actHW.get_PermittedIVFrequencies(i);
+                if (freqs.Length > 0)
                 {
-                    freq[i] = array[0];
+                    freq[i] = freqs[0];
                 }
             }
             constructed = true;
@@ -179,13 +179,13 @@ internal class IVParams : MeasureParamsBase
 
     public override int RunSeqCommand(string @params)
     {
-        int num = ParseCommandString(@params);
-        if (num != 0)
+        int result = ParseCommandString(@params);
+        if (result != 0)
         {
             LoadParams();
-            num = command.RunSeqCommand();
+            result = command.RunSeqCommand();
         }
-        return num;
+        return result;
     }
 
     public override int RunMeasure()
@@ -217,31 +217,31 @@ internal class IVParams : MeasureParamsBase
         // autorange, preamp, PGA gain, module gain, waveform, wire setup, feedback flag. Booleans
         // are written as 1 or 0.
         string text = "ETOIV '" + mapfilePath + "' " + datafileMask.ToString();
-        int num = m_selectedChannel;
+        int ch = m_selectedChannel;
         // amp, freq and sweepCount are passed as strings, so their format specifiers have no
         // effect. The numbers are written as current-culture text, which is also how they are
         // parsed back.
-        return text + string.Format(" {0:D} {1:G} {2:G} {3:D} {4:D} {5:D} {6:D} {7:D} {8:D} {9:D} {10:D} {11:D}", num, amp[num].ToString(), freq[num].ToString(), range[num], sweepCount[num].ToString(), autoRange[num] ? 1 : 0, preampConfig[num], pgaGain[num], moduleGain[num], waveform[num], m_wireSetup[num], disableDriveFeedback[num] ? 1 : 0);
+        return text + string.Format(" {0:D} {1:G} {2:G} {3:D} {4:D} {5:D} {6:D} {7:D} {8:D} {9:D} {10:D} {11:D}", ch, amp[ch].ToString(), freq[ch].ToString(), range[ch], sweepCount[ch].ToString(), autoRange[ch] ? 1 : 0, preampConfig[ch], pgaGain[ch], moduleGain[ch], waveform[ch], m_wireSetup[ch], disableDriveFeedback[ch] ? 1 : 0);
     }
 
     public override string GetEditorString()
     {
         string text = "ETO IV";
         // Shown 1-based, so channel 0 appears as "Ch. 1".
-        int num = m_selectedChannel + 1;
-        string str = text + string.Format(" Ch. {0:D}:", num);
-        string str2;
+        int shownChannel = m_selectedChannel + 1;
+        string prefix = text + string.Format(" Ch. {0:D}:", shownChannel);
+        string units;
         // Wire setup 0 labels the amplitude in mA; any other value labels it in V.
         if (get_WireSetup(m_selectedChannel) == 0)
         {
-            str2 = "mA";
+            units = "mA";
         }
         else
         {
-            str2 = "V";
+            units = "V";
         }
-        int num2 = ChannelSelect;
-        return str + string.Format(" {0:G}{4:G} {1:G}Hz for {2:G}sec {3:D}-sweeps", amp[num2].ToString(), freq[num2].ToString(), avgTime[num2].ToString(), sweepCount[num2], str2);
+        int ch = ChannelSelect;
+        return prefix + string.Format(" {0:G}{4:G} {1:G}Hz for {2:G}sec {3:D}-sweeps", amp[ch].ToString(), freq[ch].ToString(), avgTime[ch].ToString(), sweepCount[ch], units);
     }
 
     /// <summary>
@@ -250,25 +250,25 @@ internal class IVParams : MeasureParamsBase
     /// </summary>
     public override int ParseCommandString(string cmd)
     {
-        string[] array;
+        string[] parts;
         if (cmd.Contains("'"))
         {
             char[] separator = new char[1] { '\'' };
-            array = cmd.Split(separator);
+            parts = cmd.Split(separator);
         }
         else
         {
             char[] separator2 = new char[1] { '"' };
-            array = cmd.Split(separator2);
+            parts = cmd.Split(separator2);
         }
-        if (array.Length == 3)
+        if (parts.Length == 3)
         {
-            mapfilePath = array[1];
+            mapfilePath = parts[1];
             char[] separator3 = new char[1] { ' ' };
             // Fields must be separated by single spaces. An empty field from doubled spaces makes
             // Convert throw FormatException, and fewer than 13 fields throws
             // IndexOutOfRangeException.
-            string[] fields = array[2].Trim().Split(separator3);
+            string[] fields = parts[2].Trim().Split(separator3);
             datafileMask = Convert.ToInt32(fields[0].Trim());
             int channel = Convert.ToInt32(fields[1].Trim());
             // Only the channel named in the line is updated; the other channel keeps its values.

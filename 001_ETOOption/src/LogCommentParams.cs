@@ -85,13 +85,13 @@ internal class LogCommentParams : CommandParamsBase
 
     public override int RunSeqCommand(string @params)
     {
-        int num = ParseCommandString(@params);
-        if (num != 0)
+        int result = ParseCommandString(@params);
+        if (result != 0)
         {
             LoadParams();
-            num = command.RunSeqCommand();
+            result = command.RunSeqCommand();
         }
-        return num;
+        return result;
     }
 
     public override int RunMeasure()
@@ -123,22 +123,22 @@ internal class LogCommentParams : CommandParamsBase
     public override int ParseCommandString(string cmd)
     {
         int result = 0;
-        string[] array;
+        string[] parts;
         if (cmd.Contains("'"))
         {
             char[] separator = new char[1] { '\'' };
-            array = cmd.Split(separator);
+            parts = cmd.Split(separator);
         }
         else
         {
             char[] separator2 = new char[1] { '"' };
-            array = cmd.Split(separator2);
+            parts = cmd.Split(separator2);
         }
         // Quotes inside the comment give more parts, which are joined back. With fewer than three
         // parts the old comment is kept and 0 is returned, so the step is not run.
-        if (array.Length >= 3)
+        if (parts.Length >= 3)
         {
-            logComment = string.Join(cmd.Contains("'") ? "'" : "\"", array, 1, array.Length - 2);
+            logComment = string.Join(cmd.Contains("'") ? "'" : "\"", parts, 1, parts.Length - 2);
             result = 1;
         }
         return result;

@@ -41,18 +41,18 @@ internal class MapItemReader
         StreamReader streamReader = null;
         try
         {
-            string text = null;
+            string line = null;
             MapItem mapItem = null;
             if (new FileInfo(filePath).Exists)
             {
                 streamReader = new StreamReader(filePath);
                 while (!streamReader.EndOfStream)
                 {
-                    text = streamReader.ReadLine();
+                    line = streamReader.ReadLine();
                     mapItem = new MapItem();
                     // A bad number makes Convert throw out of the constructor; the finally block
                     // still disposes the reader.
-                    if (!ParseLine(text, ref mapItem))
+                    if (!ParseLine(line, ref mapItem))
                     {
                         // Lines that do not parse fully, such as blank or comment-only lines, are
                         // skipped.
@@ -119,13 +119,13 @@ internal class MapItemReader
         bool nextToken = GetNextToken(ref line, 61, ref token);
         if (nextToken)
         {
-            string text = token.ToUpper();
+            string key = token.ToUpper();
             // The key is upper-cased, so "channel" matches in any case. The item number is
             // whatever follows the seven letters.
-            int num = text.IndexOf("CHANNEL");
-            if (num >= 0)
+            int channelAt = key.IndexOf("CHANNEL");
+            if (channelAt >= 0)
             {
-                item.itemNo = Convert.ToInt32(text.Substring(num + 7));
+                item.itemNo = Convert.ToInt32(key.Substring(channelAt + 7));
                 nextToken = GetNextToken(ref line, 44, ref token);
             }
             else
@@ -216,11 +216,11 @@ internal class MapItemReader
     private bool GetNextToken(ref string line, sbyte delimiter, ref string token)
     {
         bool result = false;
-        int num = line.IndexOf((char)delimiter);
-        if (num >= 0)
+        int at = line.IndexOf((char)delimiter);
+        if (at >= 0)
         {
-            token = line.Substring(0, num);
-            line = line.Substring(num + 1);
+            token = line.Substring(0, at);
+            line = line.Substring(at + 1);
             result = true;
         }
         token = token.Trim();
