@@ -308,11 +308,11 @@ internal partial class ResistanceMeasure : MeasureBase
 				// runs continuously. Mode 3 runs a counted measurement. Modes 4 and 5 stop and clear
 				// persistence. Any other value leaves the channel alone. A measurement starts only
 				// after its settings were written.
-				bool continuousMeasure = resParams.runMode[ch] == 2;
+				bool continuousMeasure = resParams.runMode[ch] == ResistanceParams.RM_MEASURE_CONT;
 				resParams.set_ContinuousMeasure(ch, continuousMeasure);
 				switch (resParams.runMode[ch])
 				{
-				case 1:
+				case ResistanceParams.RM_START_EXCITATION:
 					if (ok)
 					{
 						ok = SetMeasureParameters(ch);
@@ -337,7 +337,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					}
 					resParams.excitationPersistant[ch] = ok;
 					break;
-				case 2:
+				case ResistanceParams.RM_MEASURE_CONT:
 					if (ok)
 					{
 						ok = SetMeasureParameters(ch);
@@ -355,7 +355,7 @@ internal partial class ResistanceMeasure : MeasureBase
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
 					break;
-				case 3:
+				case ResistanceParams.RM_MEASURE:
 					if (ok)
 					{
 						if (!resParams.holdParams || !excitationPersistant)
@@ -379,8 +379,8 @@ internal partial class ResistanceMeasure : MeasureBase
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
 					break;
-				case 4:
-				case 5:
+				case ResistanceParams.RM_WAIT_EXCITATION:
+				case ResistanceParams.RM_STOP_EXCITATION:
 					resParams.excitationPersistant[ch] = false;
 					app.actConsoleDlg.StopSeqCheck();
 					StopMeasure(ch);
@@ -506,7 +506,7 @@ internal partial class ResistanceMeasure : MeasureBase
 						ResistanceParams resistanceParams = resParams;
 						// runMode 0 and continuous channels never stop by count. With MeasureCount
 						// 10, the channel stops on its 10th reading.
-						if (!resParams.get_ContinuousMeasure((int)channel) && resistanceParams.runMode[(int)channel] != 0 && measureNumber[(int)channel] >= resistanceParams.get_MeasureCount((int)channel))
+						if (!resParams.get_ContinuousMeasure((int)channel) && resistanceParams.runMode[(int)channel] != ResistanceParams.RM_NOT_RUNNING && measureNumber[(int)channel] >= resistanceParams.get_MeasureCount((int)channel))
 						{
 							measuring[(int)channel] = false;
 							grabber[(int)channel] = false;
@@ -531,7 +531,7 @@ internal partial class ResistanceMeasure : MeasureBase
 									app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 								}
 							}
-							else if ((resParams.get_ContinuousMeasure((int)otherChannel) || resParams.runMode[(int)otherChannel] == 0) && isSequenceCommand)
+							else if ((resParams.get_ContinuousMeasure((int)otherChannel) || resParams.runMode[(int)otherChannel] == ResistanceParams.RM_NOT_RUNNING) && isSequenceCommand)
 							{
 								// The other channel never stops by count, so the sequence may
 								// continue while it runs.

@@ -10,12 +10,12 @@ public class ResistanceParams : MeasureParamsBase
     /// These are run mode codes for each channel, as written in the sequence line.
     /// RM_HOLD_EXCITATION appears only in the file. In memory it is RM_MEASURE plus holdParams.
     /// </summary>
-    private const int RM_NOT_RUNNING = 0;
-    private const int RM_START_EXCITATION = 1;
-    private const int RM_MEASURE_CONT = 2;
-    private const int RM_MEASURE = 3;
-    private const int RM_WAIT_EXCITATION = 4;
-    private const int RM_STOP_EXCITATION = 5;
+    internal const int RM_NOT_RUNNING = 0;
+    internal const int RM_START_EXCITATION = 1;
+    internal const int RM_MEASURE_CONT = 2;
+    internal const int RM_MEASURE = 3;
+    internal const int RM_WAIT_EXCITATION = 4;
+    internal const int RM_STOP_EXCITATION = 5;
     private const int RM_HOLD_EXCITATION = 6;
 
     /// <summary>
