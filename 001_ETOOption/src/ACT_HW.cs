@@ -109,8 +109,7 @@ internal partial class ACT_HW : ACT_HWBase
         voltageWaveform = new float[2, 1024];
 
         // The first write is spaced from the moment of construction.
-        DateTime ts = DateTime.Now;
-        lastWriteTime = ts;
+        lastWriteTime = DateTime.Now;
 
         ivStartQuad = 0;
         // The default is a full 4-quadrant sweep. SelectIVWaveform may lower the end quadrant to

@@ -290,39 +290,24 @@ partial class DVDIParams : MeasureParamsBase
             // ch selects the entry of every per-channel array below, so it must be 0 or 1.
             int ch = Convert.ToInt32(ns[1].Trim());
             ChannelSelect = ch;
-            float ampl = (float)System.Convert.ToDouble((ns[2].Trim()));
-            amp[ch] = ampl;
-            float frq = (float)System.Convert.ToDouble((ns[3].Trim()));
-            freq[ch] = frq;
-            String rg = ns[4];
-            range[ch] = System.Convert.ToInt32(rg.Trim());
-            float avg = (float)System.Convert.ToDouble((ns[5].Trim()));
-            avgTime[ch] = avg;
+            amp[ch] = (float)System.Convert.ToDouble(ns[2].Trim());
+            freq[ch] = (float)System.Convert.ToDouble(ns[3].Trim());
+            range[ch] = System.Convert.ToInt32(ns[4].Trim());
+            avgTime[ch] = (float)System.Convert.ToDouble(ns[5].Trim());
             // Any nonzero value turns auto range on.
-            byte ar = (byte) ((System.Convert.ToInt32(ns[6].Trim()) == 0) ? 0 : 1);
-            autoRange[ch] = ar != 0;
-            String pam = ns[7];
-            preampConfig[ch] = System.Convert.ToInt32(pam.Trim());
-            String pg = ns[8];
-            pgaGain[ch] = System.Convert.ToInt32(pg.Trim());
-            String mg = ns[9];
-            moduleGain[ch] = System.Convert.ToInt32(mg.Trim());
+            autoRange[ch] = System.Convert.ToInt32(ns[6].Trim()) != 0;
+            preampConfig[ch] = System.Convert.ToInt32(ns[7].Trim());
+            pgaGain[ch] = System.Convert.ToInt32(ns[8].Trim());
+            moduleGain[ch] = System.Convert.ToInt32(ns[9].Trim());
             // Any nonzero value counts as true, as for auto range.
-            byte rs = (byte)((System.Convert.ToInt32(ns[10].Trim()) == 0) ? 0 : 1);
-            rampToStart[ch] = rs != 0;
-            String st = ns[11];
-            settlingTime[ch] = System.Convert.ToInt32(st.Trim());
-            float dc = (float)System.Convert.ToDouble(ns[12].Trim());
-            dcAmplitude[ch] = dc;
-            String ss0 = ns[13];
-            startQuadrant[ch] = System.Convert.ToInt32(ss0.Trim());
-            String ss1 = ns[14];
-            endQuadrant[ch] = System.Convert.ToInt32(ss1.Trim());
-            String ss2 = ns[15];
-            stepsPerQuadrant[ch] = System.Convert.ToInt32(ss2.Trim());
-            String ws = ns[16];
+            rampToStart[ch] = System.Convert.ToInt32(ns[10].Trim()) != 0;
+            settlingTime[ch] = System.Convert.ToInt32(ns[11].Trim());
+            dcAmplitude[ch] = (float)System.Convert.ToDouble(ns[12].Trim());
+            startQuadrant[ch] = System.Convert.ToInt32(ns[13].Trim());
+            endQuadrant[ch] = System.Convert.ToInt32(ns[14].Trim());
+            stepsPerQuadrant[ch] = System.Convert.ToInt32(ns[15].Trim());
             // Wire setup goes through its setter rather than straight into the array.
-            set_WireSetup(ch, System.Convert.ToInt32(ws.Trim()));
+            set_WireSetup(ch, System.Convert.ToInt32(ns[16].Trim()));
         }
         return 1;
     }

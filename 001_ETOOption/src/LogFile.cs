@@ -79,8 +79,7 @@ public class LogFile : System.ComponentModel.INotifyPropertyChanged
 		{
 			do
 			{
-				var bk = block.Dequeue();
-				this.dataBlock.Enqueue(bk);
+				this.dataBlock.Enqueue(block.Dequeue());
 			}
 			while (block.Count > 0);
 		}
