@@ -382,13 +382,13 @@ public class ACTLogFile : LogFile
 	/// </summary>
 	public void WriteHeader()
 	{
-		var ss = ETOOption.ACTApplication.Instance().GetAppVersion();
+		var appVersion = ETOOption.ACTApplication.Instance().GetAppVersion();
 		ClearHeaderItems();
 		AddHeaderItem(";Copyright 2015, Example Instruments, Inc. All rights reserved.");
 		DateTime time = DateTime.Now;
 		AddHeaderItem("FILEOPENTIME, 0.0, ," + time);
-		AddHeaderItem("BYAPP, Electrical Transport Option, " + ss);
-		AddHeaderItem("INFO, APPNAME, ETOption, " + ss);
+		AddHeaderItem("BYAPP, Electrical Transport Option, " + appVersion);
+		AddHeaderItem("INFO, APPNAME, ETOption, " + appVersion);
 		int limit = infoItemList.Count;
 		for (int i = 0; i < limit; i++)
 			AddHeaderItem("INFO," + infoItemList[i]);

@@ -437,8 +437,8 @@ internal partial class IVMeasure : MeasureBase
 
             // The second wait is N/f with the fraction dropped, and at least 10. For N = 10 and f
             // = 4 this gives 2, which is raised to 10.
-            double t1 = (int)((IVTimeoutTaskInfo)state).parent.ivParams[((IVTimeoutTaskInfo)state).channel];
-            int waitTime = (int)(t1 / ((IVTimeoutTaskInfo)state).parent.ivParams.get_Frequency(((IVTimeoutTaskInfo)state).channel));
+            double sweeps = (int)((IVTimeoutTaskInfo)state).parent.ivParams[((IVTimeoutTaskInfo)state).channel];
+            int waitTime = (int)(sweeps / ((IVTimeoutTaskInfo)state).parent.ivParams.get_Frequency(((IVTimeoutTaskInfo)state).channel));
             waitTime = Math.Max(waitTime, 10 );
             if (((IVTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((IVTimeoutTaskInfo)state).channel, waitTime))
             {

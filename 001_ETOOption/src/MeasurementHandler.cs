@@ -35,9 +35,9 @@ internal partial class MeasurementHandler : IDisposable
 		get
 		{
 			Monitor.Enter(this);
-			bool flag = this.m_measureRunning;
+			bool running = this.m_measureRunning;
 			Monitor.Exit(this);
-			return flag;
+			return running;
 		}
 		[param: MarshalAs(UnmanagedType.U1)]
 		set
@@ -54,13 +54,13 @@ internal partial class MeasurementHandler : IDisposable
 		get
 		{
 			Monitor.Enter(this.measureRequests);
-			bool flag = false;
+			bool pending = false;
 			if (this.measureRequests.Count > 0)
 			{
-				flag = true;
+				pending = true;
 			}
 			Monitor.Exit(this.measureRequests);
-			return flag;
+			return pending;
 		}
 	}
 
@@ -80,9 +80,9 @@ internal partial class MeasurementHandler : IDisposable
 		get
 		{
 			Monitor.Enter(this);
-			bool flag = this.m_sequenceMeasureRunning;
+			bool running = this.m_sequenceMeasureRunning;
 			Monitor.Exit(this);
-			return flag;
+			return running;
 		}
 		[param: MarshalAs(UnmanagedType.U1)]
 		set

@@ -369,7 +369,7 @@ public partial class QdMultiVu : IDisposable
         char[] delimitChars = { ' ', ',' };
 	      int retval = 1;
 	      double[] result;
-        uint tworesult;
+        uint mask;
 		
 		SendPpmsCommand("USERTEMP?", ref readMsg , ref writeMsg , 0, 0.0);
 		
@@ -382,15 +382,15 @@ public partial class QdMultiVu : IDisposable
 			return 1;
 		// The last character of each reply is dropped before splitting on space and comma. A
 		// non-numeric token makes Parse throw FormatException, which is not caught here.
-		int tt1 = int.Parse(remtempParse[0]);
-		if (tt1 == 0)
+		int itemNumber = int.Parse(remtempParse[0]);
+		if (itemNumber == 0)
 			return 1;
-		// Example: a reply starting "3," gives tworesult 8, the same request GetPpmsPosition
+		// Example: a reply starting "3," gives mask 8, the same request GetPpmsPosition
 		// sends. An index of 0 returns 1 without a second request.
-		tworesult = (uint)(Math.Pow(2.0, 1.0 * tt1));
+		mask = (uint)(Math.Pow(2.0, 1.0 * itemNumber));
 		
 		//Send GETDAT WITH VALUE
-		SendPpmsCommand("GETDAT? " + tworesult.ToString(), ref readMsg, ref writeMsg , 0, 0.0);
+		SendPpmsCommand("GETDAT? " + mask.ToString(), ref readMsg, ref writeMsg , 0, 0.0);
 		
 		if (readMsg == "")
 			return 1;
