@@ -300,7 +300,7 @@ public class ACTLogFile : LogFile
 				if (VerifyFileFormat(datafilePath))
 				{
 					var logMessage = "Appending to datafile: " + datafilePath;
-					LogMessageItem?.Invoke(0, logMessage);
+					LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, logMessage);
 					if (!lockFilenameChange)
 					{
 						headerWritten = true;
@@ -335,7 +335,7 @@ public class ACTLogFile : LogFile
 				if (fileInformation.Exists)
 				{
 					var logMessage = "Logging to new datafile: " + datafilePath;
-					LogMessageItem?.Invoke(0, logMessage);
+					LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, logMessage);
 					// "C:\d\run.dat" becomes "C:\d\run_00001.dat", or the first higher number not
 					// yet on disk.
 					var newFileName = NewFileName(datafilePath, ".dat");
@@ -382,13 +382,13 @@ public class ACTLogFile : LogFile
 	/// </summary>
 	public void WriteHeader()
 	{
-		var ss = ETOOption.ACTApplication.Instance().GetAppVersion();
+		var appVersion = ETOOption.ACTApplication.Instance().GetAppVersion();
 		ClearHeaderItems();
 		AddHeaderItem(";Copyright 2015, Example Instruments, Inc. All rights reserved.");
 		DateTime time = DateTime.Now;
 		AddHeaderItem("FILEOPENTIME, 0.0, ," + time);
-		AddHeaderItem("BYAPP, Electrical Transport Option, " + ss);
-		AddHeaderItem("INFO, APPNAME, ETOption, " + ss);
+		AddHeaderItem("BYAPP, Electrical Transport Option, " + appVersion);
+		AddHeaderItem("INFO, APPNAME, ETOption, " + appVersion);
 		int limit = infoItemList.Count;
 		for (int i = 0; i < limit; i++)
 			AddHeaderItem("INFO," + infoItemList[i]);

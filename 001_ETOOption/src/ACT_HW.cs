@@ -109,8 +109,7 @@ internal partial class ACT_HW : ACT_HWBase
         voltageWaveform = new float[2, 1024];
 
         // The first write is spaced from the moment of construction.
-        DateTime ts = DateTime.Now;
-        lastWriteTime = ts;
+        lastWriteTime = DateTime.Now;
 
         ivStartQuad = 0;
         // The default is a full 4-quadrant sweep. SelectIVWaveform may lower the end quadrant to
@@ -437,11 +436,10 @@ internal partial class ACT_HW : ACT_HWBase
         string messageString = string.Format("Setting ETO measure mode to {0:D}.", mode);
         raise_LogMessageItem((uint)LoggingSeverity.Debug, messageString);
 
-        int intMode = (int)mode;
         // This is mode modulo 3, and it is the value written to the module. For example, mode 4
         // sends 1 and mode 2 sends 2. Only the caller's original mode is kept in
         // m_currentMeasurementMode.
-        int cookedMode = intMode - ((intMode / 3) * 3);
+        int cookedMode = mode - ((mode / 3) * 3);
 
         retryCount = 1;
         do

@@ -35,7 +35,7 @@ public abstract class ACT_HWBase : IDisposable
 		/// <summary>
 		/// Empty here; subclasses override it to release hardware resources.
 		/// </summary>
-		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
 		{
 		}
 
@@ -72,17 +72,17 @@ public abstract class ACT_HWBase : IDisposable
 			this.permittedIVFreqVals[0] = new float[] { 0f };
 			this.permittedIVFreqVals[1] = new float[] { 0f };
 			defaultFrequency = new float[2];
-			// Each ae is created here so that ReadIniFile can assign min and max on existing
+			// Each MinMaxRange is created here so that ReadIniFile can assign min and max on existing
 			// entries.
-			acAmpRange = new ae[2];
-			acAmpRange[0] = new ae();
-			acAmpRange[1] = new ae();
-			dcAmpRange = new ae[2];
-			dcAmpRange[0] = new ae();
-			dcAmpRange[1] = new ae();
-			avgTimeRange = new ae[2];
-			avgTimeRange[0] = new ae();
-			avgTimeRange[1] = new ae();
+			acAmpRange = new MinMaxRange[2];
+			acAmpRange[0] = new MinMaxRange();
+			acAmpRange[1] = new MinMaxRange();
+			dcAmpRange = new MinMaxRange[2];
+			dcAmpRange[0] = new MinMaxRange();
+			dcAmpRange[1] = new MinMaxRange();
+			avgTimeRange = new MinMaxRange[2];
+			avgTimeRange[0] = new MinMaxRange();
+			avgTimeRange[1] = new MinMaxRange();
 			// m_NodeID is static, so constructing any instance resets the node id shared by every
 			// instance to 16.
 			m_NodeID = 16;
@@ -123,13 +123,10 @@ public abstract class ACT_HWBase : IDisposable
 		/// </summary>
 		public void Ch1ReadyCallback(ref TxPDO_Type pdo_data)
 		{
-			bool flag = true;
-			bool flag2 = this.bypassPDO != flag;
-			if (flag2)
+			if (!this.bypassPDO)
 			{
 				this.raise_OnInternalTypedReady(0U);
-				bool flag4 = !this.bypassingDataRead;
-				if (flag4)
+				if (!this.bypassingDataRead)
 				{
 					this.raise_OnTypedReady(0U);
 				}
@@ -141,13 +138,10 @@ public abstract class ACT_HWBase : IDisposable
 		/// </summary>
 		public void Ch2ReadyCallback(ref TxPDO_Type pdo_data)
 		{
-			bool flag = true;
-			bool flag2 = this.bypassPDO != flag;
-			if (flag2)
+			if (!this.bypassPDO)
 			{
 				this.raise_OnInternalTypedReady(1U);
-				bool flag4 = !this.bypassingDataRead;
-				if (flag4)
+				if (!this.bypassingDataRead)
 				{
 					this.raise_OnTypedReady(1U);
 				}
@@ -170,8 +164,7 @@ public abstract class ACT_HWBase : IDisposable
 		public void GetCh1Data()
 		{
 			this.raise_OnInternalTypedReady(0U);
-			bool flag2 = !this.bypassingDataRead;
-			if (flag2)
+			if (!this.bypassingDataRead)
 			{
 				this.raise_OnTypedReady(0U);
 			}
@@ -180,8 +173,7 @@ public abstract class ACT_HWBase : IDisposable
 		public void GetCh2Data()
 		{
 			this.raise_OnInternalTypedReady(1U);
-			bool flag2 = !this.bypassingDataRead;
-			if (flag2)
+			if (!this.bypassingDataRead)
 			{
 				this.raise_OnTypedReady(1U);
 			}
@@ -508,15 +500,16 @@ public abstract class ACT_HWBase : IDisposable
 		}
 
 		/// <summary>
-		/// An out-of-range index returns a new, separate ae, so changes made to it are not stored.
+		/// An out-of-range index returns a new, separate MinMaxRange, so changes made to it are not
+		/// stored.
 		/// </summary>
-		public ae get_ACAmplitudeRange(int idx)
+		public MinMaxRange get_ACAmplitudeRange(int idx)
 		{
 			if ((uint)idx <= 1u)
 			{
 				return this.acAmpRange[idx];
 			}
-			return new ae();
+			return new MinMaxRange();
 		}
 
 		public float get_ACAmplitudeMin(int idx)
@@ -537,13 +530,13 @@ public abstract class ACT_HWBase : IDisposable
 			return 0f;
 		}
 
-		public ae get_DCAmplitudeRange(int idx)
+		public MinMaxRange get_DCAmplitudeRange(int idx)
 		{
 			if ((uint)idx <= 1u)
 			{
 				return this.dcAmpRange[idx];
 			}
-			return new ae();
+			return new MinMaxRange();
 		}
 
 		public float get_DCAmplitudeMin(int idx)
@@ -564,13 +557,13 @@ public abstract class ACT_HWBase : IDisposable
 			return 0f;
 		}
 
-		public ae get_AvgTimeRange(int idx)
+		public MinMaxRange get_AvgTimeRange(int idx)
 		{
 			if ((uint)idx <= 1u)
 			{
 				return this.avgTimeRange[idx];
 			}
-			return new ae();
+			return new MinMaxRange();
 		}
 
 		public float get_AvgTimeMin(int idx)
@@ -709,11 +702,11 @@ public abstract class ACT_HWBase : IDisposable
 			{
 				','
 			};
-			int num = 0;
+			int ch = 0;
 			do
 			{
 				string section;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section = "ResistanceFreqsCh1";
 				}
@@ -725,17 +718,17 @@ public abstract class ACT_HWBase : IDisposable
 				// comma-separated item must parse as a float under the current culture, so a
 				// trailing comma leaves an empty item that fails to parse.
 				string value = iniFile.GetValue("Config", section, "10,20,30,40,50,60");
-				string[] array = value.Split(separator);
-				int num2 = array.GetLength(0);
+				string[] resistanceFreqs = value.Split(separator);
+				int resistanceCount = resistanceFreqs.GetLength(0);
 				// The array is replaced, not resized, so a caller still holding the old array from
 				// get_PermittedResistanceFrequencies keeps the old values.
-				this.permittedResistanceFreqVals[num] = new float[num2];
-				for (int num3 = 0; num3 < num2; num3++)
+				this.permittedResistanceFreqVals[ch] = new float[resistanceCount];
+				for (int i = 0; i < resistanceCount; i++)
 				{
-					this.permittedResistanceFreqVals[num][num3] = Convert.ToSingle(array[num3].Trim());
+					this.permittedResistanceFreqVals[ch][i] = Convert.ToSingle(resistanceFreqs[i].Trim());
 				}
 				string section2;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section2 = "DVDIFreqsCh1";
 				}
@@ -743,15 +736,15 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section2 = "DVDIFreqsCh2";
 				}
-				string[] array2 = iniFile.GetValue("Config", section2, "10,20,30,40,50,60").Split(separator);
-				int num4 = array2.GetLength(0);
-				this.permittedDVDIFreqVals[num] = new float[num4];
-				for (int num5 = 0; num5 < num4; num5++)
+				string[] dvdiFreqs = iniFile.GetValue("Config", section2, "10,20,30,40,50,60").Split(separator);
+				int dvdiCount = dvdiFreqs.GetLength(0);
+				this.permittedDVDIFreqVals[ch] = new float[dvdiCount];
+				for (int i = 0; i < dvdiCount; i++)
 				{
-					this.permittedDVDIFreqVals[num][num5] = Convert.ToSingle(array2[num5].Trim());
+					this.permittedDVDIFreqVals[ch][i] = Convert.ToSingle(dvdiFreqs[i].Trim());
 				}
 				string section3;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section3 = "IVFreqsCh1";
 				}
@@ -759,15 +752,15 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section3 = "IVFreqsCh2";
 				}
-				string[] array3 = iniFile.GetValue("Config", section3, "10,20,30,40,50,60").Split(separator);
-				int num6 = array3.GetLength(0);
-				this.permittedIVFreqVals[num] = new float[num6];
-				for (int num7 = 0; num7 < num6; num7++)
+				string[] ivFreqs = iniFile.GetValue("Config", section3, "10,20,30,40,50,60").Split(separator);
+				int ivCount = ivFreqs.GetLength(0);
+				this.permittedIVFreqVals[ch] = new float[ivCount];
+				for (int i = 0; i < ivCount; i++)
 				{
-					this.permittedIVFreqVals[num][num7] = Convert.ToSingle(array3[num7].Trim());
+					this.permittedIVFreqVals[ch][i] = Convert.ToSingle(ivFreqs[i].Trim());
 				}
 				string section4;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section4 = "defaultFreqCh1";
 				}
@@ -777,9 +770,9 @@ public abstract class ACT_HWBase : IDisposable
 				}
 				// This overwrites the placeholder 0 set in the constructor. Before ReadIniFile
 				// runs, a valid channel reports 0, while an out-of-range channel reports 100.
-				this.defaultFrequency[num] = Convert.ToSingle(iniFile.GetValue("Config", section4, "100"));
+				this.defaultFrequency[ch] = Convert.ToSingle(iniFile.GetValue("Config", section4, "100"));
 				string section5;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section5 = "acMinCh1";
 				}
@@ -787,9 +780,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section5 = "acMinCh2";
 				}
-				this.acAmpRange[num].min = Convert.ToSingle(iniFile.GetValue("Config", section5, "0.00001"));
+				this.acAmpRange[ch].min = Convert.ToSingle(iniFile.GetValue("Config", section5, "0.00001"));
 				string section6;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section6 = "acMaxCh1";
 				}
@@ -797,9 +790,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section6 = "acMaxCh2";
 				}
-				this.acAmpRange[num].max = Convert.ToSingle(iniFile.GetValue("Config", section6, "100"));
+				this.acAmpRange[ch].max = Convert.ToSingle(iniFile.GetValue("Config", section6, "100"));
 				string section7;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section7 = "dcMinCh1";
 				}
@@ -807,9 +800,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section7 = "dcMinCh2";
 				}
-				this.dcAmpRange[num].min = Convert.ToSingle(iniFile.GetValue("Config", section7, "0.00001"));
+				this.dcAmpRange[ch].min = Convert.ToSingle(iniFile.GetValue("Config", section7, "0.00001"));
 				string section8;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section8 = "dcMaxCh1";
 				}
@@ -817,9 +810,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section8 = "dcMaxCh2";
 				}
-				this.dcAmpRange[num].max = Convert.ToSingle(iniFile.GetValue("Config", section8, "100"));
+				this.dcAmpRange[ch].max = Convert.ToSingle(iniFile.GetValue("Config", section8, "100"));
 				string section9;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section9 = "avgTimeMinCh1";
 				}
@@ -827,9 +820,9 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section9 = "avgTimeMinCh2";
 				}
-				this.avgTimeRange[num].min = Convert.ToSingle(iniFile.GetValue("Config", section9, "0.1"));
+				this.avgTimeRange[ch].min = Convert.ToSingle(iniFile.GetValue("Config", section9, "0.1"));
 				string section10;
-				if (num == 0)
+				if (ch == 0)
 				{
 					section10 = "avgTimeMaxCh1";
 				}
@@ -837,10 +830,10 @@ public abstract class ACT_HWBase : IDisposable
 				{
 					section10 = "avgTimeMaxCh2";
 				}
-				this.avgTimeRange[num].max = Convert.ToSingle(iniFile.GetValue("Config", section10, "10000"));
-				num = num + 1;
+				this.avgTimeRange[ch].max = Convert.ToSingle(iniFile.GetValue("Config", section10, "10000"));
+				ch = ch + 1;
 			}
-			while (num < 2);
+			while (ch < 2);
 			return true;
 		}
 
@@ -879,11 +872,11 @@ public abstract class ACT_HWBase : IDisposable
 
 		protected bool waveformDataReceived;
 
-		protected ae[] avgTimeRange;
+		protected MinMaxRange[] avgTimeRange;
 
-		protected ae[] acAmpRange;
+		protected MinMaxRange[] acAmpRange;
 
-		protected ae[] dcAmpRange;
+		protected MinMaxRange[] dcAmpRange;
 
 		protected float[] defaultFrequency;
 }

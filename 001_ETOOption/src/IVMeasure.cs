@@ -1,5 +1,6 @@
 using System;
 using System.Threading;
+using ElectricalTransport;
 using ETOOption;
 using System.Runtime.InteropServices;
 
@@ -20,15 +21,15 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public IVMeasure()
     {
-        bool flag = false;
+        bool constructed = false;
         try
         {
             this.autorangeComplete = new bool[2];
-            flag = true;
+            constructed = true;
         }
         finally
         {
-            if (!flag)
+            if (!constructed)
             {
                 base.Dispose(true);
             }
@@ -42,23 +43,22 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public override bool SetMeasureParameters(int ch)
     {
-        bool flag = this.actHW.SelectIVChannel(ch);
-        if (flag)
+        bool ok = this.actHW.SelectIVChannel(ch);
+        if (ok)
         {
             // The per-channel indexer value is sent as the sweep count here. The same value drives
             // the progress and timeout timing in StartMeasure.
-            flag = this.actHW.SelectIVSweepCount(this.ivParams[ch]);
-            if (flag)
+            ok = this.actHW.SelectIVSweepCount(this.ivParams[ch]);
+            if (ok)
             {
                 Thread.Sleep(200);
-                flag = this.actHW.SelectIVWaveform(this.ivParams.get_Waveform(ch));
+                ok = this.actHW.SelectIVWaveform(this.ivParams.get_Waveform(ch));
                 Thread.Sleep(200);
             }
         }
         float value = this.ivParams.get_Amplitude(ch);
 
 
-        byte num;
         int rangeBackup = 0;
         // With wire setup 1 the range is forced to 6 only while the base parameters are sent. The
         // saved range is put back at the end, even when a hardware step failed.
@@ -68,31 +68,24 @@ internal partial class IVMeasure : MeasureBase
             value = this.ivParams.get_Amplitude(ch);
             this.ivParams.set_Range(ch, 6);
         }
-        if (flag)
+        if (ok)
         {
-            flag = base.SetMeasureParameters(ch);
-            if (flag)
+            ok = base.SetMeasureParameters(ch);
+            if (ok)
             {
                 // Hi-Z drive is enabled exactly when drive feedback is not disabled.
-                if (!this.ivParams.get_DisableDriveFeedback(ch))
-                {
-                    num = 1;
-                }
-                else {
-                    num = 0;
-                }
-                flag = this.actHW.SetCurrentDriveHiZEnabled(ch, (byte)num != 0);
-                if (flag)
+                ok = this.actHW.SetCurrentDriveHiZEnabled(ch, !this.ivParams.get_DisableDriveFeedback(ch));
+                if (ok)
                 {
                     // Low-Z correction is turned on only for disabled feedback with wire setup 0.
                     // Every other combination turns it off, so an earlier setting is cleared.
                     if (this.ivParams.get_DisableDriveFeedback(ch) && this.ivParams.get_WireSetup(ch) == 0)
                     {
-                        flag = this.actHW.SetLowZCorrectionEnabled(ch, true);
+                        ok = this.actHW.SetLowZCorrectionEnabled(ch, true);
                     }
                     else
                     {
-                        flag = this.actHW.SetLowZCorrectionEnabled(ch, false);
+                        ok = this.actHW.SetLowZCorrectionEnabled(ch, false);
                     }
                 }
             }
@@ -103,15 +96,15 @@ internal partial class IVMeasure : MeasureBase
         {
             value *= 10.0f;
         }
-        if (flag)
+        if (ok)
         {
-            flag = this.actHW.SetACCurrentSetpoint(ch, value);
+            ok = this.actHW.SetACCurrentSetpoint(ch, value);
         }
         if (this.ivParams.get_WireSetup(ch) == 1)
         {
             this.ivParams.set_Range(ch, rangeBackup);
         }
-        return flag;
+        return ok;
     }
 
     /// <summary>
@@ -127,7 +120,7 @@ internal partial class IVMeasure : MeasureBase
         this.actHW.SetMeasureMode(0, 0);
         this.actHW.SetMeasureMode(1, 0);
         Thread.Sleep(1000);
-        this.raise_LogMessageItem(0, "--Starting IV Measure--");
+        this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Starting IV Measure--");
         this.actHW.SetCallbackMode(0);
         continueFlag = this.actHW.EnterSetupMode(1);
         if (continueFlag)
@@ -135,7 +128,7 @@ internal partial class IVMeasure : MeasureBase
             continueFlag = this.ResetMeasureParameters();
             if (continueFlag)
             {
-                this.raise_LogMessageItem(0, "--Setting IV Measure Parameters--");
+                this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Setting IV Measure Parameters--");
                 continueFlag = this.SetMeasureParameters(channel);
                 if (continueFlag)
                 {
@@ -165,7 +158,7 @@ internal partial class IVMeasure : MeasureBase
         this.actHW.EnterSetupMode(0);
         if (continueFlag)
         {
-            this.raise_LogMessageItem(0, "--IV Setup Complete Starting Measure--");
+            this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--IV Setup Complete Starting Measure--");
             if (ivParams.get_AutoRange(channel))
             {
                 this.StartAutorange(channel);
@@ -177,14 +170,14 @@ internal partial class IVMeasure : MeasureBase
         }
         else
         {
-            this.raise_LogMessageItem(0, "Not all parameter successfully, aborting IV measurement.");
+            this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameter successfully, aborting IV measurement.");
             this.measureStopped = true;
             MeasurementHandler.Instance.ResetMeasureRequest();
             this.MeasureStatus = MeasureBase.MeasurementStatus.MS_Aborted;
             if (this.isSequenceCommand)
             {
                 this.isSequenceCommand = false;
-                this.app.pMultiVu.SetHoldoffState(0);
+                this.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
             }
         }
     }
@@ -195,14 +188,13 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public void StartMeasure(int ch)
     {
-        bool blah = true;
         MeasurementHandler.Instance.MeasureRunning = true;
         if (this.isSequenceCommand)
         {
             MeasurementHandler.Instance.SequenceMeasureRunning = true;
         }
         this.app.logger.LockFilenameChange = true; 
-        int num = this.ivParams.ChannelSelect;
+        int selected = this.ivParams.ChannelSelect;
         if ((!this.measuring[0]) && (!this.measuring[1]))
         {
 
@@ -211,26 +203,23 @@ internal partial class IVMeasure : MeasureBase
             actApp.actConsoleDlg.CurrentMeasureParams = this.ivParams;
 
             ETOOption.ACTMainForm actMainForm = actApp.actConsoleDlg;
-            actMainForm.CurrentMeasurementType = 2;
+            actMainForm.CurrentMeasurementType = MeasurementType.IV;
 
             // The progress bar length is N*0.1 + 50 + 2N/f, where N is the indexer value and f the
             // frequency. With N = 10 and f = 1 this gives 71.
-            double num1 = (double)(this.ivParams[num] << 1);
-            double num3 = num1 / (double)this.ivParams.get_Frequency(num);
-            actMainForm.StartProgressBar((float)(this.ivParams[num] * 0.1 + 50.0 + num3));
+            double twiceSweepTime = (double)(this.ivParams[selected] << 1) / (double)this.ivParams.get_Frequency(selected);
+            actMainForm.StartProgressBar((float)(this.ivParams[selected] * 0.1 + 50.0 + twiceSweepTime));
             actMainForm.AddGrabberCallback();
 
             // The timeout in ms is (N + 1500)*60 + 1000N/f. With N = 10 and f = 1 this gives 90600
             // + 10000 = 100600 ms.
-            double num5 = (double)(this.ivParams[num] * 1000);
-            double num7 = num5 / (double)this.ivParams.get_Frequency(num);
-            int num9 = (int)((this.ivParams[num] + 1500) * 60 + num7);
+            double sweepTimeMs = (double)(this.ivParams[selected] * 1000) / (double)this.ivParams.get_Frequency(selected);
+            int timeout = (int)((this.ivParams[selected] + 1500) * 60 + sweepTimeMs);
             // Non-PDO hardware instead polls once after 1000N/f + 500 ms, for example 10500 ms for
             // N = 10 and f = 1.
-            if (this.actHW.IsNonPDO() == blah)
+            if (this.actHW.IsNonPDO())
             {
-                double num2 = (double)this.ivParams[num];
-                num9 = (int)(num2 / (double)this.ivParams.get_Frequency(num) * 1000.0 + 500.0);
+                timeout = (int)((double)this.ivParams[selected] / (double)this.ivParams.get_Frequency(selected) * 1000.0 + 500.0);
             }
             this.signalTimeoutThreadEvent = new AutoResetEvent(false);
             IVTimeoutTaskInfo state = new IVTimeoutTaskInfo();
@@ -240,13 +229,13 @@ internal partial class IVMeasure : MeasureBase
             // On PDO hardware the wait is a pure timeout, which MeasureReadyCallback cancels by
             // setting the event. On non-PDO hardware the same wait triggers the data poll. In both
             // cases the wait fires at most once.
-            if (this.actHW.IsNonPDO() == blah)
+            if (this.actHW.IsNonPDO())
             {
-                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.PollingProcNonPDO), state, num9, true);
+                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.PollingProcNonPDO), state, timeout, true);
             }
             else
             {
-                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.TimeoutProc), state, num9, true);
+                state.handle = ThreadPool.RegisterWaitForSingleObject(this.signalTimeoutThreadEvent, new WaitOrTimerCallback(IVMeasure.TimeoutProc), state, timeout, true);
             }
             this.autorangeComplete[ch] = false;
             // The handler is removed again by MeasureReadyCallback and by StopMeasureRequest.
@@ -267,7 +256,7 @@ internal partial class IVMeasure : MeasureBase
                 {
                     this.abortIVMeasure = false;
                 }
-                this.raise_LogMessageItem(4, "Adding IV retrieved handler.");
+                this.raise_LogMessageItem((uint)LoggingSeverity.Debug, "Adding IV retrieved handler.");
                 this.grabber.StoreData = true;
                 this.grabber.retrievedHandler += new DataRetrievedHandler(actApp.GrabberCallback);
                 this.grabber[ch] = true;
@@ -289,13 +278,12 @@ internal partial class IVMeasure : MeasureBase
             MeasurementHandler.Instance.SequenceMeasureRunning = true;
         }
         this.app.logger.LockFilenameChange = true; 
-        int num = this.ivParams.ChannelSelect;
+        int selected = this.ivParams.ChannelSelect;
         if ((!this.measuring[0]) && (!this.measuring[1]))
         {
-            double num1 = (double)(this.ivParams[num] * 1000);
-            double num3 = num1 / (double)this.ivParams.get_Frequency(num);
-            int num5 = (int)((this.ivParams[num] + 1500) * 60 + num3);
-            int maxValue = num5 * 10;
+            double sweepTimeMs = (double)(this.ivParams[selected] * 1000) / (double)this.ivParams.get_Frequency(selected);
+            int measureTimeout = (int)((this.ivParams[selected] + 1500) * 60 + sweepTimeMs);
+            int maxValue = measureTimeout * 10;
             this.signalTimeoutThreadEvent = new AutoResetEvent(false);
             IVTimeoutTaskInfo state = new IVTimeoutTaskInfo();
             state.parent = this;
@@ -318,14 +306,14 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public void StopMeasureRequest()
     {
-        int num = 0;
+        int ch = 0;
         do
         {
-            this.measuring[num] = false;
-            this.grabber[num] = false;
-            num++;
+            this.measuring[ch] = false;
+            this.grabber[ch] = false;
+            ch++;
         }
-        while (num < 2);
+        while (ch < 2);
         // Setting the event makes a pending TimeoutProc or PollingProcNonPDO run with timedOut
         // false, so it only unregisters instead of aborting.
         AutoResetEvent signalTimeoutThreadEvent = this.signalTimeoutThreadEvent;
@@ -356,7 +344,7 @@ internal partial class IVMeasure : MeasureBase
         actMainForm.StopProgressBar();
         actApp.logger.LockFilenameChange = false;
         MeasurementHandler.Instance.MeasureRunning = false;
-        actApp.pMultiVu.SetHoldoffState(0);
+        actApp.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
     }
 
     /// <summary>
@@ -394,7 +382,7 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     public override int AbortMeasure(int queryAbort)
     {
-        this.raise_LogMessageItem(0, "--Requesting IV Measure Abort--");
+        this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting IV Measure Abort--");
         abortIVMeasure = true;
         return 1;
     }
@@ -416,7 +404,7 @@ internal partial class IVMeasure : MeasureBase
             {
                 registeredWaitHandle.Unregister(null);
             }
-            ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "PDO Measure timeout, aborting measurement.");
+            ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "PDO Measure timeout, aborting measurement.");
             ((IVTimeoutTaskInfo)state).parent.CheckTimeout();
         }
         else
@@ -436,12 +424,10 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     private static void PollingProcNonPDO(object state, bool timedOut)
     {
-        bool blah = true;
-
         if (timedOut)
         {
             System.Threading.RegisteredWaitHandle registeredWaitHandle;
-            ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "IVMeasure::PollingProcNonPDO() checking data...");
+            ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "IVMeasure::PollingProcNonPDO() checking data...");
 
             registeredWaitHandle = ((IVTimeoutTaskInfo)state).handle;
             if (registeredWaitHandle != null)
@@ -451,10 +437,10 @@ internal partial class IVMeasure : MeasureBase
 
             // The second wait is N/f with the fraction dropped, and at least 10. For N = 10 and f
             // = 4 this gives 2, which is raised to 10.
-            double t1 = (int)((IVTimeoutTaskInfo)state).parent.ivParams[((IVTimeoutTaskInfo)state).channel];
-            int waitTime = (int)(t1 / ((IVTimeoutTaskInfo)state).parent.ivParams.get_Frequency(((IVTimeoutTaskInfo)state).channel));
+            double sweeps = (int)((IVTimeoutTaskInfo)state).parent.ivParams[((IVTimeoutTaskInfo)state).channel];
+            int waitTime = (int)(sweeps / ((IVTimeoutTaskInfo)state).parent.ivParams.get_Frequency(((IVTimeoutTaskInfo)state).channel));
             waitTime = Math.Max(waitTime, 10 );
-            if (((IVTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((IVTimeoutTaskInfo)state).channel, waitTime) == blah)
+            if (((IVTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((IVTimeoutTaskInfo)state).channel, waitTime))
             {
                 // Channel 0 reads channel 1 data and channel 1 reads channel 2 data; any other
                 // value fetches nothing.
@@ -471,9 +457,9 @@ internal partial class IVMeasure : MeasureBase
             {
                 // No abort happens once both channels are already marked idle, for example after a
                 // stop.
-                if (((IVTimeoutTaskInfo)state).parent.measuring[0] == blah || ((IVTimeoutTaskInfo)state).parent.measuring[1] == blah)
+                if (((IVTimeoutTaskInfo)state).parent.measuring[0] || ((IVTimeoutTaskInfo)state).parent.measuring[1])
                 {
-                    ETOOption.ACTApplication.Instance().eventLogger.LogEvent(4, "IV Measure timeout, aborting measurement.");
+                    ETOOption.ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "IV Measure timeout, aborting measurement.");
                     ((IVTimeoutTaskInfo)state).parent.CheckTimeout();
                 }
             }
@@ -496,29 +482,14 @@ internal partial class IVMeasure : MeasureBase
     [return:MarshalAs(UnmanagedType.U1)]
     private bool CheckForMeasureCompletion()
     {
-        bool result;
-        bool continueCondition;
-        int flag;
-
-        if (this.actHW.DataReadBypassed == false && this.app.logger.LogItemsRemaining == false)
-        {
-            flag = 1;
-        }
-        else
-        {
-            flag = 0;
-        }
-
-        continueCondition = (byte)flag != 0;
-        if (continueCondition)            
+        bool complete = this.actHW.DataReadBypassed == false && this.app.logger.LogItemsRemaining == false;
+        if (complete)
         {
             isSequenceCommand = false;
             MeasureStatus = MeasureBase.MeasurementStatus.MS_Ready;
             MeasurementHandler.Instance.MeasureRunning = false;
         }
-        result = continueCondition;
-   
-        return result;
+        return complete;
     }
 
     [return: MarshalAs(UnmanagedType.U1)]
@@ -533,15 +504,15 @@ internal partial class IVMeasure : MeasureBase
     /// </summary>
     private void MeasureCleanup()
     {
-        int num = 0;
+        int ch = 0;
         do
         {
-            this.measuring[num] = false;
-            this.grabber[num] = false;
-            num++;
+            this.measuring[ch] = false;
+            this.grabber[ch] = false;
+            ch++;
         }
-        while (num < 2);
-        this.raise_LogMessageItem(0, "--IV Measure Disabling Output--");
+        while (ch < 2);
+        this.raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--IV Measure Disabling Output--");
         this.actHW.SetMeasureMode(0, 4);
         this.actHW.SetMeasureMode(1, 4);
         this.grabber.retrievedHandler -= new DataRetrievedHandler(this.app.GrabberCallback);
@@ -551,7 +522,7 @@ internal partial class IVMeasure : MeasureBase
         this.app.logger.LockFilenameChange = false;
         ACTApplication.Instance().pMultiVu.readCachedValues = false;
         MeasurementHandler.Instance.MeasureRunning = false;
-        this.app.pMultiVu.SetHoldoffState(0);
+        this.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
     }
 
     /// <summary>

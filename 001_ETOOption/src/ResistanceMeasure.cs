@@ -1,3 +1,4 @@
+using ElectricalTransport;
 using ETOOption;
 using System.Globalization;
 using System.Runtime.InteropServices;
@@ -28,16 +29,16 @@ internal partial class ResistanceMeasure : MeasureBase
 	/// </summary>
 	public ResistanceMeasure()
 	{
-		bool flag = false;
+		bool constructed = false;
 		try
 		{
 			requestStopMeasureCh1 = true;
 			requestStopMeasureCh2 = true;
-			flag = true;
+			constructed = true;
 		}
 		finally
 		{
-			if (!flag)
+			if (!constructed)
 			{
 				Dispose(true);
 			}
@@ -49,18 +50,18 @@ internal partial class ResistanceMeasure : MeasureBase
 	{
 		checked
 		{
-			raise_LogMessageItem(0u, "--Setting Resistance Measure Parameters--");
+			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Setting Resistance Measure Parameters--");
 			// The delays between hardware writes are part of the setup sequence. The 1500 pause
 			// follows the measurement mode change, before any current is set.
 			Thread.Sleep(200);
-			bool flag = actHW.SelectIVWaveform(4);
+			bool ok = actHW.SelectIVWaveform(4);
 			Thread.Sleep(200);
-			if (flag)
+			if (ok)
 			{
-				flag = actHW.SetACTMeasurementMode(0);
+				ok = actHW.SetACTMeasurementMode(0);
 			}
 			Thread.Sleep(1500);
-			float num = resParams.get_Amplitude(ch);
+			float setpoint = resParams.get_Amplitude(ch);
 			int range = 0;
 			// When WireSetup is 1, the AC setpoint is ten times the amplitude, and range 6 is
 			// forced only while base.SetMeasureParameters runs. For example, amplitude 0.5 gives a
@@ -68,15 +69,15 @@ internal partial class ResistanceMeasure : MeasureBase
 			if (resParams.get_WireSetup(ch) == 1)
 			{
 				range = resParams.get_Range(ch);
-				num = resParams.get_Amplitude(ch) * 10f;
+				setpoint = resParams.get_Amplitude(ch) * 10f;
 				resParams.set_Range(ch, 6);
 			}
-			if (flag)
+			if (ok)
 			{
-				flag = base.SetMeasureParameters(ch);
-				if (flag)
+				ok = base.SetMeasureParameters(ch);
+				if (ok)
 				{
-					flag = actHW.SetACCurrentSetpoint(ch, num);
+					ok = actHW.SetACCurrentSetpoint(ch, setpoint);
 				}
 			}
 			// The saved range is restored even when an earlier write failed, so the stored
@@ -86,25 +87,24 @@ internal partial class ResistanceMeasure : MeasureBase
 				resParams.set_Range(ch, range);
 			}
 			measureNumber[ch] = 0;
-			if (flag)
+			if (ok)
 			{
-				flag = actHW.SetDCCurrentSetpoint(ch, 0f);
-				if (flag)
+				ok = actHW.SetDCCurrentSetpoint(ch, 0f);
+				if (ok)
 				{
 					// High-impedance drive is enabled for every wire setup except 1.
-					int num2 = ((resParams.get_WireSetup(ch) != 1) ? 1 : 0);
-					flag = actHW.SetCurrentDriveHiZEnabled(ch, num2 != 0);
-					if (flag)
+					ok = actHW.SetCurrentDriveHiZEnabled(ch, resParams.get_WireSetup(ch) != 1);
+					if (ok)
 					{
-						flag = actHW.SetLowZCorrectionEnabled(ch, enabled: false);
-						if (flag)
+						ok = actHW.SetLowZCorrectionEnabled(ch, enabled: false);
+						if (ok)
 						{
-							flag = actHW.SetCurrentDriveEnabled(ch, enabled: true);
+							ok = actHW.SetCurrentDriveEnabled(ch, enabled: true);
 						}
 					}
 				}
 			}
-			return flag;
+			return ok;
 		}
 	}
 
@@ -120,7 +120,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		{
 			requestStopMeasureCh2 = false;
 		}
-		bool flag = true;
+		bool ok = true;
 		// Persistent excitation on either channel counts for both.
 		bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
 		// Hardware modes are only rewritten if parameters are not held or no excitation persists.
@@ -128,16 +128,16 @@ internal partial class ResistanceMeasure : MeasureBase
 		if (!resParams.holdParams || !excitationPersistant)
 		{
 			Thread.Sleep(200);
-			flag = actHW.SetMeasureMode(ch, 0);
+			ok = actHW.SetMeasureMode(ch, 0);
 			Thread.Sleep(500);
-			if (flag)
+			if (ok)
 			{
-				flag = actHW.SetACTMeasurementMode(0);
+				ok = actHW.SetACTMeasurementMode(0);
 			}
 		}
-		if (flag)
+		if (ok)
 		{
-			raise_LogMessageItem(0u, "--Resistance Setup Complete Starting Measure--");
+			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Resistance Setup Complete Starting Measure--");
 			grabber[ch] = true;
 			MeasurementHandler.Instance.MeasureRunning = true;
 			checked
@@ -150,7 +150,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				// would invoke the callback twice per reading and double the count.
 				if (!(measuring[0] || measuring[1]))
 				{
-					raise_LogMessageItem(4u, "Adding HW typed ready callbackfor resistance measure.");
+					raise_LogMessageItem((uint)LoggingSeverity.Debug, "Adding HW typed ready callbackfor resistance measure.");
 					actHW.OnTypedReady += MeasureReadyCallback;
 					if (!resParams.AutoSave && !isSequenceCommand)
 					{
@@ -161,7 +161,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					}
 					else
 					{
-						raise_LogMessageItem(4u, "Adding grabber typed ready callback for resistance measure.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Adding grabber typed ready callback for resistance measure.");
 						grabber.StoreData = true;
 						grabber.retrievedHandler += app.GrabberCallback;
 						grabber[ch] = true;
@@ -179,7 +179,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		else
 		{
 			actHW.SetCallbackMode(0);
-			raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+			raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting Resistance measurement.");
 			measureStopped = true;
 			MeasurementHandler.Instance.ResetMeasureRequest();
 		}
@@ -191,7 +191,7 @@ internal partial class ResistanceMeasure : MeasureBase
 
 	public void StopMeasure(int ch)
 	{
-		raise_LogMessageItem(0u, "--Requesting Resistance Measure Stop--");
+		raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, "--Requesting Resistance Measure Stop--");
 		grabber[ch] = false;
 		measuring[ch] = false;
 		checked
@@ -248,153 +248,152 @@ internal partial class ResistanceMeasure : MeasureBase
 			{
 				MeasurementHandler.Instance.RequestStopMeasure();
 			}
-			bool flag = true;
+			bool releaseHoldoff = true;
 			if (resMeasureCount == 0)
 			{
 				resMeasureCount = 1;
 			}
 			string.Format(CultureInfo.InvariantCulture, "Starting resistance measure {0:D}.", resMeasureCount);
-			bool flag2 = true;
+			bool ok = true;
 			resMeasureCount++;
-			int num = ((resParams.excitationPersistant[0] || resParams.excitationPersistant[1]) ? 1 : 0);
-			bool flag3 = (byte)num != 0;
-			int num2 = 0;
-			bool flag4 = default(bool);
+			bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
+			int channel = 0;
+			bool enterAfterPass = default(bool);
 			do
 			{
 				// Resetting is skipped when any excitation persists or the channel is still
 				// measuring. After the first failed reset, the remaining channel is not reset.
-				if (!flag3 && !measuring[num2])
+				if (!excitationPersistant && !measuring[channel])
 				{
-					text = string.Format(CultureInfo.InvariantCulture, "--Resetting  Ch. {0:D} Measure Parameters--", num2 + 1);
-					raise_LogMessageItem(0u, text);
-					if (flag2)
+					text = string.Format(CultureInfo.InvariantCulture, "--Resetting  Ch. {0:D} Measure Parameters--", channel + 1);
+					raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.NORMAL, text);
+					if (ok)
 					{
-						flag2 = ResetMeasureParameters(num2);
+						ok = ResetMeasureParameters(channel);
 					}
 				}
-				num2++;
+				channel++;
 			}
-			while (num2 < 2);
-			bool flag5 = true;
+			while (channel < 2);
+			bool enterSetupMode = true;
 			bool holdParams = resParams.holdParams;
-			int num3 = 2;
-			// Each pass gives the same value, so flag5 ends false only when parameters are held
-			// and excitation persists. In that case setup mode is not entered.
+			int passes = 2;
+			// Each pass gives the same value, so enterSetupMode ends false only when parameters are
+			// held and excitation persists. In that case setup mode is not entered.
 			do
 			{
 				if (holdParams)
 				{
-					if (!flag3)
+					if (!excitationPersistant)
 					{
-						flag4 = flag5;
+						enterAfterPass = enterSetupMode;
 					}
 					else
 					{
-						flag4 = false;
+						enterAfterPass = false;
 					}
-					flag5 = flag4;
+					enterSetupMode = enterAfterPass;
 				}
-				num3--;
+				passes--;
 			}
-			while (num3 > 0);
-			if (flag5)
+			while (passes > 0);
+			if (enterSetupMode)
 			{
 				actHW.EnterSetupMode(1);
 			}
-			int num4 = 0;
+			int ch = 0;
 			do
 			{
 				// runMode 1 only applies excitation and, once it is set, marks it persistent. Mode 2
 				// runs continuously. Mode 3 runs a counted measurement. Modes 4 and 5 stop and clear
 				// persistence. Any other value leaves the channel alone. A measurement starts only
 				// after its settings were written.
-				bool continuousMeasure = resParams.runMode[num4] == 2;
-				resParams.set_ContinuousMeasure(num4, continuousMeasure);
-				switch (resParams.runMode[num4])
+				bool continuousMeasure = resParams.runMode[ch] == ResistanceParams.RM_MEASURE_CONT;
+				resParams.set_ContinuousMeasure(ch, continuousMeasure);
+				switch (resParams.runMode[ch])
 				{
-				case 1:
-					if (flag2)
+				case ResistanceParams.RM_START_EXCITATION:
+					if (ok)
 					{
-						flag2 = SetMeasureParameters(num4);
+						ok = SetMeasureParameters(ch);
 						Thread.Sleep(200);
-						if (flag2)
+						if (ok)
 						{
-							flag2 = actHW.SetMeasureMode(num4, 0);
+							ok = actHW.SetMeasureMode(ch, 0);
 						}
 						Thread.Sleep(500);
-						if (flag2)
+						if (ok)
 						{
-							flag2 = actHW.SetACTMeasurementMode(0);
+							ok = actHW.SetACTMeasurementMode(0);
 						}
 						app.actConsoleDlg.StartSeqCheck();
 					}
-					if (!flag2)
+					if (!ok)
 					{
 						actHW.SetCallbackMode(0);
-						raise_LogMessageItem(0u, "Not all parameters successfully written, Excitation not set.");
+						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, Excitation not set.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
-					resParams.excitationPersistant[num4] = flag2;
+					resParams.excitationPersistant[ch] = ok;
 					break;
-				case 2:
-					if (flag2)
+				case ResistanceParams.RM_MEASURE_CONT:
+					if (ok)
 					{
-						flag2 = SetMeasureParameters(num4);
+						ok = SetMeasureParameters(ch);
 					}
-					if (flag2)
+					if (ok)
 					{
-						StartMeasure(num4);
+						StartMeasure(ch);
 						actHW.SetCallbackMode(1);
 					}
 					else
 					{
 						actHW.SetCallbackMode(0);
-						raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting Resistance measurement.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
 					break;
-				case 3:
-					if (flag2)
+				case ResistanceParams.RM_MEASURE:
+					if (ok)
 					{
-						if (!resParams.holdParams || !flag3)
+						if (!resParams.holdParams || !excitationPersistant)
 						{
-							flag2 = SetMeasureParameters(num4);
+							ok = SetMeasureParameters(ch);
 						}
 					}
-					if (flag2)
+					if (ok)
 					{
-						StartMeasure(num4);
+						StartMeasure(ch);
 						actHW.SetCallbackMode(1);
 						// A counted measurement keeps the sequence holdoff. It is released later,
 						// when the count is reached or on timeout.
-						flag = false;
+						releaseHoldoff = false;
 					}
 					else
 					{
 						actHW.SetCallbackMode(0);
-						raise_LogMessageItem(0u, "Not all parameters successfully written, aborting Resistance measurement.");
+						raise_LogMessageItem((uint)ETOErrorLogger.LoggingLevels.ERROR_MED, "Not all parameters successfully written, aborting Resistance measurement.");
 						measureStopped = true;
 						MeasurementHandler.Instance.ResetMeasureRequest();
 					}
 					break;
-				case 4:
-				case 5:
-					resParams.excitationPersistant[num4] = false;
+				case ResistanceParams.RM_WAIT_EXCITATION:
+				case ResistanceParams.RM_STOP_EXCITATION:
+					resParams.excitationPersistant[ch] = false;
 					app.actConsoleDlg.StopSeqCheck();
-					StopMeasure(num4);
+					StopMeasure(ch);
 					break;
 				}
-				num4++;
+				ch++;
 			}
-			while (num4 < 2);
+			while (ch < 2);
 			// Setup mode is left even when it was not entered above.
 			actHW.EnterSetupMode(0);
-			if (flag)
+			if (releaseHoldoff)
 			{
-				app.pMultiVu.SetHoldoffState(0);
+				app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 			}
 		}
 	}
@@ -422,16 +421,16 @@ internal partial class ResistanceMeasure : MeasureBase
 
 	public override int AbortMeasure(int queryAbort)
 	{
-		raise_LogMessageItem(4u, "Abort measure requested for resistance measure. requesting timeouts thread termination");
+		raise_LogMessageItem((uint)LoggingSeverity.Debug, "Abort measure requested for resistance measure. requesting timeouts thread termination");
 		timerModeCh1 = TIMER_MODE.SIGNALLED;
 		timerModeCh2 = TIMER_MODE.SIGNALLED;
 		signalTimeoutThreadEventCh1?.Set();
 		Thread.Sleep(500);
 		signalTimeoutThreadEventCh2?.Set();
 		Thread.Sleep(500);
-		raise_LogMessageItem(4u, "removing grabber retrieve handler for resistance measure.");
+		raise_LogMessageItem((uint)LoggingSeverity.Debug, "removing grabber retrieve handler for resistance measure.");
 		grabber.retrievedHandler -= app.GrabberCallback;
-		raise_LogMessageItem(4u, "Removing HW retrieve handler for resistance measure.");
+		raise_LogMessageItem((uint)LoggingSeverity.Debug, "Removing HW retrieve handler for resistance measure.");
 		actHW.OnTypedReady -= MeasureReadyCallback;
 		measureStopped = true;
 		MeasurementHandler.Instance.ResetMeasureRequest();
@@ -440,25 +439,25 @@ internal partial class ResistanceMeasure : MeasureBase
 		app.actConsoleDlg.AddGrabberCallback();
 		checked
 		{
-			int num = 0;
+			int ch = 0;
 			do
 			{
 				// Both channels are cleared regardless of which one was measuring.
-				measuring[num] = false;
-				grabber[num] = false;
-				if (!resParams.excitationPersistant[num])
+				measuring[ch] = false;
+				grabber[ch] = false;
+				if (!resParams.excitationPersistant[ch])
 				{
-					ResetMeasureParameters(num);
+					ResetMeasureParameters(ch);
 				}
-				actHW.SetMeasureMode(num, 4);
-				num++;
+				actHW.SetMeasureMode(ch, 4);
+				ch++;
 			}
-			while (num < 2);
+			while (ch < 2);
 			if (isSequenceCommand)
 			{
 				isSequenceCommand = false;
-				raise_LogMessageItem(4u, "Releasing holdoff for resistance measure.");
-				app.pMultiVu.SetHoldoffState(0);
+				raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff for resistance measure.");
+				app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 			}
 			return 1;
 		}
@@ -468,12 +467,11 @@ internal partial class ResistanceMeasure : MeasureBase
 	{
 		checked
 		{
-			bool bw = true;
 			// Readings for a channel that is not measuring are ignored.
 			if (measuring[(int)channel])
 			{
-				uint num = channel & 1u;
-				if (num == 0)
+				uint channelIndex = channel & 1u;
+				if (channelIndex == 0)
 				{
 					timerModeCh1 = TIMER_MODE.SIGNALLED;
 				}
@@ -495,34 +493,31 @@ internal partial class ResistanceMeasure : MeasureBase
 				{
 					measureNumber[(int)channel]++;
 				}
-				int num2 = ((resParams.excitationPersistant[0] || resParams.excitationPersistant[1]) ? 1 : 0);
-				bool flag = (byte)num2 != 0;
-				// flag2 means both channels have asked to stop. flag3 means a sequence command
-				// while the macro state is 0. Either one takes the teardown branch.
-				int num3 = ((requestStopMeasureCh1 && requestStopMeasureCh2) ? 1 : 0);
-				bool flag2 = (byte)num3 != 0;
+				bool excitationPersistant = resParams.excitationPersistant[0] || resParams.excitationPersistant[1];
+				// bothStopRequested means both channels have asked to stop. sequenceStopped means a
+				// sequence command while the macro state is 0. Either one takes the teardown branch.
+				bool bothStopRequested = requestStopMeasureCh1 && requestStopMeasureCh2;
 				int macroState = app.pMultiVu.GetMacroState();
-				int num4 = ((isSequenceCommand && macroState == 0) ? 1 : 0);
-				bool flag3 = (byte)num4 != 0;
-				if (!flag2 && !flag3)
+				bool sequenceStopped = isSequenceCommand && macroState == 0;
+				if (!bothStopRequested && !sequenceStopped)
 				{
 					if (measuring[(int)channel])
 					{
 						ResistanceParams resistanceParams = resParams;
 						// runMode 0 and continuous channels never stop by count. With MeasureCount
 						// 10, the channel stops on its 10th reading.
-						if (!resParams.get_ContinuousMeasure((int)channel) && resistanceParams.runMode[(int)channel] != 0 && measureNumber[(int)channel] >= resistanceParams.get_MeasureCount((int)channel))
+						if (!resParams.get_ContinuousMeasure((int)channel) && resistanceParams.runMode[(int)channel] != ResistanceParams.RM_NOT_RUNNING && measureNumber[(int)channel] >= resistanceParams.get_MeasureCount((int)channel))
 						{
 							measuring[(int)channel] = false;
 							grabber[(int)channel] = false;
 							// Assumes the channel is 0 or 1, so 1 - channel is the other one.
-							uint num5 = 1 - channel;
+							uint otherChannel = 1 - channel;
 							// The last channel to finish tears down the shared handlers and
 							// releases the holdoff.
-							if (!measuring[(int)num5])
+							if (!measuring[(int)otherChannel])
 							{
 								actHW.SetCallbackMode(0);
-								raise_LogMessageItem(4u, "Releasing grabber callback.");
+								raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing grabber callback.");
 								grabber.retrievedHandler -= app.GrabberCallback;
 								measureStopped = true;
 								actHW.OnTypedReady -= MeasureReadyCallback;
@@ -532,20 +527,20 @@ internal partial class ResistanceMeasure : MeasureBase
 								if (isSequenceCommand)
 								{
 									isSequenceCommand = false;
-									raise_LogMessageItem(4u, "Releasing holdoff.");
-									app.pMultiVu.SetHoldoffState(0);
+									raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff.");
+									app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 								}
 							}
-							else if ((resParams.get_ContinuousMeasure((int)num5) || resParams.runMode[(int)num5] == 0) && isSequenceCommand)
+							else if ((resParams.get_ContinuousMeasure((int)otherChannel) || resParams.runMode[(int)otherChannel] == ResistanceParams.RM_NOT_RUNNING) && isSequenceCommand)
 							{
 								// The other channel never stops by count, so the sequence may
 								// continue while it runs.
 								isSequenceCommand = false;
-								raise_LogMessageItem(4u, "Releasing holdoff.");
-								app.pMultiVu.SetHoldoffState(0);
+								raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff.");
+								app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 							}
 						}
-						else if (actHW.IsNonPDO() == bw)
+						else if (actHW.IsNonPDO())
 						{
 							// The timeout wait is re-armed after every reading only when
 							// IsNonPDO() returns true.
@@ -564,27 +559,27 @@ internal partial class ResistanceMeasure : MeasureBase
 					timerModeCh1 = TIMER_MODE.SIGNALLED;
 					if (signalTimeoutThreadEventCh1 != null)
 					{
-						raise_LogMessageItem(4u, "Requesting ch1 timeout thread termination.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Requesting ch1 timeout thread termination.");
 						signalTimeoutThreadEventCh1.Set();
 					}
 					timerModeCh2 = TIMER_MODE.SIGNALLED;
 					if (signalTimeoutThreadEventCh2 != null)
 					{
-						raise_LogMessageItem(4u, "Requesting ch2 timeout thread termination.");
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Requesting ch2 timeout thread termination.");
 						signalTimeoutThreadEventCh2.Set();
 					}
 					Thread.Sleep(200);
-					int num6 = 0;
+					int ch = 0;
 					do
 					{
-						measuring[num6] = false;
-						grabber[num6] = false;
-						num6++;
+						measuring[ch] = false;
+						grabber[ch] = false;
+						ch++;
 					}
-					while (num6 < 2);
+					while (ch < 2);
 					// Persistent excitation survives the teardown unless the sequence macro state
 					// is 0.
-					if (!flag || flag3)
+					if (!excitationPersistant || sequenceStopped)
 					{
 						ResetMeasureParameters(0);
 						ResetMeasureParameters(1);
@@ -593,14 +588,14 @@ internal partial class ResistanceMeasure : MeasureBase
 					if (isSequenceCommand)
 					{
 						isSequenceCommand = false;
-						raise_LogMessageItem(4u, "Releasing holdoff.");
-						app.pMultiVu.SetHoldoffState(0);
+						raise_LogMessageItem((uint)LoggingSeverity.Debug, "Releasing holdoff.");
+						app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 				}
 				// Uses channel & 1 to pick which stop flag to set.
 				if (!resParams.get_ContinuousMeasure((int)channel) && measureNumber[(int)channel] >= resParams.get_MeasureCount((int)channel))
 				{
-					if (num == 0)
+					if (channelIndex == 0)
 					{
 						requestStopMeasureCh1 = true;
 					}
@@ -611,7 +606,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				}
 				if (requestStopMeasureCh1 && requestStopMeasureCh2)
 				{
-					if (!flag)
+					if (!excitationPersistant)
 					{
 						ResetMeasureParameters(0);
 						ResetMeasureParameters(1);
@@ -632,7 +627,7 @@ internal partial class ResistanceMeasure : MeasureBase
 			if (timedOut)
 			{
 				string text = string.Format(CultureInfo.InvariantCulture, "Channel {0:D} timeout in resistance measure.", ((ResistanceTimeoutTaskInfo)state).channel);
-				ACTApplication.Instance().eventLogger.LogEvent(4u, text);
+				ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text);
 				((ResistanceTimeoutTaskInfo)state).handle?.Unregister(null);
 				int channel = ((ResistanceTimeoutTaskInfo)state).channel;
 				if (channel == 0)
@@ -648,7 +643,7 @@ internal partial class ResistanceMeasure : MeasureBase
 				// once.
 				if (requestStopMeasureCh1 && requestStopMeasureCh2)
 				{
-					ACTApplication.Instance().eventLogger.LogEvent(3u, "Measure PDO timeout, aborting measurement.");
+					ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, "Measure PDO timeout, aborting measurement.");
 					((ResistanceTimeoutTaskInfo)state).parent.MeasureStatus = MeasureStatusType.Error;
 					((ResistanceTimeoutTaskInfo)state).parent.measuring[1 - ((ResistanceTimeoutTaskInfo)state).channel] = false;
 					ResistanceMeasure parent = ((ResistanceTimeoutTaskInfo)state).parent;
@@ -657,18 +652,18 @@ internal partial class ResistanceMeasure : MeasureBase
 					parent.StopMeasure(((ResistanceTimeoutTaskInfo)state).channel);
 					if (isSequenceCommand)
 					{
-						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(0);
+						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 				}
 				else
 				{
-					ACTApplication.Instance().eventLogger.LogEvent(4u, "Waiting on resistance timeout from other channel.");
+					ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, "Waiting on resistance timeout from other channel.");
 				}
 			}
 			else
 			{
 				string text2 = string.Format(CultureInfo.InvariantCulture, "Killing channel {0:D} resistance timeout thread.", ((ResistanceTimeoutTaskInfo)state).channel);
-				ACTApplication.Instance().eventLogger.LogEvent(4u, text2);
+				ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text2);
 				resistanceMeasure = ((ResistanceTimeoutTaskInfo)state).parent;
 				// The wait is only unregistered when this channel's timer mode is SIGNALLED.
 				if (resistanceMeasure.timerModeCh1 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 0)
@@ -685,15 +680,14 @@ internal partial class ResistanceMeasure : MeasureBase
 
 	private static void PollingProcNonPDO(object state, [MarshalAs(UnmanagedType.U1)] bool timedOut)
 	{
-		bool flag = true;
 		if (timedOut)
 		{
 			string text = string.Format(CultureInfo.InvariantCulture, "PollingProcNonPDO() Checking channel {0:D} data...", ((ResistanceTimeoutTaskInfo)state).channel);
-			ACTApplication.Instance().eventLogger.LogEvent(4u, text);
+			ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text);
 			checked
 			{
 				// If data is ready, the channel's data is fetched and no stop is requested.
-				if (((ResistanceTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((ResistanceTimeoutTaskInfo)state).channel, 60) == flag)
+				if (((ResistanceTimeoutTaskInfo)state).parent.actHW.WaitDataReady((uint)((ResistanceTimeoutTaskInfo)state).channel, 60))
 				{
 					if (((ResistanceTimeoutTaskInfo)state).channel == 0)
 					{
@@ -706,7 +700,7 @@ internal partial class ResistanceMeasure : MeasureBase
 					return;
 				}
 				string text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, aborting...", ((ResistanceTimeoutTaskInfo)state).channel);
-				ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
+				ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, text2);
 				int channel = ((ResistanceTimeoutTaskInfo)state).channel;
 				if (channel == 0)
 				{
@@ -726,10 +720,10 @@ internal partial class ResistanceMeasure : MeasureBase
 					parent.StopMeasure(((ResistanceTimeoutTaskInfo)state).channel);
 					if (isSequenceCommand)
 					{
-						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState(0);
+						((ResistanceTimeoutTaskInfo)state).parent.app.pMultiVu.SetHoldoffState((int)ETOHoldoffState.Off);
 					}
 					text2 = string.Format(CultureInfo.InvariantCulture, "Resistance Measure timeout channel {0:D}, measurement aborted.", ((ResistanceTimeoutTaskInfo)state).channel);
-					ACTApplication.Instance().eventLogger.LogEvent(3u, text2);
+					ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_WARNING, text2);
 				}
 				return;
 			}
@@ -737,7 +731,7 @@ internal partial class ResistanceMeasure : MeasureBase
 		checked
 		{
 			string text3 = string.Format(CultureInfo.InvariantCulture, "Killing channel {0:D} resistance timeout thread.", ((ResistanceTimeoutTaskInfo)state).channel);
-			ACTApplication.Instance().eventLogger.LogEvent(4u, text3);
+			ACTApplication.Instance().eventLogger.LogEvent((uint)ETOLogger.EventLogger.LOG_LEVEL.ETO_EVENT_INFO, text3);
 			ResistanceMeasure resistanceMeasure = ((ResistanceTimeoutTaskInfo)state).parent;
 			if (resistanceMeasure.timerModeCh1 == TIMER_MODE.SIGNALLED && ((ResistanceTimeoutTaskInfo)state).channel == 0)
 			{

@@ -10,12 +10,12 @@ public class ResistanceParams : MeasureParamsBase
     /// These are run mode codes for each channel, as written in the sequence line.
     /// RM_HOLD_EXCITATION appears only in the file. In memory it is RM_MEASURE plus holdParams.
     /// </summary>
-    private const int RM_NOT_RUNNING = 0;
-    private const int RM_START_EXCITATION = 1;
-    private const int RM_MEASURE_CONT = 2;
-    private const int RM_MEASURE = 3;
-    private const int RM_WAIT_EXCITATION = 4;
-    private const int RM_STOP_EXCITATION = 5;
+    internal const int RM_NOT_RUNNING = 0;
+    internal const int RM_START_EXCITATION = 1;
+    internal const int RM_MEASURE_CONT = 2;
+    internal const int RM_MEASURE = 3;
+    internal const int RM_WAIT_EXCITATION = 4;
+    internal const int RM_STOP_EXCITATION = 5;
     private const int RM_HOLD_EXCITATION = 6;
 
     /// <summary>
@@ -236,7 +236,7 @@ public class ResistanceParams : MeasureParamsBase
             // Not running, wait and stop excitation write only the mode number.
             if (isMeasuring || saveRunMode == RM_START_EXCITATION || saveRunMode == RM_MEASURE_CONT)
             {
-                cmd += $" {range[i]} {((float)amp[i])} {((float)freq[i])} {avgTime[i]:0.00######} {(autoRange[i] ? 1 : 0)} {preampConfig[i]} {pgaGain[i]} {moduleGain[i]} {m_wireSetup[i]}";
+                cmd += $" {range[i]} {amp[i]} {freq[i]} {avgTime[i]:0.00######} {(autoRange[i] ? 1 : 0)} {preampConfig[i]} {pgaGain[i]} {moduleGain[i]} {m_wireSetup[i]}";
             }
         }
 

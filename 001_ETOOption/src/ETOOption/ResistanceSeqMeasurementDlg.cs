@@ -330,7 +330,7 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool ValidateACAmp(int ch, float amp)
         {
-            ae range = ACTApplication.Instance().ACTHW.get_ACAmplitudeRange(ch);
+            MinMaxRange range = ACTApplication.Instance().ACTHW.get_ACAmplitudeRange(ch);
             bool valid = true;
             if (range != null)
             {
@@ -361,7 +361,7 @@ namespace ETOOption
         [return: MarshalAs(UnmanagedType.U1)]
         public bool ValidateAvgTime(int ch, float amp)
         {
-            ae range = ACTApplication.Instance().ACTHW.get_AvgTimeRange(ch);
+            MinMaxRange range = ACTApplication.Instance().ACTHW.get_AvgTimeRange(ch);
             bool valid = true;
             if (range != null)
             {

@@ -52,7 +52,7 @@ public partial class QdMultiVu : IDisposable
     /// Calls ReleaseComObject until the count reaches zero, so every reference this wrapper holds
     /// on the host object is dropped at once, then clears both fields.
     /// </summary>
-    void tr ()
+    void ReleaseManaged()
     {
       while (objVersaLab != null && Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
@@ -65,9 +65,9 @@ public partial class QdMultiVu : IDisposable
     [return: MarshalAs(UnmanagedType.U1)]
     public bool isValid()
     {
-      return (objVersaLab == null ? 0 : 1) != 0;
+      return objVersaLab != null;
     }
-    void ts ()
+    void ReleaseUnmanaged()
     {
       while (objVersaLab != null && Marshal.IsComObject(objVersaLab) && Marshal.ReleaseComObject(objVersaLab) != 0);
       objVersaLab = null;
@@ -369,7 +369,7 @@ public partial class QdMultiVu : IDisposable
         char[] delimitChars = { ' ', ',' };
 	      int retval = 1;
 	      double[] result;
-        uint tworesult;
+        uint mask;
 		
 		SendPpmsCommand("USERTEMP?", ref readMsg , ref writeMsg , 0, 0.0);
 		
@@ -382,15 +382,15 @@ public partial class QdMultiVu : IDisposable
 			return 1;
 		// The last character of each reply is dropped before splitting on space and comma. A
 		// non-numeric token makes Parse throw FormatException, which is not caught here.
-		int tt1 = int.Parse(remtempParse[0]);
-		if (tt1 == 0)
+		int itemNumber = int.Parse(remtempParse[0]);
+		if (itemNumber == 0)
 			return 1;
-		// Example: a reply starting "3," gives tworesult 8, the same request GetPpmsPosition
+		// Example: a reply starting "3," gives mask 8, the same request GetPpmsPosition
 		// sends. An index of 0 returns 1 without a second request.
-		tworesult = (uint)(Math.Pow(2.0, 1.0 * tt1));
+		mask = (uint)(Math.Pow(2.0, 1.0 * itemNumber));
 		
 		//Send GETDAT WITH VALUE
-		SendPpmsCommand("GETDAT? " + tworesult.ToString(), ref readMsg, ref writeMsg , 0, 0.0);
+		SendPpmsCommand("GETDAT? " + mask.ToString(), ref readMsg, ref writeMsg , 0, 0.0);
 		
 		if (readMsg == "")
 			return 1;
@@ -471,15 +471,15 @@ public partial class QdMultiVu : IDisposable
     /// Both disposal paths release the COM object in the same way.
     /// </summary>
     [HandleProcessCorruptedStateExceptions]
-    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
 	    {
-	        if (A_0)
+	        if (disposing)
 	        {
-	            tr();
+	            ReleaseManaged();
 	        }
 	        else
 	        {
-	            ts();
+	            ReleaseUnmanaged();
 	        }
 	    }
 

@@ -122,7 +122,7 @@ internal abstract partial class MeasureBase : CommandBase
 
             // ch is zero-based, so messages show it as 1 or 2.
             s = string.Format("Ch. {0:D} wiring = 4-wire.", ch + 1);
-            LogMessageItem?.Invoke(0, s);
+            LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, s);
 
             // Determine the appropriate current measurement range
             amplitude = mParams.get_Amplitude(ch);
@@ -162,7 +162,7 @@ internal abstract partial class MeasureBase : CommandBase
         else
         {
             string s = string.Format("Ch. {0:D} wiring = 2-wire.", ch + 1);
-            LogMessageItem?.Invoke(0, s);
+            LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, s);
         }
         // Each step runs only if the previous one succeeded; the first failure ends the chain and
         // becomes the result.
@@ -178,7 +178,7 @@ internal abstract partial class MeasureBase : CommandBase
                                 if (mParams.get_AutoRange(ch))
                                 {
                                     string s = string.Format("Channel {0:D} autoranging enabled", ch + 1);
-                                    LogMessageItem?.Invoke(0, s);
+                                    LogMessageItem?.Invoke((uint)ETOErrorLogger.LoggingLevels.NORMAL, s);
                                 }
                                 if (ok)
                                 {
@@ -284,14 +284,14 @@ internal abstract partial class MeasureBase : CommandBase
             if (qmapReader.GetItemParams((uint)jItem, ref item))
             {
                 // Check the item number
-                if (((int)item.itemNo >= 1) && ((int)item.itemNo <= 16))
+                if ((item.itemNo >= 1) && (item.itemNo <= 16))
                 {
                     retriever = null;
                     // Bit itemNo - 1 of DataMask marks the item as inverted; itemNo 3 tests bit 2,
                     // mask 0x4.
-                    inverted = (mParams.DataMask & (1L << ((int)(item.itemNo - 1)))) != 0;
+                    inverted = (mParams.DataMask & (1L << (item.itemNo - 1))) != 0;
 
-                    typeNumber = (int)item.type;
+                    typeNumber = item.type;
                     // Types 0 to 5 pass their number through to the long retriever and type 6
                     // reads a float. Any other type leaves retriever null, so the item is not
                     // added.

@@ -15,8 +15,7 @@ public class TxPDO_Type
   public UInt16 COB_Id;
   public double Timestamp;
   public TxPDO_Type(Byte length) {
-    int lengthInt = (int)length;
-    pdo_data = new byte[lengthInt];
+    pdo_data = new byte[length];
   }
 }
 
@@ -670,9 +669,9 @@ public partial class QdCan : IDisposable
     /// Both paths run the same cleanup.
     /// </summary>
     [HandleProcessCorruptedStateExceptions]
-    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
     {
-        if (A_0)
+        if (disposing)
         {
             ClearEmergenciesAndPdos();
         }
