@@ -490,7 +490,7 @@ Public Class MainForm
     ''' <summary>
     ''' Empty mainStatus or sromStatus keeps the stored text, so a worker can update one line
     ''' without clearing the other. From a worker thread the call is re-run on the UI thread through
-    ''' Invoke. That re-run gets the raw sromStatus, so an empty value still means "keep". DoEvents
+    ''' Invoke. That re-run gets the raw mainStatus and sromStatus, so an empty value still means "keep". DoEvents
     ''' lets the label repaint while the UI thread is busy.
     ''' </summary>
     Sub updateStatusText(mainStatus As String, Optional sromStatus As String = "", Optional critical As Boolean = False)
@@ -503,7 +503,7 @@ Public Class MainForm
 
         If Me.InvokeRequired Then
             Dim d As New updateStatusTextCallback(AddressOf updateStatusText)
-            Me.Invoke(d, New Object() {_mainStatus, sromStatus, critical})
+            Me.Invoke(d, New Object() {mainStatus, sromStatus, critical})
         Else
             status_Label.Text = _mainStatus
             ' "none" is a marker that hides the second status line entirely; it is never shown as
